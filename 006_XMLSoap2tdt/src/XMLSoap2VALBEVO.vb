@@ -205,7 +205,7 @@ Module XMLSoap2VALBEVO
         ' or log.
         If Not My.Computer.FileSystem.DirectoryExists("C:\Program Files\LorveTor") _
           AndAlso Not My.Computer.FileSystem.DirectoryExists("C:\Program Files (X86)\LorveTor") _
-          AndAlso Not My.Computer.FileSystem.DirectoryExists(ProgramFiles & " \LorveTor") _
+          AndAlso Not My.Computer.FileSystem.DirectoryExists(ProgramFiles & "\LorveTor") _
         Then _
             Exit Sub
         ' Positional comma-separated arguments: key, input path without extension, output path

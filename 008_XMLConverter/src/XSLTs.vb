@@ -152,5 +152,5 @@ Partial Friend Module XSLTs
     Public XSLTNamesAR() As String
     Private Const XSLTNamesCon As String = "Shopify,BigCommerce,BigCommerce{API},FreshBooks{API},eMonsho,Adobe," &
                                            "BusinessCatalyst,CoreCommerce"
-    Public l As List(Of String)
+    Private l As List(Of String)
 End Module
