@@ -54,7 +54,7 @@ Public Class QuaroVoCL
     Public Sub FileWatchHouseKeeper()
 
         WatchFolder = New System.IO.FileSystemWatcher()
-        WatchFolder.Path = "Z:\"
+        WatchFolder.Path = My.Settings.WatchFolderPath
         WatchFolder.NotifyFilter = IO.NotifyFilters.FileName
 
         AddHandler WatchFolder.Created, AddressOf FileWatchEvent
