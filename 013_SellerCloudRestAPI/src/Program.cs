@@ -445,6 +445,7 @@ namespace SellerCloudRestAPI
                     // BaseURL usually ends in /Orders, so appending "Orders/SetExported" doubles
                     // the segment in any letter case. These replaces collapse it.
                     postUrl = postUrl.Replace("/OrdersOrders", "/Orders").Replace("/ordersorders", "/Orders").Replace("/Ordersorders", "/Orders").Replace("/ordersOrders", "/Orders");
+                    pOutResponse = SCPostPut(postUrl, vJSON, LoginTokenResp.access_token, out pOutReason, pHttpMethod, 120000);
 
                     //{"Success":"Orders successfully marked as downloaded"}
                     vOK = pOutResponse.Contains("Orders successfully marked");
