@@ -21,7 +21,7 @@ Module BaseMod
 
         WatchFolder = New System.IO.FileSystemWatcher
 
-        WatchFolder.Path = "Z:\"
+        WatchFolder.Path = If(Configuration.ConfigurationManager.AppSettings("WatchFolder"), "Z:\")
         WatchFolder.NotifyFilter = IO.NotifyFilters.FileName
         AddHandler WatchFolder.Created, AddressOf FileWatchEvent
 

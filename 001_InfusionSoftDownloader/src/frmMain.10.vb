@@ -374,7 +374,7 @@ L1:
         Erd = Err.Description
         Msg = "Do The Payments From Invoice Err=" & Ern & " hex(" & Hex(Ern) & ") " & Erd & " " & WhereAt
         If Ern = 5 And InStr(Erd, "[InvalidKey]") > 0 Then
-            StatusWrite("16," & Msg, vbOutput, True, True, 3, False)
+            StatusWrite("16," & Msg, OpenMode.Output, True, True, 3, False)
             CloseEnd()
         End If
         If MyTesting Then
@@ -392,7 +392,7 @@ L1:
 
         End If
         fnDebug(Msg, 5, False, True, True, False, False)
-        StatusWrite("16," & Msg, vbOutput, True, True, 3, False)
+        StatusWrite("16," & Msg, OpenMode.Output, True, True, 3, False)
         CloseEnd()
         Exit Function
     End Function

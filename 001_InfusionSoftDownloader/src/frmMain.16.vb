@@ -99,7 +99,7 @@ Partial Public Class frmMain
         End If
 
         PopulateRetFields()
-        TheInterface.Url = "https://" & TheCo & ".infusionsoft.com:443/api/xmlrpc"
+        TheInterface.Url = If(Configuration.ConfigurationManager.AppSettings("ServerUrl"), "https://" & TheCo & ".infusionsoft.com:443/api/xmlrpc")
         If LoadInvoiceItemsBol Then
             If Not LoadInvoiceItems("", RetMsg) Then
                 StatusWrite("20,Failed to load Invoice Items Records " & RetMsg, OpenMode.Output, True, True, 3, True)

@@ -357,7 +357,7 @@ L1:
                         If RangeAR(p) = "32512" Then
                             p = p
                         End If
-                        If Not DoInvoiceQueryAndMatchPaymentandPRINT(RangeAR(p), "", "", p = 0, p = DateRASt, False, SyncedStr, vbNullString, vbNullString, "", pOutReason) Then p = p
+                        If Not DoInvoiceQueryAndMatchPaymentandPRINT(RangeAR(p), "", "", p = 0, p = DateRASt, False, SyncedStr, Nothing, Nothing, "", pOutReason) Then p = p
 
 
                     Next p
@@ -378,7 +378,7 @@ L1:
                         OrderDateSt = CStr(OrderNumLng)
 
                         fnDebug("Doing Do Invoice Query And Match Payment and PRINT 333 ", 5, False, True, True, False, False)
-                        If Not DoInvoiceQueryAndMatchPaymentandPRINT(OrderDateSt, "", "", OrderNumLng = RangeStartLng, OrderNumLng = RangeEndLng, False, SyncedStr, vbNullString, vbNullString, "", pOutReason) Then
+                        If Not DoInvoiceQueryAndMatchPaymentandPRINT(OrderDateSt, "", "", OrderNumLng = RangeStartLng, OrderNumLng = RangeEndLng, False, SyncedStr, Nothing, Nothing, "", pOutReason) Then
                             p = p
                         End If
                     Next
@@ -386,7 +386,7 @@ L1:
             Else 'just one ID
 
                 fnDebug("Doing Do Invoice Query And Match Payment and PRINT 444 ", 5, False, True, True, False, False)
-                If Not DoInvoiceQueryAndMatchPaymentandPRINT(txtGeneralId.Text, "", "", False, False, False, SyncedStr, vbNullString, vbNullString, "", "") Then
+                If Not DoInvoiceQueryAndMatchPaymentandPRINT(txtGeneralId.Text, "", "", False, False, False, SyncedStr, Nothing, Nothing, "", "") Then
                     p = p
                 End If
 
@@ -418,7 +418,7 @@ L1:
                     For p = 0 To DateRASt
                         fnDebug("Doing Do Invoice Query And Match Payment and PRINT 555 ", 5, False, True, True, False, False)
 
-                        DoInvoiceQueryAndMatchPaymentandPRINT(RangeAR(p), "", "", p = 0, p = DateRASt, False, SyncedStr, vbNullString, vbNullString, "", "")
+                        DoInvoiceQueryAndMatchPaymentandPRINT(RangeAR(p), "", "", p = 0, p = DateRASt, False, SyncedStr, Nothing, Nothing, "", "")
 
                     Next p
                 End If
@@ -446,7 +446,7 @@ L1:
                         End If
 
                         fnDebug("Doing Do Invoice Query And Match Payment and PRINT 666 ", 5, False, True, True, False, False)
-                        If Not DoInvoiceQueryAndMatchPaymentandPRINT("", DateTemp, "", p = 0, p = RunDiff, False, SyncedStr, vbNullString, vbNullString, "", pOutReason) Then
+                        If Not DoInvoiceQueryAndMatchPaymentandPRINT("", DateTemp, "", p = 0, p = RunDiff, False, SyncedStr, Nothing, Nothing, "", pOutReason) Then
                             p = p
                             fnDebug("Doing Do Invoice Query And Match Payment and PRINT 666 FAILED ", 5, False, True, True, False, False)
                         End If
@@ -457,7 +457,7 @@ L1:
 
             Else
                 fnDebug("Doing Do Invoice Query And Match Payment and PRINT 777  ", 5, False, True, True, False, False)
-                If Not DoInvoiceQueryAndMatchPaymentandPRINT("", txtDate.Text, "", False, False, False, SyncedStr, vbNullString, vbNullString, "", pOutReason) Then
+                If Not DoInvoiceQueryAndMatchPaymentandPRINT("", txtDate.Text, "", False, False, False, SyncedStr, Nothing, Nothing, "", pOutReason) Then
 
                     If RetB = 2 Then
                         GoTo LupSkip
@@ -468,7 +468,7 @@ L1:
         Else
             p = p
             fnDebug("Doing Do Invoice Query And Match Payment and PRINT 888 ", 5, False, True, True, False, False)
-            If Not DoInvoiceQueryAndMatchPaymentandPRINT("%", "", "", True, True, False, SyncedStr, vbNullString, vbNullString, "", pOutReason) Then
+            If Not DoInvoiceQueryAndMatchPaymentandPRINT("%", "", "", True, True, False, SyncedStr, Nothing, Nothing, "", pOutReason) Then
 
             End If
 

@@ -237,7 +237,7 @@ Partial Public Class frmMain
 				i = i
 			End If
 
-			If DoTheInvoicesProductsSold(ii, TmpStr, ProdName, Products, pNotFndCnt, pOutReason) = False Then
+			If DoTheInvoicesProductsSold(ii, TmpStr, (ProdName), Products, pNotFndCnt, pOutReason) = False Then
 				i = i
 			End If
 
