@@ -643,7 +643,6 @@ Module XMLConverterM
                         & "<xsl:text>number&#x9;</xsl:text>" & vbCrLf _
                         & "<xsl:text>client_id&#x9;</xsl:text>" & vbCrLf _
                         & "<xsl:text>contacts&#x9;</xsl:text>" & vbCrLf _
-                        & "<xsl:text>contact&#x9;</xsl:text>" & vbCrLf _
                         & "<xsl:text>contact_id&#x9;</xsl:text>" & vbCrLf _
                         & "<xsl:text>recurring_id&#x9;</xsl:text>" & vbCrLf _
                         & "<xsl:text>organization&#x9;</xsl:text>" & vbCrLf _
@@ -690,7 +689,6 @@ Module XMLConverterM
                         & "<xsl:text>type&#x9;</xsl:text>" & vbCrLf _
                         & "<xsl:text>&#xD;&#xA;</xsl:text>" & vbCrLf _
                         & "<xsl:for-each select=""//response/invoice/lines/line"">" & vbCrLf _
-                        & "<xsl:value-of select=""line_id""/><xsl:text>&#x9;</xsl:text>" & vbCrLf _
                         & "<xsl:value-of select=""../../invoice_id""/><xsl:text>&#x9;</xsl:text>" & vbCrLf _
                         & "<xsl:value-of select=""../../number""/><xsl:text>&#x9;</xsl:text>" & vbCrLf _
                         & "<xsl:value-of select=""../../client_id""/><xsl:text>&#x9;</xsl:text>" & vbCrLf _
@@ -1442,7 +1440,7 @@ Err_Renamed:
         If DoReadXMLFile Then
             FnDebug("Do XSLT, Do Read XML File " & TheFFn & " Reading Old=" & DontUseNewRead & " Replace=" & DontUseNewRead)
             If Not DontUseNewRead Then
-                tmpString = My.Computer.FileSystem.ReadAllText(TheFFn, System.Text.Encoding.ASCII)
+                tmpString = My.Computer.FileSystem.ReadAllText(TheFFn, System.Text.Encoding.UTF8)
                 If tmpString <> "" Then
                     tmpString.StartsWith("<")
                 End If

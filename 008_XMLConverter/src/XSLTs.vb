@@ -16,7 +16,6 @@ Partial Friend Module XSLTs
 "<xsl:text>number&#x9;</xsl:text>" & x &
 "<xsl:text>client_id&#x9;</xsl:text>" & x &
 "<xsl:text>contacts&#x9;</xsl:text>" & x &
-"<xsl:text>contact&#x9;</xsl:text>" & x &
 "<xsl:text>contact_id&#x9;</xsl:text>" & x &
 "<xsl:text>recurring_id&#x9;</xsl:text>" & x &
 "<xsl:text>organization&#x9;</xsl:text>" & x &
@@ -63,7 +62,6 @@ Partial Friend Module XSLTs
 "<xsl:text>type&#x9;</xsl:text>" & x &
 "<xsl:text>&#xD;&#xA;</xsl:text>" & x &
 "<xsl:for-each select=""//response/invoice/lines/line"">" & x &
-"<xsl:value-of select=""line_id""/><xsl:text>&#x9;</xsl:text>" & x &
 "<xsl:value-of select=""../../invoice_id""/><xsl:text>&#x9;</xsl:text>" & x &
 "<xsl:value-of select=""../../number""/><xsl:text>&#x9;</xsl:text>" & x &
 "<xsl:value-of select=""../../client_id""/><xsl:text>&#x9;</xsl:text>" & x &

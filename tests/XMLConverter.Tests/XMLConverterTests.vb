@@ -62,4 +62,26 @@ Public Class XMLConverterTests
         Assert.Equal({"1001", "Cap", "1", "C1"}, {"number", "title", "quantity", "sku"}.Select(Function(c) Cell(rows, 2, c)))
         Assert.Equal("0, OK", Status()) ' default status file: XMLPath (= ProdPath = PTH) \XMLConverterStatus.txt
     End Sub
+
+    <Fact>
+    Public Sub TextOutsideAsciiKeepsItsLetters()
+        Dim rows = Convert("BigCommerce", "<?xml version=""1.0"" encoding=""UTF-8""?><orders><order><Customer_Name>Zoë Brontë</Customer_Name><Product_Details><item><Product_SKU>S1</Product_SKU></item></Product_Details></order></orders>")
+        Assert.Equal("Zoë Brontë", Cell(rows, 1, "Customer_Name"))
+    End Sub
+
+    ' each built-in stylesheet: its row path, one cell from the order and one from the item, under their labels
+    <Theory>
+    <InlineData("BigCommerce", "<orders><order><Order_ID>7</Order_ID><Product_Details><item><Product_SKU>S9</Product_SKU></item></Product_Details></order></orders>", "Order_ID", "7", "Product_SKU", "S9")>
+    <InlineData("bigcommerce{api}", "<Framing><response><data><orderid>5</orderid><items><item><ordprodsku>S5</ordprodsku></item></items></data></response></Framing>", "orderid", "5", "ordprodsku", "S5")>
+    <InlineData("FreshBooks{API}", "<response><invoice><invoice_id>11</invoice_id><number>N1</number><lines><line><line_id>1</line_id><description>Widget</description></line></lines></invoice></response>", "invoice_id", "11", "description", "Widget")>
+    <InlineData("eMonsho", "<OrderDetails><orderId>O5</orderId><products><Product><productCode>P1</productCode></Product></products></OrderDetails>", "orderId", "O5", "productCode", "P1")>
+    <InlineData("Adobe", "<OrderDetails><orderId>O6</orderId><products><Product><productCode>P2</productCode></Product></products></OrderDetails>", "orderId", "O6", "productCode", "P2")>
+    <InlineData("BusinessCatalyst", "<OrderDetails><orderId>O7</orderId><products><Product><productCode>P3</productCode></Product></products></OrderDetails>", "orderId", "O7", "productCode", "P3")>
+    <InlineData("CoreCommerce", "<Response><Action>get</Action><List><Order id=""9""><Number>N9</Number><Items><Item><Sku>K1</Sku></Item></Items></Order></List></Response>", "Order id", "9", "Number", "N9")>
+    Public Sub EachBuiltInStylesheetGivesItsColumns(name As String, xml As String, orderLabel As String, orderValue As String, itemLabel As String, itemValue As String)
+        Dim rows = Convert(name, xml)
+        Assert.Equal(2, rows.Length)
+        Assert.Equal(orderValue, Cell(rows, 1, orderLabel))
+        Assert.Equal(itemValue, Cell(rows, 1, itemLabel))
+    End Sub
 End Class
