@@ -169,7 +169,7 @@ Public Class AmazonService
     ''' <summary>
     ''' Set to the orders request status just before the download step.
     ''' </summary>
-    Public TheReportStatus As String = ""
+    Public Shared TheReportStatus As String = ""
 
     Public Property Directory() As String
         Get
@@ -255,8 +255,10 @@ Public Class AmazonService
     ''' <summary>
     ''' Maps AmaCountry to the service endpoint. UK, DE and FR share one endpoint. The match is
     ''' case-sensitive, and any other code, lower case included, falls back to the US endpoint.
+    ''' A non-empty serviceURL setting replaces them all.
     ''' </summary>
     Private Function GetUrl() As String
+        If My.Settings.serviceURL <> "" Then Return My.Settings.serviceURL
         Select Case AmaCountry
             Case "US"
                 Return "https://mws.amazonservices.com"
@@ -995,9 +997,9 @@ L1:
             End If
         End If
 L1:
-        ' Removes the intermediate OrdersData and ByDate files on every exit unless MyTesting
-        ' or MyComputer is set. The FBA file is kept.
-        If Not CommonSCl.MyTesting AndAlso Not CommonSCl.MyComputer Then
+        ' Removes a merge's intermediate OrdersData and ByDate files on every exit unless
+        ' MyTesting or MyComputer is set. The FBA file and a single report are kept.
+        If Not CommonSCl.MyTesting AndAlso Not CommonSCl.MyComputer AndAlso pDoOrderMerge Then
             CommonSCl.FnDebug("Get All The Report Deleting ByDate and Order Files ")
             AmazonSupport.TheFFn = OrdersFFn
             If AmazonSupport.TheFFn <> "" AndAlso My.Computer.FileSystem.FileExists(AmazonSupport.TheFFn) Then

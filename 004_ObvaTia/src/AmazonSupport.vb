@@ -1175,7 +1175,7 @@ ErrorHandler:
 
         pOutOnGoingStatus = "Starting Amazon Function Download Settlement Report "
         FnDebug("Do Get Settement executing theffn=" & TheFFn & " ProdPath=" & ProdPath)
-        If ob.GetSettementReport(TheFFn, 9999, vbNullString, "_GET_V2_SETTLEMENT_REPORT_DATA_FLAT_FILE_V2_", pOutReason) Then
+        If ob.GetSettementReport(TheFFn, 9999, Nothing, "_GET_V2_SETTLEMENT_REPORT_DATA_FLAT_FILE_V2_", pOutReason) Then
             FnDebug("Get Settlement Report Successfully")
             StatusWrite("0, Reports(s) available " & pOutReason, OpenMode.Output, True, True, 3, False)
 

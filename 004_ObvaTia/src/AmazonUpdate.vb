@@ -75,8 +75,8 @@ Public Class AmazonUpdate
         applicationName = My.Settings.applicationName
         applicationVersion = "1.0"
 
-        ' The Temp environment variable must be set, otherwise ToString on Nothing raises here in
-        ' the constructor.
+        ' Where the Temp environment variable is not set (Mono), it is set to the temp folder.
+        If Environment.GetEnvironmentVariable("Temp") Is Nothing Then Environment.SetEnvironmentVariable("Temp", IO.Path.GetTempPath.TrimEnd("/"c, "\"c))
         setInvFile = Environment.GetEnvironmentVariable("Temp").ToString & _
             "\AmazonInventory" & ".xml"
 
@@ -107,6 +107,7 @@ Public Class AmazonUpdate
     Public Sub initAmazonLib()
         Dim config As MarketplaceWebServiceConfig = New MarketplaceWebServiceConfig
         config.ServiceURL = "https://mws.amazonservices.com"
+        If My.Settings.serviceURL <> "" Then config.ServiceURL = My.Settings.serviceURL
 
         config.SetUserAgentHeader( _
         applicationName, _
@@ -551,7 +552,7 @@ L0: '#########################################################
         fulfillmentNode = fulfillmentXML.DocumentElement
         fulfillmentNode("Header")("MerchantIdentifier").InnerXml = My.Settings.merchantId
         fulfillmentNode("Message")("OrderFulfillment")("AmazonOrderID").InnerXml = _AmazonOrderID
-        Dim dateOffset As DateTimeOffset = System.TimeZoneInfo.ConvertTimeBySystemTimeZoneId(_FulfillmentDate, "Pacific Standard Time")
+        Dim dateOffset As DateTimeOffset = System.TimeZoneInfo.ConvertTimeBySystemTimeZoneId(_FulfillmentDate, If(Environment.OSVersion.Platform = PlatformID.Unix, "America/Los_Angeles", "Pacific Standard Time"))
         Dim signOffset As String = "-"
         If dateOffset.ToString.Contains("+") Then signOffset = "+"
 

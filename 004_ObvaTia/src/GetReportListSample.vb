@@ -71,7 +71,7 @@ Partial Public Class GetReportListSample
             ' Only the reports in this one response are examined.
             response = service.GetReportList(request)
             Msg = "Invoke GRL Got Past get report list"
-            AmazonClass.FnDebug(Msg)
+            CommonSCl.FnDebug(Msg)
             System.Diagnostics.Debug.Print(Msg)
             System.Diagnostics.Debug.Print(response.ToXML)
 
@@ -143,9 +143,9 @@ Partial Public Class GetReportListSample
                 excpMsg &= vbCrLf & (ex.Message)
             End If
             Console.WriteLine(excpMsg)
-            AmazonClass.FnDebug("Invoke GetReportList exception was thrown")
+            CommonSCl.FnDebug("Invoke GetReportList exception was thrown")
             pOutReason = excpMsg
-            AmazonClass.FnDebug(excpMsg)
+            CommonSCl.FnDebug(excpMsg)
             Return ascrValFalse
 
         End Try

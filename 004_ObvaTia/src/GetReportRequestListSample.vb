@@ -147,15 +147,15 @@ Partial Public Class GetReportRequestListSample
                     Msg = "GetReportRequestListRepeate Entry =" & pReportID & ascrTab & reportrequestinfo.ReportRequestId & ascrTab _
                & reportrequestinfo.ReportProcessingStatus & ascrTab & reportrequestinfo.CompletedDate & ascrTab _
                & reportrequestinfo.SubmittedDate & ascrTab & reportrequestinfo.StartDate
-                    AmazonClass.FnDebug(Msg)
+                    CommonSCl.FnDebug(Msg)
                 Next
 
                 ' When a report ID is given and the status passed in does not end in "Data", as
-                ' "NoData" does, each page waits AmazonClass.SleepTime2 seconds before the next
+                ' "NoData" does, each page waits AmazonSupport.AmazonClass.AmazonSleepTimeSecs2 seconds before the next
                 ' call.
                 If Not String.IsNullOrEmpty(pReportID) AndAlso Not (pOutReportStatus.EndsWith("Data")) Then
                     ' Wait just if your repeating to get all pending? 
-                    System.Threading.Thread.Sleep(AmazonClass.SleepTime2 * 1000)
+                    System.Threading.Thread.Sleep(AmazonSupport.AmazonClass.AmazonSleepTimeSecs2 * 1000)
                 End If
 
                 ' Checks for next token
@@ -218,14 +218,14 @@ Partial Public Class GetReportRequestListSample
         Dim reportRequestInfos As List(Of ReportRequestInfo) = Nothing
 
         ' Returns the processing status of the last entry in this response. It returns ascrValTrue
-        ' at once when the first entry's generated report ID equals pOutReportIDStr or its request
-        ' ID equals pReportRequestIDStr, and in that case no status is returned. On an exception
-        ' it returns ascrValFalse with the details in pOutReason.
+        ' at once when the first entry's generated report ID equals pOutReportIDStr. When its
+        ' request ID equals pReportRequestIDStr, it returns that request's status as
+        ' CheckForResponse reads it: Found, NoData, a cancelled status as it is, else Processing.
+        ' On an exception it returns ascrValFalse with the details in pOutReason.
         Try
             pOutReason = ""
-            ' The request ID is not put on the request. Callers here set only merchant and
-            ' marketplace, so the list holds requests of every type, and the ID is matched against
-            ' the first entry below.
+            ' With a request ID only that request is listed, so it is the first entry below.
+            If pReportRequestIDStr <> ascrEmptyString Then request.ReportRequestIdList = New IdList With {.Id = New List(Of String) From {pReportRequestIDStr}}
             response = service.GetReportRequestList(request)
             CommonSCl.FnDebug("Get Report Request List invoked ")
 
@@ -250,7 +250,8 @@ Partial Public Class GetReportRequestListSample
                 If reportRequestInfos.Count >= 1 Then
                     If reportRequestInfos.Item(0).IsSetReportRequestId AndAlso _
                       pReportRequestIDStr <> ascrEmptyString AndAlso pReportRequestIDStr = reportRequestInfos.Item(0).ReportRequestId Then
-                        Return ascrValTrue
+                        pOutReportProcessingStatusStr = reportRequestInfos.Item(0).ReportProcessingStatus
+                        Return If(pOutReportProcessingStatusStr = ascrRepDone, "Found", If(pOutReportProcessingStatusStr = ascrRepNoData, "NoData", If(pOutReportProcessingStatusStr.Contains("_CANCELLED_"), pOutReportProcessingStatusStr, "Processing")))
                     End If
                 End If
 
@@ -266,7 +267,7 @@ Partial Public Class GetReportRequestListSample
                     pReportSubmittedDateStr = requestInfo.SubmittedDate
 
                     'If its a flat file order report
-                    If AmazonClass.RepTypeGetOrdersDataFlatByDateCon.Equals(requestInfo.ReportType) Then
+                    If AmazonService.RepTypeGetOrdersDataFlatByDateCon.Equals(requestInfo.ReportType) Then
                         If requestInfo.IsSetGeneratedReportId Then
                             pOutReportIDStr = requestInfo.GeneratedReportId
                         End If

@@ -47,16 +47,16 @@ Partial Public Class GetReportSample
     Public Shared Function InvokeGetReport(ByVal service As MarketplaceWebService.MarketplaceWebService, ByVal request As GetReportRequest, Optional ByRef pOutReason As String = "") As Boolean
         Dim ServiceStatusComp As Boolean = False
         pOutReason = ""
-        Dim ss = "in get report wait 1 = " & TheReportStatus
+        Dim ss = "in get report wait 1 = " & AmazonService.TheReportStatus
         System.Diagnostics.Debug.Print(ss)
-        ss = "in get report wait 2 = " & TheReportStatus
+        ss = "in get report wait 2 = " & AmazonService.TheReportStatus
         System.Diagnostics.Debug.Print(ss)
         ' Blocks in 10-second steps while TheReportStatus is "Processing", with no limit.
         ' TheReportStatus must already be off "Processing" before this call for it to return.
-        Do Until TheReportStatus <> "Processing"
+        Do Until AmazonService.TheReportStatus <> "Processing"
             System.Threading.Thread.Sleep(10000)
-            Msg = "in get report wait 2 processing " & TheReportStatus
-            AmazonClass.FnDebug(Msg)
+            Msg = "in get report wait 2 processing " & AmazonService.TheReportStatus
+            CommonSCl.FnDebug(Msg)
             CommonSCl.ConsoleWriteLine(" in get report wait 2 ")
         Loop
 
@@ -89,8 +89,8 @@ Partial Public Class GetReportSample
                 excpMsg &= vbCrLf & (ex.Message)
             End If
             Console.WriteLine(excpMsg)
-            AmazonClass.FnDebug("Get Report exception was thrown")
-            AmazonClass.FnDebug(excpMsg)
+            CommonSCl.FnDebug("Get Report exception was thrown")
+            CommonSCl.FnDebug(excpMsg)
             pOutReason = excpMsg
             Return False
             ' Looking for StatusCode 500?
