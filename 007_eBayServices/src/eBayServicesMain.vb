@@ -141,7 +141,7 @@ Module eBayServicesMain
         ReDim BadItemsAR(0 + BadItemsNdx + 20)
 
         Dim LegacyUsername As String = ""
-        Dim eService As New eBayService(LegacyUsername, "https://api.ebay.com/ws/api.dll")
+        Dim eService As New eBayService(LegacyUsername, If(System.Configuration.ConfigurationManager.AppSettings("eBayApiUrl"), "https://api.ebay.com/ws/api.dll"))
         ' With MyTesting set, every error handler runs Stop and Resume in the debugger instead of
         ' writing a status and ending.
         If InStr(UCase(My.Application.Info.DirectoryPath), "\ACCNT\CODE\") > 0 Or InStr(UCase(My.Application.Info.DirectoryPath), "\ACCNTCODE") > 0 Then
@@ -500,7 +500,7 @@ L0: ' How Many
         ' Timer is seconds since midnight, and n is the gap since the previous line. It is 0 on
         ' the first line and negative across midnight. A quarter second prints as "0.2500".
         If SerialBAL > 0 Then
-            n = Timer - SerialBAL
+            n = DateAndTime.Timer - SerialBAL
         End If
 
         T = Today() & SP & TimeOfDay & SP & Format(n, "###0.0000") & SP
@@ -509,7 +509,7 @@ L0: ' How Many
 
         End If
         FileClose(pMyFno)
-        SerialBAL = Timer
+        SerialBAL = DateAndTime.Timer
         Return True
         Exit Function
 
