@@ -15,50 +15,50 @@ Module XMLSoap2TDTNP
     ''' NameSep plus the attribute name. DoTheAttributes fills it, and DoTheOrderFile compares
     ''' element paths against it to move ThePtr forward onto an existing column.
     ''' </summary>
-    Dim TagFNLastPerFileAR() As String
-    Dim TagFNPerFileAR() As String
+    Friend TagFNLastPerFileAR() As String
+    Friend TagFNPerFileAR() As String
     ''' <summary>
     ''' Column names kept from the template pass. From the second order on, DoTheOrderFile matches
     ''' element paths against these names to move ThePtr onto the template's column.
     ''' </summary>
-    Dim TagsFnAR() As String
+    Friend TagsFnAR() As String
     ''' <summary>
     ''' Header name for each column index, built by DoStuff from the tag-path stack of first-order
     ''' nodes. WriteRecs joins it with tabs to form the header row.
     ''' </summary>
-    Dim TagLastPerFileAR() As String
+    Friend TagLastPerFileAR() As String
     Dim TagLastPerFileARNdx As Int16
     ''' <summary>
     ''' Column matched for the current element. The negative starting values mean no match, and any
     ''' value at or below zero sends DoTheOrderFile down its new-path branch.
     ''' </summary>
-    Dim ThisTagNdx As Int32
+    Friend ThisTagNdx As Int32
     ''' <summary>
     ''' Stack of the currently open element names, with the prefix stripped. Start elements and
     ''' DoTheAttributes push onto it; end elements and self-closing elements pop it. Joined, it is
     ''' the path that names a column.
     ''' </summary>
-    Dim TagsCurrPerFileAR() As String
+    Friend TagsCurrPerFileAR() As String
     ''' <summary>
     ''' Depth of TagsCurrPerFileAR, which is also the index of the next free slot.
     ''' </summary>
-    Dim TagsCurrPerFileNdx As UInt32
-    Dim WorkNnsAllPerFileAR() As String
-    Dim PtrsPerFileAR() As Int32
+    Friend TagsCurrPerFileNdx As UInt32
+    Friend WorkNnsAllPerFileAR() As String
+    Friend PtrsPerFileAR() As Int32
     ''' <summary>
     ''' Values of the current order, one per column index. Order-level fields stay here, and
     ''' WriteRecs overlays each item's own fields from ItemsRecAR when it builds that item's line.
     ''' </summary>
-    Dim RecAR() As String
+    Friend RecAR() As String
     ''' <summary>
     ''' Next column index to write. DoStuff advances it after each value, and DoTheOrderFile moves
     ''' it to ItemRecPtr, StartPtr or a matched column.
     ''' </summary>
-    Dim ThePtr As Int32
+    Friend ThePtr As Int32
     Dim Node As XmlNode
     Dim VT As ValueType
-    Dim InstanceId As String
-    Dim Instance1Done As Boolean
+    Friend InstanceId As String
+    Friend Instance1Done As Boolean
     ''' <summary>
     ''' Built by splitting DoontUseTheseTagsForLookup on ";". From the second order on, a path that
     ''' contains any entry does not reposition ThePtr.
@@ -66,10 +66,10 @@ Module XMLSoap2TDTNP
     Public DontUseTheseTagsForLookupAR() As String
     Dim FileNmPtr As Int16
 
-    Dim DebLastTagPtr As Int16 = -4
+    Friend DebLastTagPtr As Int16 = -4
 
-    Dim TheLastName As String = ""
-    Dim NoOfAttribs As Int16 = 0
+    Friend TheLastName As String = ""
+    Friend NoOfAttribs As Int16 = 0
 
     Public WinDir As String = ""
     Public ProgramFiles As String = ""
@@ -80,9 +80,9 @@ Module XMLSoap2TDTNP
     ''' </summary>
     Public ReplaceCharsAR() As String = Split("ä,oa", ",")
 
-    Dim ThisPrefix As String = ""
-    Dim SavePrefix As String = ""
-    Dim InstanceNo As String = ""
+    Friend ThisPrefix As String = ""
+    Friend SavePrefix As String = ""
+    Friend InstanceNo As String = ""
     ''' <summary>
     ''' Default exclusion list, separated by ";". The argument at index 14 overrides it when that
     ''' argument is non-empty.
@@ -92,26 +92,26 @@ Module XMLSoap2TDTNP
     ''' When True, orders are split on elements named OrderNodeName instead of on changes of
     ''' namespace prefix. Argument 15 sets it, and only the exact text "T" or "t" turns it on.
     ''' </summary>
-    Dim DontUsePrefixBol As Boolean = False
+    Friend DontUsePrefixBol As Boolean = False
 
     ''' <summary>
     ''' Set once, from the first order node, and never reset. Every later order, in this file or a
     ''' later one, restarts writing at this column.
     ''' </summary>
-    Dim StartPtr As Int16 = 0 'where to put order data
+    Friend StartPtr As Int16 = 0 'where to put order data
     ''' <summary>
     ''' Orders seen across the whole run, the template pass included. It goes up when a new order
     ''' starts and is never reset.
     ''' </summary>
-    Dim OrderCnt As Int16 = 0
-    Dim OrderNodeName As String = "" 'for prefix blank when breaks orders
+    Friend OrderCnt As Int16 = 0
+    Friend OrderNodeName As String = "" 'for prefix blank when breaks orders
 
     ''' <summary>
     ''' Separator placed between tag names in column paths; an empty argument falls back to "|".
     ''' Several lookups join paths with a literal "|", so those lookups only line up with
     ''' NameSep-built names while NameSep keeps that default.
     ''' </summary>
-    Dim NameSep As String = "|"
+    Friend NameSep As String = "|"
 
     Public OutputFileOpened As Boolean = False
     Public TemplateName As String = ""
@@ -127,7 +127,7 @@ Module XMLSoap2TDTNP
     Public Const SP As String = " "
     Public Const NL As String = vbCrLf
     Public Const Copyright As String = "Copyright 2007-2009 by LorveTor Corp., Springfield, ST USA. All Rights Reserved"
-    Dim BinZero As String = Chr(0)
+    Friend BinZero As String = Chr(0)
     Public FillIt As String = "Copyright 2007-2009 by LorveTor Corp., Springfield, ST USA. All Rights Reserved" & "Copyright 2007-2009 by LorveTor Corp., Springfield, ST USA. All Rights Reserved" & "Copyright 2007-2009 by LorveTor Corp., Springfield, ST USA. All Rights Reserved" & "Copyright 2007-2009 by LorveTor Corp., Springfield, ST USA. All Rights Reserved" & "Copyright 2007-2009 by LorveTor Corp., Springfield, ST USA. All Rights Reserved" & "Copyright 2007-2009 by LorveTor Corp., Springfield, ST USA. All Rights Reserved" & "Copyright 2007-2009 by LorveTor Corp., Springfield, ST USA. All Rights Reserved" & "Copyright 2007-2009 by LorveTor Corp., Springfield, ST USA. All Rights Reserved" & "Copyright 2007-2009 by LorveTor Corp., Springfield, ST USA. All Rights Reserved" & "Copyright 2007-2009 by LorveTor Corp., Springfield, ST USA. All Rights Reserved" & "Copyright 2007-2009 by LorveTor Corp., Springfield, ST USA. All Rights Reserved" & "Copyright 2007-2009 by LorveTor Corp., Springfield, ST USA. All Rights Reserved"
     Public fillit2 As String = Space(10001)
     Public ArgsPtr As Int16 = 0
@@ -168,57 +168,57 @@ Module XMLSoap2TDTNP
     ''' Local-name suffix that starts a new line item, so "q0:OrderLineItemItem" also matches.
     ''' Argument 5 overrides it.
     ''' </summary>
-    Dim ItemsTag As String = "OrderLineItemItem"
+    Friend ItemsTag As String = "OrderLineItemItem"
 
-    Dim StartTag As String = ""
+    Friend StartTag As String = ""
     ''' <summary>
     ''' Name of an element whose first occurrence is cut out of each input before parsing and turned
     ''' into extra columns. An empty value turns all extra-column handling off.
     ''' </summary>
-    Dim ExtraTag As String = ""
-    Dim ExtraTagData As String = ""
-    Dim ExtraTagHdrAR() As String
+    Friend ExtraTag As String = ""
+    Friend ExtraTagData As String = ""
+    Friend ExtraTagHdrAR() As String
     ''' <summary>
     ''' Extra-column values indexed first by tag slot and then by question chunk, as
     ''' CheckoutQuestionsToArray returned them for the latest file.
     ''' </summary>
-    Dim ExtraTagDataAR(,) As String
+    Friend ExtraTagDataAR(,) As String
     ''' <summary>
     ''' WriteRecs lays out ExtraTagSets × ExtraTagTags extra cells on each item line; the defaults
     ''' give 60. Arguments 20 and 21 override these numbers through Val, which turns non-numeric
     ''' text into 0.
     ''' </summary>
-    Dim ExtraTagSets As Int16 = 12
-    Dim ExtraTagTags As Int16 = 5
-    Dim ExtraTagNdx As Int32 = 0
-    Dim ExtraTagLast As String = ""
+    Friend ExtraTagSets As Int16 = 12
+    Friend ExtraTagTags As Int16 = 5
+    Friend ExtraTagNdx As Int32 = 0
+    Friend ExtraTagLast As String = ""
 
     ''' <summary>
     ''' True between the start of an ItemsTag element and the end of any element whose name contains
     ''' ItemsTag.
     ''' </summary>
-    Dim InItemsBol As Boolean = False
+    Friend InItemsBol As Boolean = False
     ''' <summary>
     ''' Index of the current item within the order. It is -1 before the first item, which is why
     ''' WriteRecs writes nothing for an order without items.
     ''' </summary>
-    Dim ItemsCnt As Int32 = 0
+    Friend ItemsCnt As Int32 = 0
     ''' <summary>
     ''' Per-item values: the first index is the column and the second is the item. WriteRecs lays
     ''' each item's non-Nothing cells over RecAR.
     ''' </summary>
-    Dim ItemsRecAR(,) As String
+    Friend ItemsRecAR(,) As String
 
-    Dim InFFnFFns As String = ""
-    Dim InFFnAR() As String
-    Dim InFFnCnt As Int16 = 0
+    Friend InFFnFFns As String = ""
+    Friend InFFnAR() As String
+    Friend InFFnCnt As Int16 = 0
 
     Public retB
 
     ''' <summary>
     ''' True once the header row has been written. It is reset only when the output file is opened.
     ''' </summary>
-    Dim HdrWrittenBol As Boolean
+    Friend HdrWrittenBol As Boolean
     ''' <summary>
     ''' Column where the file's first item began. Later items rewind ThePtr to it, so every item
     ''' fills the same columns.
@@ -232,7 +232,7 @@ Module XMLSoap2TDTNP
     ''' Reader over the current input file. DoTheOrderFile, DoTheAttributes and DoStuff all read its
     ''' current node, so none of them may move it without restoring it.
     ''' </summary>
-    Dim XR As XmlTextReader
+    Friend XR As XmlTextReader
     Dim XRx As XmlReader
     Dim Atr As XmlAttribute
     ''' <summary>
@@ -243,7 +243,7 @@ Module XMLSoap2TDTNP
     Public Ern As Int32 = 0
     Public Erd As String = ""
     Public Msg As String = ""
-    Dim iNodeCnt As Int32 = 0
+    Friend iNodeCnt As Int32 = 0
     ''' <summary>
     ''' Set when the program runs from a path containing \ACCNT\CODE\. Error handlers then execute
     ''' Stop and Resume instead of writing a status and ending.
@@ -255,76 +255,76 @@ Module XMLSoap2TDTNP
     ''' Folder of the input (or, failing that, the output) argument, with a trailing backslash.
     ''' Input files, the template and the output are resolved against it.
     ''' </summary>
-    Dim Pth As String = ""
+    Friend Pth As String = ""
     ''' <summary>
     ''' Pth with its last "Data" segment removed. The debug log and the status log are written here.
     ''' </summary>
-    Dim PthNotData As String = ""
-    Dim InFFNNoExt As String = ""
-    Dim InFnNoExt As String = ""
-    Dim FirstTag As String = ""
+    Friend PthNotData As String = ""
+    Friend InFFNNoExt As String = ""
+    Friend InFnNoExt As String = ""
+    Friend FirstTag As String = ""
 
     ''' <summary>
     ''' Namespace prefix stripped from tag names. It is set from an order prefix or from an xmlns:
     ''' attribute.
     ''' </summary>
-    Dim MyPref As String = ""
+    Friend MyPref As String = ""
     ''' <summary>
     ''' First non-empty order prefix seen in the run. Only nodes with this prefix define column
     ''' names, so the first order decides the layout.
     ''' </summary>
-    Dim FirstPref As String = ""
+    Friend FirstPref As String = ""
     ''' <summary>
     ''' Value waiting for DoStuff to write. It is cleared after each write and at every start
     ''' element.
     ''' </summary>
-    Dim RecNodeVal As String = ""
-    Dim TagLast As String = ""
-    Dim HdrLast As String = ""
+    Friend RecNodeVal As String = ""
+    Friend TagLast As String = ""
+    Friend HdrLast As String = ""
 
-    Dim hSar(10) As String
-    Dim i, i2, i3 As Int32
-    Dim s, Ss, Sss, S1, S2, S3 As String
-    Dim iHdr, iRec As UInt32
-    Dim sAR() As String
-    Dim sarCnt As Int32
+    Friend hSar(10) As String
+    Friend i, i2, i3 As Int32
+    Friend s, Ss, Sss, S1, S2, S3 As String
+    Friend iHdr, iRec As UInt32
+    Friend sAR() As String
+    Friend sarCnt As Int32
     Dim EndTagAR(200) As String
-    Dim iET As UInt32
+    Friend iET As UInt32
     ''' <summary>
     ''' Set by DoTheOrderFile or DoTheAttributes to tell the next DoStuff call to write a value and
     ''' advance ThePtr. DoStuff clears it.
     ''' </summary>
-    Dim DoBumpBol As Boolean
+    Friend DoBumpBol As Boolean
 
     ''' <summary>
     ''' Temporary output path that begins with "~". After success it is renamed to OutFnDone in the
     ''' same folder.
     ''' </summary>
-    Dim OutFFn As String
-    Dim StatusFFn As String
-    Dim OutFFnNoExt As String
-    Dim OutFn As String = "X"
-    Dim OutFnExt As String = "valbevo"
-    Dim OutFFnDone As String = ""
-    Dim OutFnDone As String = ""
-    Dim OutFnNoExt As String = ""
-    Dim AttrNmCnt As UInt32 = 0
-    Dim sAR2(), sAR3(), sAR4() As String
-    Dim sAR3Cnt As Int16 = 0
-    Dim InElementBol As Boolean = False
+    Friend OutFFn As String
+    Friend StatusFFn As String
+    Friend OutFFnNoExt As String
+    Friend OutFn As String = "X"
+    Friend OutFnExt As String = "valbevo"
+    Friend OutFFnDone As String = ""
+    Friend OutFnDone As String = ""
+    Friend OutFnNoExt As String = ""
+    Friend AttrNmCnt As UInt32 = 0
+    Friend sAR2(), sAR3(), sAR4() As String
+    Friend sAR3Cnt As Int16 = 0
+    Friend InElementBol As Boolean = False
     Dim sAR4Cnt As Int16 = 0
-    Dim XMLNS As String = "xmlns"
+    Friend XMLNS As String = "xmlns"
     ''' <summary>
     ''' Set for a self-closing element so that the next node pops its name from the path stack,
     ''' because the reader reports no end element for such a tag.
     ''' </summary>
-    Dim PseudoEndTagBol As Boolean = False
+    Friend PseudoEndTagBol As Boolean = False
     ''' <summary>
     ''' Argument 7. Attribute values become columns only when this is True.
     ''' </summary>
-    Dim DoAttribs As Boolean = False
-    Dim WriteMTCols As Boolean = False
-    Dim ExKey As String
+    Friend DoAttribs As Boolean = False
+    Friend WriteMTCols As Boolean = False
+    Friend ExKey As String
     Public TheCmd As String
     Public DoHdrNameChk As Boolean = False
     Public ReportErr As Boolean = True
@@ -1212,7 +1212,7 @@ PrjErr:
     ''' at the end. The result is True after a full pass; an error caught by PrjErr leaves the
     ''' default False.
     ''' </summary>
-    Private Function DoTheOrderFile() As Boolean
+    Friend Function DoTheOrderFile() As Boolean
         Dim XRStr, XR2Str, XRDocStr As String
         Dim s, Ss As String
         Dim k, k0, k1 As Int32

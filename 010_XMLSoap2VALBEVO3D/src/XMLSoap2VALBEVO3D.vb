@@ -28,7 +28,7 @@ Module XMLSoap2VALBEVO3D
             ProdPath = ProdPath & "\"
         End If
         If InStr(UCase(AppPath), "\ACCNT\CODE\") > 0 Then
-            CommonStub.MyComputer = True
+            MyComputer = True
             MyTesting = True
             MyTesting2 = True
         End If
