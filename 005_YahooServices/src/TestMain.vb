@@ -154,6 +154,8 @@ Module TestMain
             sAR(sarCnt) = "XML"
             Fn = Join(sAR, ".")
         End If
+        ' Each run starts a new download file, so a rerun does not export earlier orders again.
+        System.IO.File.Delete(Fn)
         ' Created on OutFFn itself, not on the XML download file, so the export path is created or
         ' overwritten before any download starts.
         TheXMLTextWriter = New System.Xml.XmlTextWriter(OutFFn, Nothing)

@@ -269,8 +269,8 @@ LocalError:
         On Error GoTo LocalError
         preq = New PreRequsites
         ' The service address is built from the store ID, so that ID must be valid as part of a
-        ' host name.
-        preq.BaseAddress = String.Format("https://{0}.order.store.yahooapis.com/V1/order", pStoreID.ToString)
+        ' host name. The YahooOrderURL setting in the .config, if present, replaces the address.
+        preq.BaseAddress = String.Format(If(System.Configuration.ConfigurationManager.AppSettings("YahooOrderURL"), "https://{0}.order.store.yahooapis.com/V1/order"), pStoreID.ToString)
         preq.StoreId = pStoreID
         preq.TokenId = pTokenId
         ' The same order ID string goes into NumberofDays, which BuildStatusXml puts in the
@@ -350,8 +350,8 @@ LocalError:
             ValCollection.Add("request", pRequestXML)
             WhereAt = "Get Status333"
             RequestResourceList = pRequestXML.ToString()
-            ' ASCII encoding turns any character outside ASCII into a question mark, both in the
-            ' request here and in the reply decoded below.
+            ' ASCII encoding turns any character outside ASCII into a question mark in the request
+            ' here; the reply below is decoded as UTF-8.
             Dim strData As Byte() = System.Text.Encoding.ASCII.GetBytes(RequestResourceList)
 
             FnDebug("Get Status Write XML Upload Data ")
@@ -360,7 +360,7 @@ LocalError:
             Dim resp As Byte() = WebClientObj.UploadData(WebClientObj.BaseAddress, "Post", strData)
             FnDebug("Get Status Write XML Back fromUpload Data ")
 
-            resposeData = System.Text.Encoding.ASCII.GetString(resp)
+            resposeData = System.Text.Encoding.UTF8.GetString(resp)
 
         End If
 
@@ -411,8 +411,8 @@ LocalError:
                 FnDebug("Get Status Write XML writing response  ")
 
                 ' ReplaceSpecChars is applied only to the text being written, after the status
-                ' check has used the unmodified text.
-                RequestResourceList = ReplaceSpecChars(RequestResourceList)
+                ' check has used the unmodified text; it leaves &amp; as it is, so the file stays XML.
+                RequestResourceList = ReplaceSpecChars(RequestResourceList, , , False)
                 fileW.Write(RequestResourceList)
             End If
 
