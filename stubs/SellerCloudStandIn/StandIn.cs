@@ -39,14 +39,16 @@ namespace SellerCloudStandIn
         public void Start()
         {
             listener.Start();
-            new Thread(() =>
-            {
-                while (listener.IsListening)
-                {
-                    try { var ctx = listener.GetContext(); ThreadPool.QueueUserWorkItem(_ => Answer(ctx)); }
-                    catch (Exception) { }
-                }
-            }) { IsBackground = true }.Start();
+            listener.BeginGetContext(Next, null);
+        }
+
+        private void Next(IAsyncResult ar)
+        {
+            HttpListenerContext ctx;
+            try { ctx = listener.EndGetContext(ar); }
+            catch (Exception) { return; }
+            listener.BeginGetContext(Next, null);
+            Answer(ctx);
         }
 
         public void Stop()
