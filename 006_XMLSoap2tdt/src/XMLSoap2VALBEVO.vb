@@ -47,6 +47,7 @@ Module XMLSoap2VALBEVO
     Private TagLastPerFileAR() As String
     Private RecAR() As String
     Private ThePtr As Integer
+    Private StartPtr As Integer = 0 ' column where the first order began
     Private Node As XmlNode
     Private VT As ValueType
     Private InstanceId As String
@@ -69,7 +70,7 @@ Module XMLSoap2VALBEVO
     Private sAR() As String
     Private sAR2() As String
     Private sAR3() As String
-    Private ExKey As String
+    Friend ExKey As String
     Public TheCmd As String
 
     Public Declare Sub Sleep Lib "Kernel32" (ByVal dwMilliseconds As Integer)
@@ -157,28 +158,7 @@ Module XMLSoap2VALBEVO
 
 
     Sub Main()
-        Dim lErrCnt As Short = 0
         Dim oLongOpt As String
-        Dim q As Integer
-        Dim u As Integer
-        Dim x As String
-        Dim s As String
-        Dim sRepl As String
-        Dim sFix As String
-        Dim sBak As String
-        Dim sEnc As String
-        Dim sKey As String
-        Dim dd As Integer
-        Dim m As Integer
-        Dim y As Integer
-        Dim r As Integer
-        Dim i As Integer
-        Dim j As Integer
-        Dim ii As Short
-        Dim StatusFirst As Boolean
-        Dim DoWait As Boolean
-        Dim DoE As String
-        On Error GoTo L5
 
 
         System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
@@ -228,6 +208,35 @@ Module XMLSoap2VALBEVO
             End
             Exit Sub
         End If
+        DoTheConversion()
+    End Sub
+
+    ''' <summary>
+    ''' The rest of Main once the key check has passed: the arguments after the key, the paths, the
+    ''' conversion of each input file and the status.
+    ''' </summary>
+    Friend Sub DoTheConversion()
+        Dim lErrCnt As Short = 0
+        Dim q As Integer
+        Dim u As Integer
+        Dim x As String
+        Dim s As String
+        Dim sRepl As String
+        Dim sFix As String
+        Dim sBak As String
+        Dim sEnc As String
+        Dim sKey As String
+        Dim dd As Integer
+        Dim m As Integer
+        Dim y As Integer
+        Dim r As Integer
+        Dim i As Integer
+        Dim j As Integer
+        Dim ii As Short
+        Dim StatusFirst As Boolean
+        Dim DoWait As Boolean
+        Dim DoE As String
+        On Error GoTo L5
         InFnNoExt = ""
         InFFNNoExt = ""
         If ArgsMax > ArgsPtr Then
@@ -483,7 +492,8 @@ Module XMLSoap2VALBEVO
         ' Single-file mode runs through the same loop as a one-entry list.
         If InFFnCnt = 0 Then
             ReDim InFFnAR(0)
-            InFFnAR(0) = InFFNNoExt
+            InFFnAR(0) = InFFNNoExt & ".xml"
+            InFFnCnt = 1
         End If
 
         Static MyFirstTime As Boolean = False
@@ -849,6 +859,7 @@ L5:
                     OrElse (DontUsePrefixBol AndAlso XR.Name = OrderNodeName) _
                 Then
                     OrderCnt = OrderCnt + 1
+                    If OrderCnt = 1 Then StartPtr = ThePtr
                 End If
             End If
 
@@ -893,7 +904,7 @@ L5:
                     ReDim RecAR(UBound(RecAR))
                     ReDim ItemsRecAR(UBound(ItemsRecAR, 1), UBound(ItemsRecAR, 2))
                     ItemsCnt = -1
-                    ThePtr = 6
+                    ThePtr = StartPtr
 
                 ElseIf Left(SavePrefix, Len(OrderPrefix)) = OrderPrefix _
                     AndAlso s <> "" _
