@@ -8,6 +8,7 @@ Imports Xunit
 ''' tests give backslash paths and run with MONO_IOMAP=all.
 ''' </summary>
 Public Class ConversionTests
+    Implements IDisposable
 
     Private Const Header As String = "Order" & vbTab & "Order|OrderID" & vbTab & "Order|City" & vbTab _
         & "Order|OrderLineItemItem" & vbTab & "Order|OrderLineItemItem|SKU" & vbTab _
@@ -18,6 +19,10 @@ Public Class ConversionTests
 
     Public Sub New()
         Directory.CreateDirectory(Data)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(App, True)
     End Sub
 
     ' Arguments 0-17; argument 0 is the caller's key, of which the program takes the middle.
