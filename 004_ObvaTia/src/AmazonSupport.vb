@@ -291,7 +291,7 @@ Module AmazonSupport
                     ' other text raises.
                     OK = pArgsAR(i + 1)
                 Case "path"
-                    ProdPath = Replace(pArgsAR(i + 1), "~", " ")
+                    ProdPath = SlashAdd(Replace(pArgsAR(i + 1), "~", " "))
             End Select
         Next i
 
@@ -373,7 +373,7 @@ ErrorHandler:
                 Case "wait"
                     OK = pArgsAR(i + 1)
                 Case "path"
-                    ProdPath = Replace(pArgsAR(i + 1), "~", " ")
+                    ProdPath = SlashAdd(Replace(pArgsAR(i + 1), "~", " "))
             End Select
         Next i
 
@@ -540,7 +540,7 @@ ErrorHandler:
                 Case "qty"
                     Qty = pArgsAR(n + 1)
                 Case "path"
-                    ProdPath = Replace(pArgsAR(n + 1), "~", " ")
+                    ProdPath = SlashAdd(Replace(pArgsAR(n + 1), "~", " "))
             End Select
         Next n
 
