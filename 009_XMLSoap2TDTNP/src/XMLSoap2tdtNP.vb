@@ -612,6 +612,25 @@ Module XMLSoap2TDTNP
         ' file, 16 for errors, and 20 for a failed rename or an abort.
         StatusFFn = PthNotData & My.Application.Info.ProductName & OutFnNoExt & ".log"
         FnDebug("Status FFn=" & StatusFFn)
+        DoTheFiles()
+        Exit Sub
+' An error before the files are reached writes status 16 and ends the run.
+PrjErr:
+        Msg = "Err=" & Err.Number & SP & Err.Description
+        FnDebug("ErrX " & Msg)
+        StatusWrite("16,Error " & Msg)
+        End
+    End Sub
+
+    ''' <summary>
+    ''' The rest of Main, once the arguments are read: checks the input or reads the names file,
+    ''' then runs the template and each input through DoTheOrderFile into the one output and writes
+    ''' the status.
+    ''' </summary>
+    Friend Sub DoTheFiles()
+        On Error GoTo PrjErr
+        Dim k1, k2, k4 As Int32
+        Dim WorkCmd As String = ""
 
         ' In single-file mode the input argument must name an existing file once ".xml" is
         ' appended.
@@ -675,10 +694,12 @@ Module XMLSoap2TDTNP
             End If
         End If
 
-        ' Without a names file, the single input argument becomes the only entry.
+        ' Without a names file, the single input argument, with the ".xml" checked above, becomes
+        ' the only entry.
         If InFFnCnt = 0 Then
             ReDim InFFnAR(0)
-            InFFnAR(0) = InFFNNoExt
+            InFFnAR(0) = InFFNNoExt & ".xml"
+            InFFnCnt = 1
         End If
         Static Bo As Boolean = False
         ReDim TagsFnAR(200)
