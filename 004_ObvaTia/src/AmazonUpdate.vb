@@ -54,7 +54,7 @@ Public Class AmazonUpdate
     Public _AmazonItemID As String
     Public _Qty As String
     Public _FulfillmentDate As DateTime
-    Public _CarrierCode As String
+    Public _CarrierCode As String = "1_Empty"
     Public _CarrierName As String
     Public _ShippingMethod As String
     Public _ShipperTrackingNumber As String
