@@ -252,6 +252,27 @@ Module XMLSoap2VALBEVO3D
         aa = My.Application.Info.ProductName
         StatusFFn = PthNotData & My.Application.Info.ProductName & OutFnNoExt & ".log"
         FnDebug("Status FFn=" & StatusFFn)
+        DoTheFiles()
+        Exit Sub
+        ' An error before the files are reached writes status 16 and ends the run.
+L4:
+        Msg = "Err=" & Err.Number & " " & Err.Description
+        FnDebug("ErrX " & Msg)
+        StatusWrite("16,Error " & Msg, OpenMode.Output, True, True, 3)
+        End
+    End Sub
+
+    ''' <summary>
+    ''' The rest of Main, once the arguments are read: checks the input or reads the names file,
+    ''' then runs the template and each input, with its extra data cut out, into the one output and
+    ''' writes the status.
+    ''' </summary>
+    Friend Sub DoTheFiles()
+        Dim i1 As Integer = 0
+        Dim FileNo As Integer = 0
+        Dim aa As String = ""
+
+        On Error GoTo L4
 
         ' Without a file of names, the single input must exist with .xml added.
         If InFFNNoExt <> "" And InFFnFFns = "" Then
@@ -301,7 +322,7 @@ Module XMLSoap2VALBEVO3D
         FnDebug("Kill " & OutFFnDone)
 
         On Error Resume Next
-        aa = PthNotData & "*xml_x2.xml"
+        aa = Pth & "*xml_x2.xml"
         Kill(aa)
         Ern = Err.Number
         Erd = Err.Description
@@ -323,10 +344,12 @@ Module XMLSoap2VALBEVO3D
         End If
 
         Dim FileNdx As Short = -3
-        ' Without a file of names, the list holds just the input path from the command line.
+        ' Without a file of names, the list holds just the input path from the command line, with
+        ' the .xml checked above.
         If InFFnCnt = 0 Then
             ReDim InFFnAR(0)
-            InFFnAR(0) = InFFNNoExt
+            InFFnAR(0) = InFFNNoExt & ".xml"
+            InFFnCnt = 1
         End If
 
         Dim FilesDone As Integer
@@ -385,7 +408,7 @@ Module XMLSoap2VALBEVO3D
                     x2FFn = x2FFn & "_x2.xml"
                 End If
                 ' CreateNew throws if the file already exists. Leftover *xml_x2.xml files in
-                ' PthNotData are deleted near the start of Main for that reason.
+                ' Pth are deleted near the start of DoTheFiles for that reason.
                 Dim fs As New FileStream(x2FFn, FileMode.CreateNew, FileAccess.Write)
                 Dim sw As New StreamWriter(fs)
                 ' Only the order nodes are written, under one new root element. Anything
