@@ -209,10 +209,10 @@ E1:     Ern = Err.Number : Erd = Err.Description
                     Console.WriteLine(tmpDoc.GetElementsByTagName("LongMessage").Item(0).InnerText)
                 End If
 
-                If tmpDoc("GetSellerTransactionsResponse") Is Nothing Then
+                If tmpDoc("GetOrdersResponse") Is Nothing Then
                     Exit Sub
                 End If
-            Loop While (tmpDoc("GetSellerTransactionsResponse")("HasMoreTransactions").InnerText = "true")
+            Loop While (tmpDoc("GetOrdersResponse")("HasMoreOrders").InnerText = "true")
 
             ' Each response adds a list of elements without a single root, so the pieces are
             ' wrapped in OrderReports to form one document.
@@ -713,12 +713,12 @@ E1:     Ern = Err.Number : Erd = Err.Description
             f = f
         End If
 
-        For Each mynode In derivedDoc.GetElementsByTagName("SellingManagerSoldTransaction")
+        For Each mynode In derivedDoc.GetElementsByTagName("Transaction")
 
             Dim OneDoc As XmlDocument
 
-            OneDoc = seteBaySaleReportRequest(mynode("ItemID").InnerText, mynode("TransactionID").InnerText)
-            s = s & "<LorveTorRecord>" & mynode.ParentNode.InnerXml & OneDoc.DocumentElement.InnerXml & "</LorveTorRecord>"
+            OneDoc = seteBaySaleReportRequest(pItemId, mynode("TransactionID").InnerText)
+            s = s & "<LorveTorRecord>" & OneDoc.DocumentElement("SellingManagerSoldOrder").InnerXml & OneDoc.DocumentElement.InnerXml & "</LorveTorRecord>"
 
         Next mynode
         retXML.LoadXml("<LorveTorOrderReports>" & s & "</LorveTorOrderReports>")

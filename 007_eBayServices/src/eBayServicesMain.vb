@@ -243,7 +243,7 @@ Module eBayServicesMain
                 End If
             End If
         ElseIf DoingFunction = DoingFunctionGetItemTrans Then
-            eService.DownloadGetItemTrans(DFFn, FromDate, ToDate, Thing1, "")
+            eService.DownloadGetItemTrans(DFFn, FromDate, ToDate, ItemID, TransID)
         ElseIf DoingFunction = DoingFunctCompleteSale Then
             ' ItemIDAR and TransIDAR exist only when SetArgs ran. Otherwise UBound raises and
             ' control goes to L1.
