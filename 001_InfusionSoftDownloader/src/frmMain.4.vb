@@ -482,7 +482,7 @@ CheckPayOtherProcess:
 
                 PaymentID1 &= PaymentRetStruct("LorveTorInvoicePayingList") & TheDlm & PaymentRetStruct("LorveTorInvoicePaymentAmtList") & TheDlm
 
-                If PaymentRetStruct("InvoiceId").contains(",") Then
+                If CStr(PaymentRetStruct("InvoiceId")).contains(",") Then
                     PaymentInvoiceIDAR(PaymentNdx) = pInvoiceId
                 Else
                     PaymentInvoiceIDAR(PaymentNdx) = PaymentRetStruct("InvoiceId")

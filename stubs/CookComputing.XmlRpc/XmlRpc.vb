@@ -10,6 +10,7 @@ Imports System.Net
 Imports System.Reflection
 Imports System.Runtime.Remoting.Messaging
 Imports System.Runtime.Remoting.Proxies
+Imports System.Runtime.Serialization
 Imports System.Text
 Imports System.Xml
 
@@ -42,15 +43,27 @@ Namespace CookComputing.XmlRpc
         End Sub
     End Class
 
+    ' A fault reply; Message holds the server's fault string. Serializable: the remoting proxy passes it on.
+    <Serializable>
     Public Class XmlRpcFaultException
         Inherits Exception
-        Public ReadOnly FaultCode As Integer
-        Public ReadOnly FaultString As String
         Public Sub New(faultCode As Integer, faultString As String)
             MyBase.New(faultString)
-            Me.FaultCode = faultCode
-            Me.FaultString = faultString
+            HResult = faultCode
         End Sub
+        Protected Sub New(info As SerializationInfo, context As StreamingContext)
+            MyBase.New(info, context)
+        End Sub
+        Public ReadOnly Property FaultCode As Integer
+            Get
+                Return HResult
+            End Get
+        End Property
+        Public ReadOnly Property FaultString As String
+            Get
+                Return Message
+            End Get
+        End Property
     End Class
 
     Public Class XmlRpcProxyGen

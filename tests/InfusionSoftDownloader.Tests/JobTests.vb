@@ -1,0 +1,117 @@
+Imports System.IO
+Imports Xunit
+Imports InfusionSoftStandIn
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>The jobs against the stand-in server; Form1_Load runs them as Main starts them.</summary>
+Public Class JobTests
+    Implements IDisposable
+
+    Private ReadOnly Server As New StandInServer(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "StandInData.txt"))
+    Private ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "InfusionSoftDownloaderTests", Guid.NewGuid().ToString("N")) & "/"
+    Private ReadOnly Pth As String = Dir.Replace("/", "\")
+
+    Public Sub New()
+        Directory.CreateDirectory(Dir)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Global.InfusionSoftDownloader.My.MyProject.Forms.frmMain = Nothing
+        Server.Stop()
+        Directory.Delete(Dir, True)
+    End Sub
+
+    ''' <summary>Main's HouseKeeper with these arguments, then the form, behind the key check:
+    ''' the key set where the DATA= argument puts it.</summary>
+    Private Function LoadForm(args As String) As frmMain
+        CommonStub.Args = "/pth=" & Pth & "/StayOpenAfterRun/" & args
+        CommonStub.ErrsNdx = 0
+        CommonStub.StatusFFn = ""
+        InfusionSoftDownloaderM.HouseKeeper()
+        BaseMod.APIKey = Server.Key
+        Dim Form As frmMain = Global.InfusionSoftDownloader.My.MyProject.Forms.frmMain
+        Form.txtKey.Text = Server.Key
+        Form.Show()
+        Return Form
+    End Function
+
+    Private Function Status() As String
+        Return File.ReadAllText(Dir & "EldeLix.log").Trim()
+    End Function
+
+    ''' <summary>Runs the program itself with no key; returns its status line.</summary>
+    Private Function RunProgram(args As String) As String
+        Dim Exe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "InfusionSoftDownloader.exe")
+        Using Proc As Process = Process.Start(New ProcessStartInfo("mono", """" & Exe & """ ""/pth=" & Pth & "/" & args & """") With {.UseShellExecute = False})
+            Assert.True(Proc.WaitForExit(60000))
+        End Using
+        Return Status()
+    End Function
+
+    <Fact>
+    Public Sub Run_DateRange_WritesARowPerLineItem()
+        LoadForm("Run/OutFFN=" & Pth & "out.txt/FROMDate=2026-12-01/TODATE=2026-12-02")
+
+        Dim Lines = File.ReadAllLines(Dir & "out.txt")
+        Dim Header = Lines(0).Split(vbTab)
+        Assert.Equal(182, Header.Length)
+        Assert.Equal(4, Lines.Length)
+        Dim Col = Function(row As Integer, name As String) Lines(row).Split(vbTab)(Array.IndexOf(Header, name))
+        Assert.Equal({"1", "2", "3"}, {Col(1, "PaymentId"), Col(2, "PaymentId"), Col(3, "PaymentId")})
+        Assert.Equal("Credit Card", Col(1, "PayType"))
+        Assert.Equal("Lee", Col(1, "LastName"))
+        Assert.Equal("4242", Col(1, "CreditCardLast4"))
+        Assert.Equal("Widget", Col(1, "ProductName"))
+        Assert.Equal("Gadget", Col(3, "ProductName"))
+        Assert.Equal("0,OK", Status())
+    End Sub
+
+    <Fact>
+    Public Sub SetSync_MarksTheUnsyncedPaymentsAndInvoices()
+        LoadForm("SETSYNC/FROMDate=2026-12-01/TODATE=2026-12-02/DoInvoiceSync=True")
+
+        Assert.Equal({"Payment 1 True", "Invoice 1 True", "Payment 2 True", "Invoice 2 True"}, Server.SyncLog)
+        Assert.Equal("0,OK", Status())
+    End Sub
+
+    <Fact>
+    Public Sub Monitor_AidFileSetsTheSyncStatus()
+        Dim WatchDir As String = Configuration.ConfigurationManager.AppSettings("WatchFolder")
+        Dim AidFile As String = Path.Combine(WatchDir, Guid.NewGuid().ToString("N") & ".AID")
+        Directory.CreateDirectory(WatchDir)
+        LoadForm("MONITOR=Y/TIMEOUT=3600/LoadJobs=False/LoadInvoiceItems=False")
+
+        File.WriteAllText(AidFile, "InvoiceSync" & vbTab & "x" & vbTab & "2" & vbTab & "True")
+        For Wait = 1 To 100
+            If Server.SyncLog.Count > 0 Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Threading.Thread.Sleep(500)
+        CommonStub.WatchFolder.EnableRaisingEvents = False
+        File.Delete(AidFile)
+        Assert.Equal({"Invoice 2 True"}, Server.SyncLog)
+        Assert.StartsWith("-8, InvoiceSync", Status())
+    End Sub
+
+    <Fact>
+    Public Sub Arguments_FromCommandLineAndIniFile()
+        File.WriteAllText(Dir & "EldeLix.ini", "CO=Acme" & vbCrLf & ";CO=Commented" & vbCrLf & "JobMonthsBack=1")
+        Dim Form = LoadForm("ORDER=1-4/FROMDate=2026-12-01/TODATE=2031-01-01")
+
+        Assert.Equal("Acme", Form.txtCompany.Text)
+        Assert.Equal("1-4", Form.txtGeneralId.Text)
+        Assert.False(InfusionSoftDownloaderM.LoadJobsBol)
+        Assert.Equal("2026-12-01<=" & Format(Today.AddDays(7), "MM/dd/yyyy"), Form.txtDate.Text)
+    End Sub
+
+    <Fact>
+    Public Sub NoKey_RunStopsWithItsStatus()
+        Assert.Equal("16,API Key is missing (1)", RunProgram("Run/OutFFN=" & Pth & "out.txt/ORDER=1-2/DoingProductLookUPs=False/DoCreditCard=False"))
+    End Sub
+
+    <Fact>
+    Public Sub WrongKey_FaultStopsTheLoadWithInvalidKey()
+        Assert.Equal("16,Load Product Recs Exit Err=5 [InvalidKey]Invalid Key", RunProgram("Run/OutFFN=" & Pth & "out.txt/ORDER=1-2"))
+    End Sub
+End Class
