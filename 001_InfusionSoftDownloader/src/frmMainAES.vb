@@ -30,7 +30,7 @@ Partial Public Class frmMain
                 Call StatusWrite(CStr(RetB * 8) & ", " & InpStr)
             ElseIf sAR(0) = "PaymentSync" Then
                 Call ThrottlingB4("SyncP00001_1 ")
-                RetB = TheInterface.SetInvoiceSyncStatus(APIKey, sAR(2), sAR(3))
+                RetB = TheInterface.SetPaymentSyncStatus(APIKey, sAR(2), sAR(3))
                 Call ThrottlingAfter()
                 Call StatusWrite(CStr(RetB * 8) & ", " & InpStr)
 

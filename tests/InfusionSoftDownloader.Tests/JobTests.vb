@@ -57,6 +57,7 @@ Public Class JobTests
         Dim Header = Lines(0).Split(vbTab)
         Assert.Equal(182, Header.Length)
         Assert.Equal(4, Lines.Length)
+        Assert.All(Lines, Sub(Line) Assert.Equal(Header.Length, Line.Split(vbTab).Length))
         Dim Col = Function(row As Integer, name As String) Lines(row).Split(vbTab)(Array.IndexOf(Header, name))
         Assert.Equal({"1", "2", "3"}, {Col(1, "PaymentId"), Col(2, "PaymentId"), Col(3, "PaymentId")})
         Assert.Equal("Credit Card", Col(1, "PayType"))
@@ -76,22 +77,25 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Monitor_AidFileSetsTheSyncStatus()
+    Public Sub Monitor_AidFilesSetTheSyncStatus()
         Dim WatchDir As String = Configuration.ConfigurationManager.AppSettings("WatchFolder")
-        Dim AidFile As String = Path.Combine(WatchDir, Guid.NewGuid().ToString("N") & ".AID")
         Directory.CreateDirectory(WatchDir)
         LoadForm("MONITOR=Y/TIMEOUT=3600/LoadJobs=False/LoadInvoiceItems=False")
 
-        File.WriteAllText(AidFile, "InvoiceSync" & vbTab & "x" & vbTab & "2" & vbTab & "True")
-        For Wait = 1 To 100
-            If Server.SyncLog.Count > 0 Then Exit For
-            Threading.Thread.Sleep(100)
+        For Each Line In {"InvoiceSync" & vbTab & "x" & vbTab & "2" & vbTab & "True", "PaymentSync" & vbTab & "x" & vbTab & "1" & vbTab & "True"}
+            Dim AidFile As String = Path.Combine(WatchDir, Guid.NewGuid().ToString("N") & ".AID")
+            Dim Count As Integer = Server.SyncLog.Count
+            File.WriteAllText(AidFile, Line)
+            For Wait = 1 To 100
+                If Server.SyncLog.Count > Count Then Exit For
+                Threading.Thread.Sleep(100)
+            Next
+            Threading.Thread.Sleep(300)
+            File.Delete(AidFile)
+            Assert.StartsWith("-8, " & Line.Substring(0, 11), Status())
         Next
-        Threading.Thread.Sleep(500)
         CommonStub.WatchFolder.EnableRaisingEvents = False
-        File.Delete(AidFile)
-        Assert.Equal({"Invoice 2 True"}, Server.SyncLog)
-        Assert.StartsWith("-8, InvoiceSync", Status())
+        Assert.Equal({"Invoice 2 True", "Payment 1 True"}, Server.SyncLog)
     End Sub
 
     <Fact>
