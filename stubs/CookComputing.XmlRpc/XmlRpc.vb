@@ -1,7 +1,7 @@
 ' Stand-in for the XML-RPC client library CookComputing.XmlRpc, which no package registry serves.
-' It holds only the members the programs call: XmlRpcStruct, IXmlRpcProxy, the method and URL
-' attributes, XmlRpcFaultException and XmlRpcProxyGen.Create, whose proxy really sends each call
-' as an XML-RPC methodCall over HTTP and parses the methodResponse or fault.
+' It holds only the members the programs call: XmlRpcStruct, IXmlRpcProxy, the method attribute,
+' XmlRpcFaultException and XmlRpcProxyGen.Create, whose proxy really sends each call as an XML-RPC
+' methodCall over HTTP and parses the methodResponse or fault.
 Imports System
 Imports System.Collections
 Imports System.Globalization
@@ -31,15 +31,6 @@ Namespace CookComputing.XmlRpc
         Public ReadOnly Method As String
         Public Sub New(method As String)
             Me.Method = method
-        End Sub
-    End Class
-
-    <AttributeUsage(AttributeTargets.Interface Or AttributeTargets.Class)>
-    Public Class XmlRpcUrlAttribute
-        Inherits Attribute
-        Public ReadOnly Uri As String
-        Public Sub New(uri As String)
-            Me.Uri = uri
         End Sub
     End Class
 
@@ -80,8 +71,6 @@ Namespace CookComputing.XmlRpc
 
         Public Sub New(itf As Type)
             MyBase.New(itf)
-            Dim UrlAttr As XmlRpcUrlAttribute = Attribute.GetCustomAttribute(itf, GetType(XmlRpcUrlAttribute))
-            If UrlAttr IsNot Nothing Then Url = UrlAttr.Uri
         End Sub
 
         Public Overrides Function Invoke(msg As IMessage) As IMessage
@@ -164,7 +153,6 @@ Namespace CookComputing.XmlRpc
                     sb.Append("<double>").Append(CDbl(value).ToString("R", CultureInfo.InvariantCulture)).Append("</double>")
                 Case TypeOf value Is Date
                     sb.Append("<dateTime.iso8601>").Append(CDate(value).ToString(DateFormat, CultureInfo.InvariantCulture)).Append("</dateTime.iso8601>")
-                Case TypeOf value Is Byte() : sb.Append("<base64>").Append(Convert.ToBase64String(value)).Append("</base64>")
                 Case TypeOf value Is IDictionary
                     sb.Append("<struct>")
                     For Each Entry As DictionaryEntry In CType(value, IDictionary)
@@ -222,7 +210,6 @@ Namespace CookComputing.XmlRpc
                 Case "double" : Return Double.Parse(Text.Trim(), CultureInfo.InvariantCulture)
                 Case "dateTime.iso8601"
                     Return Date.ParseExact(Text.Trim(), {DateFormat, "yyyy-MM-dd\THH:mm:ss"}, CultureInfo.InvariantCulture, DateTimeStyles.None)
-                Case "base64" : Return Convert.FromBase64String(Text.Trim())
                 Case "nil" : Return Nothing
                 Case "struct"
                     Dim Struct As New XmlRpcStruct

@@ -118,6 +118,7 @@ Public Class StandInServer
                 Dim Name As String = If(method.EndsWith("InvoiceSyncStatus"), "Invoice", "Payment")
                 Record(Name, args(1))("Synced") = If(CBool(args(2)), 1, 0)
                 SyncLog.Add(Name & " " & args(1) & " " & CBool(args(2)))
+                Console.WriteLine("Sync flag set: " & SyncLog.Last())
                 Return True
         End Select
         Throw New XmlRpcFaultException(0, "No such method " & method)

@@ -115,7 +115,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub WrongKey_FaultStopsTheLoadWithInvalidKey()
+    Public Sub InvalidKeyFault_StopsTheLoadWithItsStatus()
         Assert.Equal("16,Load Product Recs Exit Err=5 [InvalidKey]Invalid Key", RunProgram("Run/OutFFN=" & Pth & "out.txt/ORDER=1-2"))
     End Sub
 End Class
