@@ -2,8 +2,6 @@
 ' It holds only the members the programs call: XmlRpcStruct, IXmlRpcProxy, the method attribute,
 ' XmlRpcFaultException and XmlRpcProxyGen.Create, whose proxy really sends each call as an XML-RPC
 ' methodCall over HTTP and parses the methodResponse or fault.
-Imports System
-Imports System.Collections
 Imports System.Globalization
 Imports System.IO
 Imports System.Net
@@ -137,7 +135,7 @@ Namespace CookComputing.XmlRpc
         End Function
 
         Private Function SecurityElement(s As String) As String
-            Return Security.SecurityElement.Escape(s)
+            Return System.Security.SecurityElement.Escape(s)
         End Function
 
         Public Sub WriteValue(sb As StringBuilder, value As Object)

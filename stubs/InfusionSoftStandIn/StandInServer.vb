@@ -5,7 +5,6 @@
 ' per record, a blank line). A wrong key gets a fault holding "[InvalidKey]"; the sync flags set are kept
 ' in the tables and in SyncLog.
 ' Start: mono InfusionSoftStandIn.exe [dataFile] [port]   (default StandInData.txt beside the exe, 18001)
-Imports System.Collections.Generic
 Imports System.Globalization
 Imports System.IO
 Imports System.Net

@@ -2,11 +2,8 @@
 ' which no package registry serves. It holds only the members 004_ObvaTia calls. Each call is
 ' posted form-encoded to ServiceURL and the XML reply is parsed; report and feed-result bodies are
 ' streamed into the caller's Stream. An error reply becomes a MarketplaceWebServiceException.
-Imports System.Collections.Generic
 Imports System.IO
-Imports System.Linq
 Imports System.Net
-Imports System.Xml.Linq
 Imports MarketplaceWebService.Model
 
 Namespace MarketplaceWebService

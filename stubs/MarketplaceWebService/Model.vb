@@ -1,10 +1,7 @@
 ' Stand-in for the request, response and result types of the Amazon Marketplace Web Service
 ' client library (namespace MarketplaceWebService.Model): only the members 004_ObvaTia reads or
 ' sets. Responses are built from the XML reply, found by element name.
-Imports System.Collections.Generic
 Imports System.IO
-Imports System.Linq
-Imports System.Xml.Linq
 
 Namespace MarketplaceWebService.Model
 

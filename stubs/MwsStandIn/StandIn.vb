@@ -6,13 +6,10 @@
 ' for its type and date window; a request repeating an earlier one's type and window is
 ' _CANCELLED_. SubmitFeed applies inventory, price, product and order-fulfillment messages to the
 ' data, saves the data file and keeps the processing report for GetFeedSubmissionResult.
-Imports System.Collections.Generic
 Imports System.Globalization
 Imports System.IO
-Imports System.Linq
 Imports System.Net
 Imports System.Text
-Imports System.Xml.Linq
 
 Public Module Program
     Public Sub Main(args() As String)

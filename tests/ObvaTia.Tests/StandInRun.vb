@@ -1,7 +1,4 @@
-Imports System.Diagnostics
 Imports System.IO
-Imports System.Linq
-Imports System.Xml.Linq
 Imports Xunit
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
