@@ -23,21 +23,9 @@ Module XMLConverterM
 
     Sub Main()
 
-        Dim m As Integer, n As Integer, o As Integer, p As Integer, q As Integer
-        Dim Arg As String = "", S1 As String = "", S As String = ""
-        Dim TheXSLT As String, InFld As String
-        Dim ISAR() As String
+        Dim m As Integer
+        Dim Arg As String = ""
         Dim cos As System.IO.TextReader
-        Dim XSLTNo As Integer, NamesNo As Integer, OutNo As Integer, InNo As Integer
-        Dim NamesNdx As Short, NamesNdxMax As Short, NamesAR() As String
-        Dim InCnt As Integer, InCnt2 As Long = 0, OutCnt As Long
-
-        TheXSLT = ""
-        XSLTNo = 0
-        NamesNo = 0
-        OutNo = 0
-        InNo = 0
-        OutCnt = 0
 
         On Error GoTo Err_Renamed
         If InStr(UCase(My.Application.Info.DirectoryPath), "\ACCNT\CODE\") > 0 Or
@@ -76,6 +64,39 @@ Module XMLConverterM
         Else
             FnDebug("INI FILE NOT FOUND " & iniFFn)
         End If
+        DoTheConversion()
+        Exit Sub
+Err_Renamed:
+        Ern = Err.Number
+        Erd = Err.Description
+        Msg = "XML Converter Main err=" & Ern & " " & Erd
+        If MyTesting Then
+            Stop
+            Resume
+        End If
+        StatusWrite("24," & Msg, OpenMode.Output, True, True, 3, True, False)
+        CloseEnd()
+    End Sub
+
+    ' The rest of Main, once the launch code is checked and the arguments and the ini are read:
+    ' the stylesheet, each input converted, the outputs merged or renamed, and the status.
+    Friend Sub DoTheConversion()
+        Dim m As Integer, n As Integer, o As Integer, p As Integer, q As Integer
+        Dim Arg As String = "", S1 As String = "", S As String = ""
+        Dim TheXSLT As String, InFld As String
+        Dim ISAR() As String
+        Dim XSLTNo As Integer, NamesNo As Integer, OutNo As Integer, InNo As Integer
+        Dim NamesNdx As Short, NamesNdxMax As Short, NamesAR() As String
+        Dim InCnt As Integer, InCnt2 As Long = 0, OutCnt As Long
+
+        TheXSLT = ""
+        XSLTNo = 0
+        NamesNo = 0
+        OutNo = 0
+        InNo = 0
+        OutCnt = 0
+
+        On Error GoTo Err_Renamed
 
         ' XSLT Converting begins here
 

@@ -2,7 +2,8 @@ Imports Xunit
 
 ' Job 3 of issue 2, begun behind the launch-code check in GetArgs: each test sets the
 ' module state through SetArgs (as Main does after the check) and calls the routines
-' Main calls: XSLTHouseKeeper, XSLTGetIt, DoXSLT, StatusWrite.
+' Main calls: XSLTHouseKeeper, XSLTGetIt, DoXSLT; or, in a child process (Run), the rest of
+' Main, DoTheConversion, which ends the process.
 Public Class XMLConverterTests
     Private Shared ReadOnly UnixDir As String = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "XMLConverterTests") & "/"
     Private Shared ReadOnly Dir As String = UnixDir.Replace("/", "\") ' the program splits paths on \ (MONO_IOMAP=all)
@@ -22,7 +23,7 @@ Public Class XMLConverterTests
     End Sub
 
     ' Main after the check: SetArgs(ArgsAR, ArgsCnt), where ArgsAR(0) held the launch code and is blanked
-    Private Shared Function SetArgs(ParamArray args() As String) As Boolean
+    Friend Shared Function SetArgs(ParamArray args() As String) As Boolean
         Dim a = New String() {""}.Concat(args).ToArray()
         Dim m = GetType(XMLConverterM).GetMethod("SetArgs", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
         Return m.Invoke(Nothing, New Object() {a, CShort(a.Length - 1)})
@@ -57,20 +58,42 @@ Public Class XMLConverterTests
         Return System.IO.File.ReadAllText(UnixDir & "XMLConverterStatus.txt").TrimEnd()
     End Function
 
+    ' a fresh folder for one run, as the program writes its path
+    Private Shared Function Folder(run As String) As String
+        If System.IO.Directory.Exists(UnixDir & run) Then System.IO.Directory.Delete(UnixDir & run, True)
+        System.IO.Directory.CreateDirectory(UnixDir & run)
+        Return Dir & run & "\"
+    End Function
+
+    ' Main past the check with PTH=folder and args: Child in its own process with no display (a
+    ' message box fails there instead of waiting); gives the status line. Mono splits the command
+    ' line as a shell does, so each \ is doubled.
+    Private Shared Function Run(folder As String, ParamArray args() As String) As String
+        Dim self = New Uri(GetType(Child).Assembly.CodeBase).LocalPath
+        Dim psi = New ProcessStartInfo("mono", $"""{self}"" " & String.Join(" ", {"PTH=" & folder}.Concat(args)).Replace("\", "\\")) With {.UseShellExecute = False}
+        psi.EnvironmentVariables.Remove("DISPLAY")
+        Using p = Process.Start(psi)
+            Assert.True(p.WaitForExit(60000))
+        End Using
+        Return System.IO.File.ReadAllText(folder.Replace("\", "/") & "XMLConverterStatus.txt").TrimEnd()
+    End Function
+
     Private Const BigCommerceOrder As String = "<orders><order><Order_ID>{0}</Order_ID><Product_Details><item><Product_SKU>S1</Product_SKU></item><item><Product_SKU>S2</Product_SKU></item></Product_Details></order></orders>"
 
     <Fact>
     Public Sub ShopifyOrderBecomesOneRowPerLineItemAndStatusOK()
-        Dim rows = Convert("<AaaTeXFrame><orders><order><number>1001</number><shipping-address><city>Leeds</city></shipping-address>" &
+        Dim d = Folder("shopify")
+        Write("shopify/in.xml", "<AaaTeXFrame><orders><order><number>1001</number><shipping-address><city>Leeds</city></shipping-address>" &
             "<customer><email>a@b.c</email></customer><line-items><line-item><title>Mug</title><quantity>2</quantity><sku>M1</sku></line-item>" &
-            "<line-item><title>Cap</title><quantity>1</quantity><sku>C1</sku></line-item></line-items></order></orders></AaaTeXFrame>", "XSLTNAME=Shopify")
-        Common.StatusWrite("0, OK", OpenMode.Output, True, True, 3, False, False) ' Main's last step
+            "<line-item><title>Cap</title><quantity>1</quantity><sku>C1</sku></line-item></line-items></order></orders></AaaTeXFrame>")
+        Assert.Equal("0, OK", Run(d, "FILE=" & d & "in.xml", "OUTFFN=" & d & "out.txt", "XSLTNAME=Shopify")) ' default status file: XMLPath (= ProdPath = PTH) \XMLConverterStatus.txt
+        Assert.False(System.IO.File.Exists(UnixDir & "shopify/out~_0.txt")) ' renamed to OUTFFN
+        Dim rows = XMLConverterTests.Rows("shopify/out.txt")
 
         Assert.Equal(3, rows.Length)
         Assert.Equal("number", rows(0)(0))
         Assert.Equal({"1001", "Leeds", "a@b.c", "Mug", "2", "M1"}, {"number", "Shipcity", "email", "title", "quantity", "sku"}.Select(Function(c) Cell(rows, 1, c)))
         Assert.Equal({"1001", "Cap", "1", "C1"}, {"number", "title", "quantity", "sku"}.Select(Function(c) Cell(rows, 2, c)))
-        Assert.Equal("0, OK", Status()) ' default status file: XMLPath (= ProdPath = PTH) \XMLConverterStatus.txt
     End Sub
 
     <Fact>
@@ -104,21 +127,24 @@ Public Class XMLConverterTests
         Assert.Equal({"sku|", "S1|", "S2|"}, rows.Select(Function(r) String.Join("|", r)))
     End Sub
 
+    ' each listed file is converted to OUTFFN's name + "~_N"; then the first is copied whole and the rest without their header
     <Fact>
-    Public Sub FileNamesListsTheInputsInsteadOfFile()
-        Write("a.xml", String.Format(BigCommerceOrder, "A"))
-        Write("b.xml", String.Format(BigCommerceOrder, "B"))
-        Write("names.txt", Dir & "a.xml" & vbCrLf & Dir & "b.xml" & vbCrLf)
-        Reset()
-        Assert.True(SetArgs("PTH=" & Dir, "FILENAMES=" & Dir & "names.txt", "OUTFFN=" & Dir & "out.txt", "XSLTNAME=BigCommerce"))
-        Assert.Equal("", Common.ConvertFFn)
-        ' Main converts each listed file to OUTFFN's name + "~_N", then merges them (inline in Main, which ends the process)
-        Dim names = System.IO.File.ReadAllLines(UnixDir & "names.txt")
-        For n = 0 To 1
-            Dim rows = Transform(names(n), "out~_" & n & ".txt")
-            Assert.Equal(3, rows.Length)
-            Assert.Equal("AB"(n).ToString(), Cell(rows, 2, "Order_ID"))
-        Next
+    Public Sub FileNamesMergesTheInputsUnderOneHeader()
+        Dim d = Folder("merge")
+        For Each c In "ABC" : Write("merge/" & c & ".xml", String.Format(BigCommerceOrder, c)) : Next
+        Write("merge/names.txt", String.Join(vbCrLf, "ABC".Select(Function(c) d & c & ".xml")))
+        Assert.Equal("0, OK", Run(d, "FILENAMES=" & d & "names.txt", "OUTFFN=" & d & "out.txt", "XSLTNAME=BigCommerce"))
+        Dim rows = XMLConverterTests.Rows("merge/out.txt")
+        Assert.Equal("AABBCC", String.Concat(rows.Skip(1).Select(Function(r) r(Array.IndexOf(rows(0), "Order_ID")))))
+        Assert.Equal("S1S2S1S2S1S2", String.Concat(rows.Skip(1).Select(Function(r) r(Array.IndexOf(rows(0), "Product_SKU")))))
+    End Sub
+
+    ' a name neither built in nor in ProdPath: the missing ProdPath\<name>.xslt is opened
+    <Fact>
+    Public Sub UnknownXsltNameGivesStatus24()
+        Dim d = Folder("unknown")
+        Write("unknown/in.xml", String.Format(BigCommerceOrder, 1))
+        Assert.StartsWith("24,XML Converter Main err=53 ", Run(d, "FILE=" & d & "in.xml", "OUTFFN=" & d & "out.txt", "XSLTNAME=Volusion"))
     End Sub
 
     <Fact>
@@ -139,9 +165,16 @@ Public Class XMLConverterTests
         Assert.False(SetArgs("PTH=" & Dir, "XMLPATH=" & Dir, "FILE=" & Dir & "in.xml", "FORMAT=csv", "OUTFFN=" & Dir & "out.txt"))
         Assert.Equal("12,Set Args Load wrong parameter FORMAT", Status())
         XSLTs.XSLTHouseKeeper()
-        Assert.Equal("", XSLTs.XSLTGetIt("Volusion"))
         Dim reason = ""
         Assert.False(XMLConverterM.DoXSLT(Dir & "out.txt", XSLTs.XSLTGetIt("BigCommerce"), , , Dir & "missing.xml", reason))
         Assert.StartsWith("Do XSLT Err=53", reason)
     End Sub
 End Class
+
+' The child process of Run: the arguments after the launch code, then the rest of Main.
+Module Child
+    Sub Main(args() As String)
+        XMLConverterTests.SetArgs(args)
+        XMLConverterM.DoTheConversion()
+    End Sub
+End Module
