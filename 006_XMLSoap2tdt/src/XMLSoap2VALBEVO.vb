@@ -848,7 +848,7 @@ L5:
             ' example "q" matching "q3". Each change of prefix counts a new order. In name mode
             ' the node named OrderNodeName marks it.
             If (Not DontUsePrefixBol AndAlso ThisPrefix <> "" AndAlso Left(ThisPrefix, Len(OrderPrefix)) = OrderPrefix) _
-                OrElse (DontUsePrefixBol AndAlso XR.Name = OrderNodeName) _
+                OrElse (DontUsePrefixBol AndAlso XR.Name = OrderNodeName AndAlso XR.NodeType <> XmlNodeType.EndElement) _
             Then
                 MyPref = ThisPrefix
                 If FirstPref = "" _

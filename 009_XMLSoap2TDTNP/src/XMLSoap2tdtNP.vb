@@ -98,7 +98,7 @@ Module XMLSoap2TDTNP
     ''' Set once, from the first order node, and never reset. Every later order, in this file or a
     ''' later one, restarts writing at this column.
     ''' </summary>
-    Friend StartPtr As Int16 = 0 'where to put order data
+    Friend StartPtr As Int32 = 0 'where to put order data
     ''' <summary>
     ''' Orders seen across the whole run, the template pass included. It goes up when a new order
     ''' starts and is never reset.
@@ -1233,7 +1233,7 @@ PrjErr:
     ''' at the end. The result is True after a full pass; an error caught by PrjErr leaves the
     ''' default False.
     ''' </summary>
-    Friend Function DoTheOrderFile() As Boolean
+    Private Function DoTheOrderFile() As Boolean
         Dim XRStr, XR2Str, XRDocStr As String
         Dim s, Ss As String
         Dim k, k0, k1 As Int32

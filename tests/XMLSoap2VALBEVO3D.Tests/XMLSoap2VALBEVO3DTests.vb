@@ -12,23 +12,24 @@ Public Class XMLSoap2VALBEVO3DTests
     Private Const Template As String = "<GetOrdersResponse><Order><OrderID>1</OrderID><City>T</City>" &
         "<CheckoutQuestions><Question><Question>Q</Question><Answer>A</Answer></Question></CheckoutQuestions>" &
         "<Items><OrderLineItemItem><SKU>T</SKU><Qty>1</Qty></OrderLineItemItem></Items></Order></GetOrdersResponse>"
-    Private Const Orders As String = "<GetOrdersResponse>" & vbCrLf &
-        "<Order><OrderID>1001</OrderID><City>Leeds</City>" & vbCrLf &
+    Private Const Orders As String = "<Order><OrderID>1001</OrderID><City>Leeds</City>" & vbCrLf &
         "<CheckoutQuestions><Question><Question>Gift</Question><Answer>Yes</Answer></Question>" &
         "<Question><Question>Note</Question><Answer>Hi</Answer></Question></CheckoutQuestions>" & vbCrLf &
         "<Items><OrderLineItemItem><SKU>A1</SKU><Qty>2</Qty></OrderLineItemItem>" & vbCrLf &
         "<OrderLineItemItem><SKU>B2</SKU><Qty>1</Qty></OrderLineItemItem></Items></Order>" & vbCrLf &
         "<Order><OrderID>1002</OrderID><City>York</City>" & vbCrLf &
         "<CheckoutQuestions><Question><Question>Wrap</Question><Answer>No</Answer></Question></CheckoutQuestions>" & vbCrLf &
-        "<Items><OrderLineItemItem><SKU>C3</SKU><Qty>5</Qty></OrderLineItemItem></Items></Order></GetOrdersResponse>"
+        "<Items><OrderLineItemItem><SKU>C3</SKU><Qty>5</Qty></OrderLineItemItem></Items></Order>"
 
     ' Main after the check, for key,<dir>\Data\orders,<dir>\Data\out,,F,,,,,,,F,,t.xml,,T,<nodeName>,,
-    ' CheckoutQuestions,,2,4. Returns the Data folder.
-    Friend Shared Function SetArgs(dir As String, nodeName As String) As String
+    ' CheckoutQuestions,,2,4, on the two Orders repeated copies times, copy i's
+    ' OrderIDs beginning with i. Returns the Data folder.
+    Friend Shared Function SetArgs(dir As String, nodeName As String, copies As Integer) As String
         Dim data = IO.Path.Combine(dir, "Data") & "/"
         IO.Directory.CreateDirectory(data)
         IO.File.WriteAllText(data & "t.xml", Template)
-        IO.File.WriteAllText(data & "orders.xml", "<?xml version=""1.0"" encoding=""utf-8""?>" & vbCrLf & Orders)
+        IO.File.WriteAllText(data & "orders.xml", "<?xml version=""1.0"" encoding=""utf-8""?>" & vbCrLf & "<GetOrdersResponse>" & vbCrLf &
+                              String.Join(vbCrLf, Enumerable.Range(1, copies).Select(Function(i) Orders.Replace("<OrderID>1", "<OrderID>" & i))) & "</GetOrdersResponse>")
         N.Pth = data.Replace("/", "\") : N.PthNotData = (dir & "/").Replace("/", "\")
         N.InFFNNoExt = N.Pth & "orders" : N.InFnNoExt = "orders" : N.OutFnNoExt = "out" : N.InFFnFFns = ""
         N.ReportErr = False : N.StopOnErr = False : N.DoEachFileSeparatelyBol = False
@@ -47,9 +48,9 @@ Public Class XMLSoap2VALBEVO3DTests
     End Function
 
     ' a run of key,<dir>\Data\orders,... in its own process; gives the status line
-    Private Shared Function Run(dir As String, nodeName As String) As String
+    Private Shared Function Run(dir As String, nodeName As String, Optional copies As Integer = 1) As String
         Dim self = New Uri(GetType(Child).Assembly.CodeBase).LocalPath
-        Dim p = Process.Start(New ProcessStartInfo("mono", $"""{self}"" ""{dir}"" {nodeName}") With {.UseShellExecute = False})
+        Dim p = Process.Start(New ProcessStartInfo("mono", $"""{self}"" ""{dir}"" {copies} {nodeName}") With {.UseShellExecute = False})
         Assert.True(p.WaitForExit(60000))
         Return IO.File.ReadAllText(IO.Path.Combine(dir, "XMLSoap2VALBEVO3Dout.log")).TrimEnd()
     End Function
@@ -81,6 +82,15 @@ Public Class XMLSoap2VALBEVO3DTests
         Assert.Equal({"1002", "York", "Wrap", "No", "C3"}, Rows(IO.Path.Combine(dir, "Data"))(3).Where(Function(c) c <> "").Take(5))
     End Sub
 
+    ' An input over 32,767 characters: the orders' character positions still fit.
+    <Fact>
+    Public Sub LargeInputGivesOneRowPerLineItem()
+        Dim dir = IO.Path.Combine(Root, "large")
+        Assert.Equal("0,OK", Run(dir, "Order", 60))
+        Assert.True(New IO.FileInfo(IO.Path.Combine(dir, "Data", "orders.xml")).Length > 32767)
+        Assert.Equal(1 + 60 * 3, Rows(IO.Path.Combine(dir, "Data")).Length)
+    End Sub
+
     ' Extra-tag mode cuts the orders at <OrderNodeName>: without one it ends with status 16.
     <Fact>
     Public Sub ExtraTagWithoutOrderNodeNameGivesStatus16()
@@ -88,10 +98,10 @@ Public Class XMLSoap2VALBEVO3DTests
     End Sub
 End Class
 
-' The child process of each test: one run in the folder args(0) with OrderNodeName args(1).
+' The child process of each test: one run in the folder args(0) on args(1) copies with OrderNodeName args(2).
 Module Child
     Sub Main(args() As String)
-        XMLSoap2VALBEVO3DTests.SetArgs(args(0), If(args.Length > 1, args(1), ""))
+        XMLSoap2VALBEVO3DTests.SetArgs(args(0), If(args.Length > 2, args(2), ""), CInt(args(1)))
         D3.DoTheFiles()
     End Sub
 End Module

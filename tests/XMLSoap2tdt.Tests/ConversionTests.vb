@@ -109,6 +109,7 @@ Public Class ConversionTests
         Assert.Equal("Orders" & vbTab & "Orders|Order" & vbTab & "Orders|Order|OrderID", String.Join(vbTab, r(0).Split(ChrW(9)).Take(3)))
         Assert.Equal({Row("", "1", "Rome", "", "A", "2"), Row("", "1", "Rome", "", "B", "3"), Row("", "2", "Oslo", "", "C", "4")},
                      r.Skip(r.Length - 3))
+        Assert.DoesNotContain(r, Function(x) x.Split(ChrW(9)).Contains("T"))
         Assert.Equal("0,OK", Status())
     End Sub
 
