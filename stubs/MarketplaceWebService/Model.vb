@@ -193,14 +193,10 @@ Namespace MarketplaceWebService.Model
             Dim info = Child(Child(Root, "RequestReportResult"), "ReportRequestInfo")
             If info IsNot Nothing Then RequestReportResult = New RequestReportResult With {.ReportRequestInfo = New ReportRequestInfo(info)}
         End Sub
-        Public Function IsSetRequestReportResult() As Boolean
-            Return RequestReportResult IsNot Nothing
-        End Function
     End Class
 
     Public Class FeedSubmissionInfo
         Public Property FeedSubmissionId As String
-        Public Property FeedProcessingStatus As String
     End Class
 
     Public Class SubmitFeedResult
@@ -214,11 +210,8 @@ Namespace MarketplaceWebService.Model
             MyBase.New(xml)
             Dim info = Child(Child(Root, "SubmitFeedResult"), "FeedSubmissionInfo")
             If info IsNot Nothing Then SubmitFeedResult = New SubmitFeedResult With {.FeedSubmissionInfo = New FeedSubmissionInfo With {
-                .FeedSubmissionId = Value(Child(info, "FeedSubmissionId")), .FeedProcessingStatus = Value(Child(info, "FeedProcessingStatus"))}}
+                .FeedSubmissionId = Value(Child(info, "FeedSubmissionId"))}}
         End Sub
-        Public Function IsSetSubmitFeedResult() As Boolean
-            Return SubmitFeedResult IsNot Nothing
-        End Function
     End Class
 
     Public Class GetReportResponse

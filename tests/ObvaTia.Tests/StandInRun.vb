@@ -4,7 +4,7 @@ Imports Xunit
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Each test gets a work folder holding ObvaTia.exe with its config pointed at the MWS stand-in,
+''' Each test gets a work folder holding ObvaTia.exe with its shipped config, pointed at the MWS stand-in,
 ''' which is started on the example data and stopped afterwards. Work folders stay, since the
 ''' program's debug log keeps the first folder it writes to.
 ''' </summary>
@@ -19,10 +19,9 @@ Public MustInherit Class StandInRun
     Protected Sub New()
         Dim bin = AppDomain.CurrentDomain.BaseDirectory
         Directory.CreateDirectory(Dir)
-        For Each f In {"ObvaTia.exe", "MarketplaceWebService.dll", "mws-data.xml"}
+        For Each f In {"ObvaTia.exe", "ObvaTia.exe.config", "MarketplaceWebService.dll", "mws-data.xml"}
             File.Copy(Path.Combine(bin, f), Dir & f)
         Next
-        File.Copy(Path.Combine(bin, "ObvaTia.Tests.dll.config"), Dir & "ObvaTia.exe.config")
         server = New MwsStandIn.StandIn(Dir & "mws-data.xml")
         server.Start(MwsStandIn.StandIn.DefaultPrefix)
         Environment.CurrentDirectory = Dir
