@@ -106,8 +106,7 @@ Public Class AmazonUpdate
 
     Public Sub initAmazonLib()
         Dim config As MarketplaceWebServiceConfig = New MarketplaceWebServiceConfig
-        config.ServiceURL = "https://mws.amazonservices.com"
-        If My.Settings.serviceURL <> "" Then config.ServiceURL = My.Settings.serviceURL
+        config.ServiceURL = GetUrl()
 
         config.SetUserAgentHeader( _
         applicationName, _
