@@ -846,7 +846,7 @@ L5:
 
             ' In prefix mode an order is an element whose prefix starts with OrderPrefix, for
             ' example "q" matching "q3". Each change of prefix counts a new order. In name mode
-            ' the node named OrderNodeName marks it.
+            ' the start tag of the node named OrderNodeName marks it.
             If (Not DontUsePrefixBol AndAlso ThisPrefix <> "" AndAlso Left(ThisPrefix, Len(OrderPrefix)) = OrderPrefix) _
                 OrElse (DontUsePrefixBol AndAlso XR.Name = OrderNodeName AndAlso XR.NodeType <> XmlNodeType.EndElement) _
             Then
