@@ -23,6 +23,7 @@ Module BaseMod
 
         WatchFolder.Path = If(Configuration.ConfigurationManager.AppSettings("WatchFolder"), "Z:\")
         WatchFolder.NotifyFilter = IO.NotifyFilters.FileName
+        WatchFolder.SynchronizingObject = frmMain
         AddHandler WatchFolder.Created, AddressOf FileWatchEvent
 
         WatchFolder.EnableRaisingEvents = True

@@ -89,8 +89,10 @@ Public Class JobTests
             For Wait = 1 To 100
                 If Server.SyncLog.Count > Count Then Exit For
                 Threading.Thread.Sleep(100)
+                Windows.Forms.Application.DoEvents()
             Next
             Threading.Thread.Sleep(300)
+            Windows.Forms.Application.DoEvents()
             File.Delete(AidFile)
             Assert.StartsWith("-8, " & Line.Substring(0, 11), Status())
         Next
