@@ -65,7 +65,7 @@ Module CommonStub
         If pLevel > Debuglevel Then Exit Function
         If Debuglevel <= 0 Then Exit Function
         If Pth = "" Then GoTo nopath
-        If Not My.Computer.FileSystem.DirectoryExists(Pth) Then MsgBox("Folder not found " & Pth, MsgBoxStyle.OkOnly, MsgBoxInfo) : CloseEnd()
+        If Not My.Computer.FileSystem.DirectoryExists(Pth) Then D = True : MsgBox("Folder not found " & Pth, MsgBoxStyle.OkOnly, MsgBoxInfo) : CloseEnd()
 
 nopath:
         If Not MyTesting Then If DebugLogName = "" Then DebugLogName = "_" & Format(Today, "yyyyMMdd")
@@ -129,11 +129,11 @@ nopath:
             If pReset Then
                 Dbug1 = Dbug1 & "---DEBUGRESET---"
             End If
+            If Debuglevel > 5 Then
+                Dbug2 = Dbug2 & " InvoiceId=" & TheInvoiceId & " PaymentId=" & ThePaymentId
+            End If
             MyTwriter.WriteLine(Dbug2)
 
-        End If
-        If Debuglevel > 5 Then
-            Dbug2 = Dbug2 & " InvoiceId=" & TheInvoiceId & " PaymentId=" & ThePaymentId
         End If
         If MyFerr > 5 Then If LastMyFerr > 0 Then Call MyTwriter.WriteLine(">>>>>>>>>>>>>>>>>>>>>>>> long time <<<<<<<<<<<<<<<<<<<<<<<<<")
         MyTwriter.Flush()
@@ -422,7 +422,7 @@ ErrorGoTo1:  '\\\\\\\\\\\\   ERROR CODE AREA
         Do Until Pos = 0
             Pos = InStr(Pos, S1, FindWhat)
             If Pos > 0 Then
-                If pWhere <> NIL Then pWhere &= Pos & ","
+                pWhere &= Pos & ","
                 ThisCnt = ThisCnt + 1
                 Pos += 1
             End If
