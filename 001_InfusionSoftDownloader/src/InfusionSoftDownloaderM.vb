@@ -371,7 +371,7 @@ L1:
                     If pInvoiceId <> "" AndAlso pPaymentId = "" Then
                         If ReadThisInvoiceIdAllTheWayThru = pInvoiceId Then
                             pOutInvoiceIdsAR(0) = pInvoiceId
-                            pOutPayAmtsAR(0) = InvoicePaymentRetStructAR(xC)("PayAmt")
+                            pOutPayAmtsAR(0) = InvoicePaymentRetStructAR(xC)("Amt")
                             MyObjAsArray = New XmlRpcStruct() {InvoicePaymentRetStructAR(xC)}
                             xRetCnt = xRetCnt + 1
 
@@ -905,6 +905,7 @@ L0:
         ReDim ProductIdAR(r), ProductSKUAR(r), ProductPriceAR(r), ProductNameAR(r)
         r = 0
         For Each xRetF In xq
+            If xRetF Is Nothing Then Continue For
             ProductIdAR(r) = xRetF("Id") : ProductNameAR(r) = xRetF("ProductName") : ProductSKUAR(r) = xRetF("Sku") : ProductPriceAR(r) = Val(xRetF("ProductPrice")) : r = r + 1
         Next
         r = r : xOutC = (r > 0)
@@ -1030,7 +1031,7 @@ L0:
 
                 xProdCatNdx = Array.IndexOf(Of Integer)(ProductCategoryIDAR, xCatId)
                 If xProdCatNdx < 0 Then
-                    Exit While 'since next program should not be found
+                    xCnt = xOutI + 1 : Continue While 'category not in list, go on to the next assignment
                 End If
                 If xTotLen >= ProductCategoryOutNameAR.Length Then
                     ReDim Preserve ProductCategoryOutNameAR(xTotLen + 5)
@@ -1099,7 +1100,7 @@ L0:
         End If
 
         ar = Split(pS, vbTab)
-        xInvoiceId = Trim(ar(ThePaymentInvoiceIdHdrPtr))
+        If ThePaymentInvoiceIdHdrPtr > -1 AndAlso ThePaymentInvoiceIdHdrPtr < ar.Length Then xInvoiceId = Trim(ar(ThePaymentInvoiceIdHdrPtr))
 
         If ThePaymentIdHdrPtr > -1 Then
             ar = Split(pS, vbTab)
@@ -1206,6 +1207,7 @@ L1:
         If Ern = 5 AndAlso Erd.Contains("Maxumum number of threads throttled") Then
             Call fnDebug("Throttling Error " & Msg)
             Sleep(5000)
+            Return True
         End If
     End Function
 End Module
