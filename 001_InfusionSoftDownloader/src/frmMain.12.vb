@@ -128,11 +128,11 @@ Partial Public Class frmMain
             If SkipIfNoJobBol Then GoTo LR
 
 
-            GoTo LeaveJo
+            GoTo LR
         End If
-        If Not JobIDLO Is Nothing AndAlso Not JobStruct Is Nothing Then
-            JobIDLO.Add(CInt(JobStruct.Item("Id")))
-            JobRetStructLO.Add(JobStruct)
+        If Not JobIDLO Is Nothing AndAlso pJobObj.length > 0 Then
+            JobIDLO.Add(CInt(CType(pJobObj(0), XmlRpcStruct).Item("Id")))
+            JobRetStructLO.Add(CType(pJobObj(0), XmlRpcStruct))
         End If
 
 LeaveJo:
@@ -245,7 +245,7 @@ ErrorHandler:
             Return True
         End If
 
-        OrderItemRec = StrDup(UBound(OrderItemRetFldsAR), Chr(9))
+        OrderItemRec = StrDup(UBound(OrderItemRetFldsAR) + 1, Chr(9))
 
 
         OrderItemQuery.Clear()
@@ -373,6 +373,7 @@ ErrorHandler:
         EventIdC = ""
         ActionSetIdC = ""
         GetJobrecurringInstance = False
+        On Error GoTo ErrorHandler
         Call fnDebug("Get Subscription Recurring Enter " & pInvoiceItemId, 5, False, True, True, False, False)
 
         Console.WriteLine("Getting IS Recurring Orders  Invoice Item Id=" & pInvoiceItemId & " Id=" & pId)
