@@ -66,7 +66,7 @@ Partial Public Class frmMain
             Else
 
                 If pContactId <> "" Then
-                    RecurringOrderQuery.Add("pContactID", pContactId)
+                    RecurringOrderQuery.Add("ContactId", pContactId)
                 End If
                 If pProgramId <> "" Then
                     RecurringOrderQuery.Add("ProgramId", pProgramId)
@@ -93,7 +93,7 @@ Partial Public Class frmMain
             If (MyTesting = False) Then Exit For
         Next
         If (Ctr2 > 0) Then
-            Results = Ctr
+            Results = Ctr2
             GetSubscriptionRecurringOrder = True
             If (Ctr2 > 1) Then
                 CommonStub.fnDebug("Get Sub Recurring ORder, > 1 results Id=" & FoundId & " count=" & Results)
@@ -235,10 +235,11 @@ MyEr:
         End If
         Console.WriteLine("Getting IS Product for Id=" & pID)
         Dim Start As Integer = 0
+        Dim Row As Integer = 0
         ReDim pOutOptionAR(999)
         For Start = 0 To 999
             ThrottlingB4("InvoiceItem01000_2")
-            pOutProductOptionObj = TheInterface.Query(APIKey, "Product", 1000, Start, Query, ProductOptionRetFldsAR)
+            pOutProductOptionObj = TheInterface.Query(APIKey, "ProductOption", 1000, Start, Query, ProductOptionRetFldsAR)
             ThrottlingAfter()
             If (pOutProductOptionObj Is Nothing) Then Exit For
             CommonStub.fnDebug("Do Get ProductOptions Returned=" & pOutProductOptionObj.length)
@@ -253,11 +254,13 @@ MyEr:
                     End If
                     FldVal = FldVal & ThisStr & TheDlm
                 Next
-                pOutOptionAR(Start) = FldVal
+                If (Row > UBound(pOutOptionAR)) Then ReDim Preserve pOutOptionAR(Row + 999)
+                pOutOptionAR(Row) = FldVal
+                Row = Row + 1
             Next
         Next
 
-        ReDim Preserve pOutOptionAR(Start)
+        ReDim Preserve pOutOptionAR(Row - 1)
 
         Return True
 MyEr:
@@ -292,10 +295,11 @@ MyEr:
         End If
         Console.WriteLine("Getting IS Product for Id=" & pID)
         Dim Start As Integer = 0
+        Dim Row As Integer = 0
         ReDim pOutValueAR(999)
         For Start = 0 To 999
             ThrottlingB4("InvoiceItem01000_2")
-            pOutProductOptionObj = TheInterface.Query(APIKey, "Product", 1000, Start, Query, ProductOptValuesRetFldsAR)
+            pOutProductOptionObj = TheInterface.Query(APIKey, "ProductOptValue", 1000, Start, Query, ProductOptValuesRetFldsAR)
             ThrottlingAfter()
             If (pOutProductOptionObj Is Nothing) Then Exit For
             CommonStub.fnDebug("Do Get ProductOptValues Returned=" & pOutProductOptionObj.length)
@@ -310,11 +314,13 @@ MyEr:
                     End If
                     FldVal = FldVal & ThisStr & TheDlm
                 Next
-                pOutValueAR(Start) = FldVal
+                If (Row > UBound(pOutValueAR)) Then ReDim Preserve pOutValueAR(Row + 999)
+                pOutValueAR(Row) = FldVal
+                Row = Row + 1
             Next
         Next
 
-        ReDim Preserve pOutValueAR(Start)
+        ReDim Preserve pOutValueAR(Row - 1)
 
         Return True
 MyEr:
