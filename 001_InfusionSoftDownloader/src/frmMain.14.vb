@@ -81,7 +81,6 @@ ResetQ01000:
                     fnDebug("Do Get Afficiates " & RetFldsAR(Cnt) & " Replace Spec Chars msg=" & Msg, 5, False, True, True, False, False)
                 End If
                 RetRec = RetRec & DefFld & TheDlm
-                ListBox1.Items.Add(RetRec)
                 If OutCnt = 0 Then  'start building header
                     For DefSt = 0 To UBound(RetFldsAR)
                         DefFld = RetFldsAR(DefSt)
@@ -92,9 +91,10 @@ ResetQ01000:
                     FileOpen(2, TempS, OpenMode.Output)
                     PrintLine(2, Replace(Hdr, TheDlm, Chr(9)))
                     OutCnt += 1
-                    HdrAR = Split(Hdr, Chr(9))
+                    HdrAR = Split(Hdr, TheDlm)
                 End If '39 do rec entry once
             Next
+            ListBox1.Items.Add(RetRec)
             RetRec = ""
             For DefSt = 0 To UBound(RetFldsAR)  'Data
                 Msg = "" 'remove crlf tab
@@ -123,6 +123,7 @@ Error_Handler:  '40
         If ThrottleErr(Ern, Erd, "") Then
             Resume
         End If
+        FileClose(2)
     End Function
 
     Private Function GetInvoiceItemsRetFlds(ByRef pOutDetRec As String, ByRef pOutSaveDetRecAfterPay As String, ByVal InvoiceRetStruct As CookComputing.XmlRpc.XmlRpcStruct, ByVal pInvoiceItemsRetStruct As CookComputing.XmlRpc.XmlRpcStruct) As String
@@ -180,10 +181,13 @@ Error_Handler:  '40
                     If DefSt > 0 Then  '38'the front of the string used to get the - qty, sometimes the str is not found
                         DefSt += Len("(Qty ")
                         DefAt = InStr(DefSt, Desc, ")")
+                        If DefAt = 0 Then DefAt = DefSt
                         DetQty = Trim(Mid(Desc, DefSt, DefAt - DefSt))
                         If IsNumeric(DetQty) Then
                             DefSt = DefSt  'capture the qty from the description
                             PayPlanQty = PayPlanQty & DetQty & TheDlm  'product3 = ProductQty3
+                        Else
+                            PayPlanQty = PayPlanQty & TheDlm  'Add null fields
                         End If
                     Else
                         PayPlanQty = PayPlanQty & TheDlm  'Add null fields
@@ -264,16 +268,16 @@ Error_Handler:  '40
         Dim RetRec As String = ""
         On Error GoTo Error_Handler
 
-        BaseMod.WhereAt = "DIQAMP, contract Cnt=" & UBound(ContactRetFldsAR)
+        If Not ContactRetFldsAR Is Nothing Then BaseMod.WhereAt = "DIQAMP, contract Cnt=" & UBound(ContactRetFldsAR)
         If ContactRetFldsAR Is Nothing Then
             pOutReason = "Contract Ret Flds AR is nothing "
         Else
             For DefSt = 0 To UBound(ContactRetFldsAR)
                 DefFld = ""
                 Msg = "" 'remove crlf tab
-                If Not pContactRespStruct Is Nothing Then DefFld = ReplaceSpecChars(pContactRespStruct.Item(ContactRetFldsAR(DefSt)), pOutReason)
+                If Not pContactRespStruct Is Nothing Then DefFld = ReplaceSpecChars(pContactRespStruct.Item(ContactRetFldsAR(DefSt)), Msg)
                 If Msg <> "" Then
-                    fnDebug("Get Customer Details " & ContactRetFldsAR(DefSt) & " Replace Spec Chars msg=" & pOutReason, 5, False, True, True, False, False)
+                    fnDebug("Get Customer Details " & ContactRetFldsAR(DefSt) & " Replace Spec Chars msg=" & Msg, 5, False, True, True, False, False)
                 End If
                 pDetRec = pDetRec & DefFld & TheDlm
                 pOutSaveDetRecAfterPay = pOutSaveDetRecAfterPay & DefFld & TheDlm

@@ -69,6 +69,17 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub Run_DescriptionQuantityWithoutItsBracketKeepsTheColumns()
+        Server.Tables("InvoiceItem")(0)("Description") = "Widget - $5 each (Qty 2"
+        LoadForm("Run/OutFFN=" & Pth & "out.txt/FROMDate=2026-12-01/TODATE=2026-12-02")
+
+        Dim Lines = File.ReadAllLines(Dir & "out.txt")
+        Dim Header = Lines(0).Split(vbTab)
+        Assert.All(Lines, Sub(Line) Assert.Equal(Header.Length, Line.Split(vbTab).Length))
+        Assert.Equal("", Lines(1).Split(vbTab)(Array.IndexOf(Header, "DescQty")))
+    End Sub
+
+    <Fact>
     Public Sub SetSync_MarksTheUnsyncedPaymentsAndInvoices()
         LoadForm("SETSYNC/FROMDate=2026-12-01/TODATE=2026-12-02/DoInvoiceSync=True")
 
