@@ -36,6 +36,7 @@ Partial Public Class frmMain
         If My.Computer.FileSystem.FileExists(Fname) = True Then
             reader = My.Computer.FileSystem.OpenTextFileReader(Fname)
             Buff = reader.ReadToEnd()
+            reader.Close()
             Buff = Buff.Replace(vbCrLf, ",")
 
             sAR = Split(Buff, ",")
@@ -43,8 +44,6 @@ Partial Public Class frmMain
 
             For i = 0 To UBound(sAR)
                 sAR(i) = Trim(sAR(i))
-                JobRetFldsAR(Cnt) = sAR(i)
-                Cnt = Cnt + 1
             Next
             ccTr = sarCnt Mod 2
 
@@ -63,6 +62,7 @@ Partial Public Class frmMain
                 End If
                 CCtr = CCtr + 1
             Next
+            Cnt = CCtr
         Else
             ReDim JobRetFldsAR(Cnt)
             ReDim JobRetFldsAliasAR(Cnt)
@@ -190,9 +190,9 @@ Partial Public Class frmMain
         RecurringOrderRetFldsAR = Split("Id,ContactId,ProgramId,StartDate,EndDate,LastBillDate,NextBillDate,PaidThruDate,BillingCycle,Frequency,BillingAmt,Status,ReasonStopped,AutoCharge,CC1,CC2,NumDaysBetweenRetry,MaxRetry,MerchantAccountId,AffiliateId,PromoCode,LeadAffiliateId,Qty" & Delim & AddToRecurringOrderRetFlds, ",")
         ReDim RecurringOrdersRetFldsAliasAR(UBound(RecurringOrderRetFldsAR))
         Cnt = 0
-        RecurringOrdersRetFldsAliasAR(cnt) = Ptr & RecurringOrdersRetFldsAliasAR(cnt)
+        RecurringOrdersRetFldsAliasAR(cnt) = Ptr & RecurringOrderRetFldsAR(cnt)
         Cnt = Cnt + 1
-        RecurringOrdersRetFldsAliasAR(Cnt) = Ptr & RecurringOrdersRetFldsAliasAR(Cnt)
+        RecurringOrdersRetFldsAliasAR(Cnt) = Ptr & RecurringOrderRetFldsAR(Cnt)
         Cnt = Cnt + 1
 
         Ptr = "JobRecurringInstance"
@@ -204,9 +204,9 @@ Partial Public Class frmMain
         JobRecurringInstanceRetFldsAR = Split("Id,RecurringId,InvoiceItemId,Status,AutoCharge,StartDate,EndDate,DateCreated,Description" & Delim & AddToJobRecurringInstanceRetFlds, ",")
         ReDim JobRecurringInstancesRetFldsAliasAR(UBound(JobRecurringInstanceRetFldsAR))
         Cnt = 0
-        JobRecurringInstancesRetFldsAliasAR(Cnt) = Ptr & JobRecurringInstancesRetFldsAliasAR(Cnt)
+        JobRecurringInstancesRetFldsAliasAR(Cnt) = Ptr & JobRecurringInstanceRetFldsAR(Cnt)
         Cnt = Cnt + 1
-        JobRecurringInstancesRetFldsAliasAR(Cnt) = Ptr & JobRecurringInstancesRetFldsAliasAR(Cnt)
+        JobRecurringInstancesRetFldsAliasAR(Cnt) = Ptr & JobRecurringInstanceRetFldsAR(Cnt)
         Cnt = Cnt + 1
 
         Ptr = "InvoicePayment"
@@ -519,7 +519,7 @@ Partial Public Class frmMain
         sarCnt = UBound(sAR)
         i = sarCnt
         ReDim Preserve ContactRetFldsAR(Cnt + i)
-        ReDim Preserve ContactRetFldsAR(Cnt + i)
+        ReDim Preserve ContactRetFldsAliasAR(Cnt + i)
         If CCtr = 0 Then
             sarCnt = sarCnt + 1
             ReDim Preserve sAR(UBound(sAR) + 1)
