@@ -69,7 +69,7 @@ Partial Public Class frmMain
                 End If
             ElseIf UCase(sAR(0)) = UCase("statusFFN") Then
                 StatusFFn = sAR(1)
-                sAR3 = Split(txtOutFFn.Text, "\")
+                sAR3 = Split(StatusFFn, "\")
                 sar3Cnt = UBound(sAR3)
                 If sar3Cnt > 0 Then
                     sAR3(sar3Cnt) = ""
