@@ -161,6 +161,9 @@ ErrorHandler:
                 ThrottlingAfter()
             End If
             If Not pProductProgramObj Is Nothing Then Call fnDebug("Get Product Of Program Sub Returned=" & pProductProgramObj.length & " Product Id=" & pProductId)
+            If pProductProgramObj Is Nothing Then
+                pOutReason = "Not found - obj is nothing " & pProductId
+            Else
             For Each pProductProgramStruct In pProductProgramObj
                 ProductProgram = CStr(pProductProgramStruct.Item("ProductName"))
                 WhereAt = "DIQAMP, P-pProdKey=" & pProdKeyInCol
@@ -178,6 +181,7 @@ ErrorHandler:
                 End If
                 GetProductOrProgramSub = True
             Next pProductProgramStruct
+            End If
             i = i
 
         End If
@@ -306,6 +310,7 @@ ErrorHandler:
             End If
         Else
             G = G
+            CChargeRec = New String(TheDlm, CChargeRetFldsAR.Length)
             Call fnDebug("Get Credit Card Sub had credit card id " & CChargeId & "///" & pCreditCardId)
         End If
 

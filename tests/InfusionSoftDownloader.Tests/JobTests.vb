@@ -80,6 +80,16 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub Run_WithoutCreditCardChargesKeepsTheColumns()
+        LoadForm("Run/OutFFN=" & Pth & "out.txt/FROMDate=2026-12-01/TODATE=2026-12-02/DoCCharge=False")
+
+        Dim Lines = File.ReadAllLines(Dir & "out.txt")
+        Dim Header = Lines(0).Split(vbTab)
+        Assert.All(Lines, Sub(Line) Assert.Equal(Header.Length, Line.Split(vbTab).Length))
+        Assert.Equal("4242", Lines(1).Split(vbTab)(Array.IndexOf(Header, "CreditCardLast4")))
+    End Sub
+
+    <Fact>
     Public Sub SetSync_MarksTheUnsyncedPaymentsAndInvoices()
         LoadForm("SETSYNC/FROMDate=2026-12-01/TODATE=2026-12-02/DoInvoiceSync=True")
 
