@@ -43,7 +43,7 @@ Partial Public Class frmMain
         Query.Clear()
 
         pSyncedStr = UCase(pSyncedStr)
-        If pSyncedStr = "True" OrElse pSyncedStr = "" Then
+        If pSyncedStr = "TRUE" OrElse pSyncedStr = "" Then
             B = True
         Else
             B = False
@@ -354,14 +354,14 @@ DoErr:
         If Note.StartsWith("Auto-charge for ") Then
             ctr = Len("Auto-charge for ")
             TheSep = " "
-        ElseIf Note.StartsWith("Invoice Ids:") Then
-            ctr = Len("Invoice Ids:")
+        ElseIf Note.StartsWith("Invoice Ids ") Then
+            ctr = Len("Invoice Ids ")
             TheSep = " "
         End If
         If ctr <= 0 And PayNoteInvoicesString <> "" Then
             For L = 0 To TheInvoiceId.Length - 1
                 If TheInvoiceId(L) = "" Then Continue For
-                If Note.StartsWith(TheInvoiceId(L)) Then
+                If Note.StartsWith(Replace(TheInvoiceId(L), ":", " ")) Then
                     ctr = Len(TheInvoiceId(L))
                     TheSep = " "
                     Exit For
