@@ -89,11 +89,11 @@ Partial Public Class frmMain
 
         For I = 0 To UBound(InvoiceItemsRetFldsAR)
             FldN = InvoiceItemsRetFldsAR(I)
+            If InvoiceItemsRetFldsAliasAR(I) <> "" Then FldN = CleanFldSub(InvoiceItemsRetFldsAliasAR(I))
             If InvoiceItemsRetFldsAR(I) = "Description" Then
                 FldN = FldN & Tab & "ItemName" & Tab & "DescPrice" & Tab & "DescQty"
             End If
 
-            If InvoiceItemsRetFldsAliasAR(I) <> "" Then FldN = CleanFldSub(InvoiceItemsRetFldsAliasAR(I))
             Hdr &= FldN & TheDlm
         Next I
 
@@ -264,8 +264,8 @@ L1:
             ThrottlingAfter()
         End If
         Results.Text &= "Invoice Payment Success  ID: " & vbCrLf
-        I = InvoicePaymentObj.length
-        If InvoicePaymentObj.length = 0 Then
+        If InvoicePaymentObj IsNot Nothing Then I = InvoicePaymentObj.length
+        If InvoicePaymentObj Is Nothing OrElse InvoicePaymentObj.length = 0 Then
             I = I
             pOutReason = "No Invoice Payments found for invoice=" & pInvoiceId & " Date=" & pDate & " Amt=" & pAmtStr & " contactId=" & _
             pContactId & " payment may not be written "
@@ -277,6 +277,7 @@ L1:
             I = I
         End If
         InvCnt = 0
+        If InvoicePaymentObj IsNot Nothing Then
         For Each InvoicePaymentRetStruct In InvoicePaymentObj
             If InvoicePaymentNdx > UBound(InvoicePaymentIDAR) Then
                 ReDim Preserve InvoicePaymentInvoiceIDAR(InvoicePaymentNdx + 500)
@@ -335,6 +336,7 @@ L1:
 
             InvoicePaymentId = InvoicePaymentRetStruct("PaymentId")
             tInvoicePaymentInvoiceId = InvoicePaymentRetStruct("InvoiceId")
+            On Error GoTo L3
             If InvoicePaymentId = "30806" Then
                 If tInvoicePaymentInvoiceId = "31446" Then
                     I = I
@@ -351,6 +353,7 @@ L1:
             InvoicePaymentNdx += 1
 
         Next InvoicePaymentRetStruct
+        End If
         Call fnDebug("Do Invoice Payment Query 111 InvoicePaymentNdx=" & InvoicePaymentNdx & ", InvCnt=" & InvCnt, 5, False, True, True, False, False)
         If pCLose Then
             FileClose(2)
@@ -398,6 +401,7 @@ L3:
         End If
 
         If ThrottleErr(Ern, Erd, "") Then Resume
+        pOutReason = Msg
 
     End Function
 
