@@ -16,7 +16,7 @@ Partial Public Class frmMain
                                           Optional ByRef pOutReason As String = "") As Boolean
         Dim Ndx As Short, Cnt As Integer, TmpStr As String, TempID As String, AmtPaid As Double, AmtDue As Double
         Dim TempCC, TempBal, TempPayId, InvoiceId As String, DoneFlg As Short, PaymentControlCollectionPtr As Integer
-        Dim ResultAsObj As Object, InvCnt As Integer
+        Dim ResultAsObj As Object, InvCnt As Integer, PageNdx As Integer
         Dim TheXmlrpcStruct As CookComputing.XmlRpc.XmlRpcStruct, TestStr, TempOVal As String, tmpPymtId As String
         Dim TempContactId As String, GetResult As Object, InvoicesWhereLorveTorPayNote As Boolean, UsePayAmt As String
 
@@ -60,14 +60,17 @@ UCase_pSyncedStr:
                     TheXmlrpcStruct.Add("Synced", 1)
             End Select
         End If
+NextRefundPage:
         ThrottlingB4("Payment01000_2 ")
-        GetResult = TheInterface.Query(APIKey, "Payment", 1000, 0, TheXmlrpcStruct, PaymentRetFldsAR)
+        GetResult = TheInterface.Query(APIKey, "Payment", 1000, PageNdx, TheXmlrpcStruct, PaymentRetFldsAR)
         ThrottlingAfter()
         Me.Results.Text = Me.Results.Text & " Payment Success  ID: " & vbCrLf
         If GetResult IsNot Nothing Then
             fnDebug("Do Payment Refund Query Returned=" & GetResult.length, 5, False, True, True, False, False)
+        Else
+            GetResult = New Object() {}
         End If
-        InvCnt = 0
+        If PageNdx = 0 Then InvCnt = 0
         fnDebug("Do Payment Refund Query Returned=" & GetResult.length, 5, False, True, True, False, False)
         For Each PaymentRetStruct4Refund In GetResult
             CreditCardObj = Nothing
@@ -151,10 +154,14 @@ UCase_pSyncedStr:
 
             PaymentInvoiceIDAR(PaymentNdx) = PaymentRetStruct4Refund("InvoiceId")
             TrackPaymentIDAR(PaymentNdx) = PaymentRetStruct4Refund("Id")
-            TrackPaymentInvoiceIdAR(PaymentNdx) = PaymentRetStruct4Refund("InvoiceId") & "/" & PaymentRetStruct4Refund("PayNote") & "/" & PaymentRetStruct("PayType")
+            TrackPaymentInvoiceIdAR(PaymentNdx) = PaymentRetStruct4Refund("InvoiceId") & "/" & PaymentRetStruct4Refund("PayNote") & "/" & PaymentRetStruct4Refund("PayType")
             PaymentCollection.Add(PaymentRetStruct4Refund, TrackPaymentIDAR(PaymentNdx))
             PaymentNdx += 1
         Next
+        If GetResult.length = 1000 Then
+            PageNdx += 1
+            GoTo NextRefundPage
+        End If
         fnDebug("Do Payment Query Refund 111 PaymentNdx=" & PaymentNdx & ", InvCnt=" & InvCnt, 5, False, True, True, False, False)
         If pCLose Then
             FileClose(2)
