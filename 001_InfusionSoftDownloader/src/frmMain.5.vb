@@ -163,11 +163,13 @@ LupSkip:
 
         SetCtls(True)
 
-        Return True
+        Return DoGetPaymentsWithInvoicePayments
 L1:
         Ern = Err.Number : Erd = Err.Description : Msg = "cmd Get Payments Err=" & Ern & " hex(" & Hex(Ern) & ") " & Erd
 
         If MyTesting Then Debugger.Break() : Resume
+        fnDebug(Msg, 5, False, True, True, False, False)
+        SetCtls(True)
         Exit Function
     End Function
 
@@ -279,7 +281,7 @@ L1:
 
             Else
 
-                If Not DoPaymentQueryWithInvoicePayment(txtDate.Text, "", "", False, False, False, SyncedStr, "", DoOnlyCCBol, Join_Renamed, pOutReason) Then p = p
+                If Not DoPaymentQueryWithInvoicePayment("", txtDate.Text, "", False, False, False, SyncedStr, "", DoOnlyCCBol, Join_Renamed, pOutReason) Then p = p
             End If
 
         End If
@@ -292,6 +294,8 @@ L1:
         Ern = Err.Number : Erd = Err.Description : Msg = "cmd Get Payments Err=" & Ern & " hex(" & Hex(Ern) & ") " & Erd
 
         If MyTesting Then Debugger.Break() : Resume
+        fnDebug(Msg, 5, False, True, True, False, False)
+        SetCtls(True)
         Exit Function
     End Function
 
@@ -403,6 +407,7 @@ L1:
                         If IsNumeric(RangeAR(p)) = False Or Len(RangeAR(p)) <> 8 Then
                             Msg = "Invalid Date format " & CStr(p) & " " & RangeAR(p)
                             StatusWrite("8," & Msg, Microsoft.VisualBasic.OpenMode.Output, True, True, 3, False)
+                            SetCtls(True)
                             Return False
                         End If
                         RangeAR(p) = Microsoft.VisualBasic.Left(RangeAR(p), 4) & "-" & Mid(RangeAR(p), 5, 2) & "-" & Mid(RangeAR(p), 7, 2)
@@ -410,6 +415,8 @@ L1:
                         If Microsoft.VisualBasic.IsDate(RangeAR(p)) = False Then
                             Msg = "Invalid Date format " & CStr(p) & " " & RangeAR(p)
                             StatusWrite("8," & Msg, Microsoft.VisualBasic.OpenMode.Output, True, True, 3, False)
+                            SetCtls(True)
+                            Return False
                         End If
                     End If
                 Next p
@@ -481,6 +488,7 @@ LupSkip:
         fnDebug("Do Setup Invoices And Payment For Range Exit Invoice Item Ndx=" & CStr(InvoiceItemNdx) & " " & pOutReason, 5, False, True, True, False, False)
 
         lblMsg.Text = "Getting Invoices Complete "
+        SetCtls(True)
 
         Return True
 L1:
@@ -488,6 +496,7 @@ L1:
         If MyTesting Then Debugger.Break() : Resume
 
         fnDebug(Msg, 5, False, True, True, False, False)
+        SetCtls(True)
         Return False
     End Function
 
