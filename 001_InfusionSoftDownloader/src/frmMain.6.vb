@@ -12,9 +12,10 @@ Partial Public Class frmMain
     Private Sub cmdGetGroup_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdGetGroup.Click
         Dim FieldCnt As Short = 0
         Dim GroupQuery As New XmlRpcStruct
-        Dim ContactFields(0) As String
+        Dim ContactFields(1) As String
         Dim Proxy As iFace = CType(XmlRpcProxyGen.Create(GetType(iFace)), iFace)
         ContactFields(0) = "FirstName"
+        ContactFields(1) = "LastName"
 
         Dim Groups As Object
         Dim RetFields As String()
@@ -29,6 +30,8 @@ Partial Public Class frmMain
             ReDim RetFields(1)
             FieldCnt = 0
             RetFields(FieldCnt) = "Id"
+            FieldCnt = FieldCnt + 1
+            RetFields(FieldCnt) = "ContactId"
             FieldCnt = FieldCnt + 1
             ReDim Preserve RetFields(FieldCnt - 1)
 
@@ -52,7 +55,11 @@ Partial Public Class frmMain
                     ThrottlingAfter()
                     ListBox1.Items.Add(GroupRow("Id") & " : " & ContactRow("FirstName") & " " & ContactRow("LastName"))
                 Catch ex2 As Exception
-                    ListBox1.Items.Add(GroupRow("Id") & " : Contact no longer exists")
+                    If InStr(ex2.Message, "[RecordNotFound]") > 0 Then
+                        ListBox1.Items.Add(GroupRow("Id") & " : Contact no longer exists")
+                    Else
+                        ListBox1.Items.Add(GroupRow("Id") & " : Error loading contact: " & ex2.Message)
+                    End If
                 End Try
             Next
         End If
