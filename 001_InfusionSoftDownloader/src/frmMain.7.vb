@@ -308,6 +308,7 @@ Partial Public Class frmMain
                 fnDebug("Do The Invoices Job Struct is nothing for Invoice id=" & InvoiceInvoiceId, 5, False, True, True, False, False)
             End If
 
+            If InvoiceItemsObj IsNot Nothing Then
             For Each InvoiceItemsRetStruct In InvoiceItemsObj
 
 				OrderItemNdx += 1
@@ -529,6 +530,7 @@ Partial Public Class frmMain
 				ProductProgram = ""
 
             Next
+            End If
 
             If DoTheInvoicesDoDupCnt(pOutReason) = False Then
 				i = i
@@ -623,8 +625,10 @@ ErrorFilterPass:
                 Resume Next
 
             End If
-			Stop
-			Resume
+			If MyTesting = True Then
+				Stop
+				Resume
+			End If
 
 		Else
 			If Ern = 5 And InStr(Erd, "[RecordNotFound]") > 0 Then
