@@ -120,7 +120,7 @@ NextRecordNOFND:
                 pNotFndCnt = pNotFndCnt + 1 'cannot find the item probably a deleted item so skipping
                 Resume Next
             End If
-            Debugger.Break() : Resume
+            If MyTesting Then Debugger.Break() : Resume
         End If
 
         If Ern = 5 And InStr(Erd, "[RecordNotFound]") > 0 Then
