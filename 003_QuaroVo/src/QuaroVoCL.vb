@@ -53,6 +53,11 @@ Public Class QuaroVoCL
     End Function
     Public Sub FileWatchHouseKeeper()
 
+        If WatchFolder IsNot Nothing Then
+            WatchFolder.EnableRaisingEvents = False
+            RemoveHandler WatchFolder.Created, AddressOf FileWatchEvent
+            WatchFolder.Dispose()
+        End If
         WatchFolder = New System.IO.FileSystemWatcher()
         WatchFolder.Path = My.Settings.WatchFolderPath
         WatchFolder.NotifyFilter = IO.NotifyFilters.FileName
