@@ -123,6 +123,7 @@ Xit:
                 If AmazonSupport.DoMainFunction(AmazonSupport.ArgsAR, pOutReason, pOutOnGoingStatus) = False Then
                     i = i
                     If RetB = MsgBoxResult.Cancel Then
+                        AmazonDoFunction = False
                         Exit For
                     End If
                     AmazonDoFunction = False
@@ -146,6 +147,7 @@ ErrorHandler:
             Stop : Resume
         End If
         pOutReason = CommonSCl.Msg
+        AmazonDoFunction = False
         CommonSCl.StatusWrite(CommonSCl.Msg, OpenMode.Output, True, True, 3, True)
         Resume Xit
 
