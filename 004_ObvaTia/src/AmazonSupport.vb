@@ -103,12 +103,12 @@ Module AmazonSupport
         FnDebug("Do Main Function " & Join(pArgsAR, " "))
 
         ' A command plus at least one more element is needed, except for a lone "addproductwaits"
-        ' or "addproduct". An empty array has UBound -1 and fails here too.
+        ' or "doaddproduct". An empty array has UBound -1 and fails here too.
         If UBound(pArgsAR) < 1 Then
             If UBound(pArgsAR) = 0 AndAlso pArgsAR(0).ToLower() = "addproductwaits" Then
                 i = i
             Else
-                If UBound(pArgsAR) = 0 AndAlso pArgsAR(0).ToLower() = "addproduct" Then
+                If UBound(pArgsAR) = 0 AndAlso pArgsAR(0).ToLower() = "doaddproduct" Then
                     i = i
                 Else
                     pOutReason = "Insufficient parameters " & Join(pArgsAR, " ")
@@ -315,7 +315,7 @@ Module AmazonSupport
             ConsoleWriteLine(Message)
             DoUpdateInventory = (Message = "") = False
         Else
-            DoUpdateInventory = True
+            DoUpdateInventory = Val(tid2) > 0
         End If
 
 Finish:
@@ -358,6 +358,8 @@ ErrorHandler:
 
         tid2 = ""
 
+        On Error GoTo ErrorHandler
+
         FnDebug("Do Update Price Entered ")
 
         Price = ""
@@ -381,8 +383,8 @@ ErrorHandler:
             pOutReason = "SKU or price missing " & Join(pArgsAR, " ")
             GoTo Finish
         End If
-        ' MsgBox blocks until someone dismisses it, so an unattended run stops here.
-        MsgBox("Do Update Price SKU=" & pArgsAR(1) & " Price=" & pArgsAR(2))
+        ' The SKU and price are logged before the update is sent.
+        FnDebug("Do Update Price SKU=" & SKU & " Price=" & Price)
         tid2 = AmazonUpdate.UpdatePrice(SKU, Price)
         If tid2 Is Nothing Then
             pOutReason = "tid is nothing"
@@ -396,7 +398,7 @@ ErrorHandler:
             ConsoleWriteLine(Message)
             DoUpdatePrice = True
         Else
-            DoUpdatePrice = True
+            DoUpdatePrice = Val(tid2) > 0
         End If
 
 Finish:
@@ -634,7 +636,7 @@ ErrorHandler:
                 DoAddProduct = Message = "" = False
             End If
         Else
-            DoAddProduct = True
+            DoAddProduct = Val(tid2) > 0
         End If
         ' Five slots hold the function name, then key/value pairs from index 1, matching the
         ' command-line layout the update functions parse. No "wait" key is passed, so the
@@ -759,18 +761,18 @@ ErrorHandler:
                     j += 1
                     i = i
                 Case ("CarrierCode").ToLower()
-                    ' Only the first of CarrierCode or CarrierName is used. Carrier becomes True
-                    ' once either key is seen, even when the code is not in Check_Carrier_Code's
-                    ' list. A rejected code sets no field and is not counted in j.
+                    ' Only the first accepted CarrierCode or CarrierName is used. Carrier becomes
+                    ' True once a CarrierName or a code in Check_Carrier_Code's list is seen.
+                    ' A rejected code sets no field and is not counted in j.
                     If Carrier = False Then
                         If Check_Carrier_Code(pArgsAR(i + 1)) Then
                             AmazonUpdate._CarrierCode = pArgsAR(i + 1)
                             j += 1
+                            Carrier = True
                         Else
                             Carrier = False
                         End If
                     End If
-                    Carrier = True
                 Case ("CarrierName").ToLower()
                     If Carrier = False Then
                         AmazonUpdate._CarrierName = pArgsAR(i + 1)
@@ -813,7 +815,7 @@ ErrorHandler:
         End If
         If AmazonUpdate._WaitFor = False Then
             FnDebug("Do Ship - not waiting for ")
-            DoShip = True
+            DoShip = Val(tid) > 0
         Else
             pOutOnGoingStatus = "Loading...You need to wait 4 minutes."
             ConsoleWriteLine(pOutOnGoingStatus & " order ")
@@ -864,6 +866,7 @@ ErrorHandler:
                 Resume
             End If
         End If
+        pOutReason = Msg
         FnDebug(Msg)
         Exit Function
     End Function
@@ -934,7 +937,7 @@ ErrorHandler:
                 Case "endtimedays"
                     ob.EndTimeDays = Val(pArgsAR(i + 1))
                     i = i
-                Case "prodpath", "logpath", "debugpath"
+                Case "path", "prodpath", "logpath", "debugpath"
                     ' Only the first path source applies: a path already set by the "path" key in
                     ' DoMainFunction, or by an earlier key, wins.
                     If ProdPath = "" Then
@@ -1076,6 +1079,7 @@ ErrorHandler:
                 Resume
             End If
         End If
+        pOutReason = Msg
         FnDebug(Msg)
         Exit Function
     End Function
@@ -1218,6 +1222,7 @@ ErrorHandler:
                 Resume
             End If
         End If
+        pOutReason = Msg
         FnDebug(Msg)
     End Function
 
@@ -1276,7 +1281,7 @@ ErrorHandler:
                         ' gives -5*60+0 = -300, so 10:00:00 becomes 05:00:00. With no colon, the
                         ' whole offset is read as hours.
                         If sarCnt = 1 Then
-                            OffsetMins = CInt(Val(sAR(0)) * 60 + Val(sAR(1)))
+                            OffsetMins = CInt(Val(sAR(0)) * 60 + If(sAR(0).StartsWith("-"), -Val(sAR(1)), Val(sAR(1))))
                         ElseIf sarCnt = 0 Then
                             OffsetMins = CInt(Val(sAR(0)) * 60)
                         Else

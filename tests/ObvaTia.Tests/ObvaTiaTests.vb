@@ -15,6 +15,12 @@ Public Class DownloadTests
     End Sub
 
     <Fact>
+    Public Sub Download_TakesThePathKey()
+        Run("download startdate 2026-12-01 enddate 2026-12-10 path " & WinDir.TrimEnd("\"c) & Quick & WinDir & "orders.txt")
+        Assert.Equal({"111-0000001-0000001"}, Rows("orders.txt").Skip(1).Select(Function(r) r.Split(vbTab)(0)))
+    End Sub
+
+    <Fact>
     Public Sub DownloadOrdersAndByDateAndFBA_WritesOrdersAndShipments()
         Run("DownloadOrdersAndByDateAndFBA startdate 2026-12-01 enddate 2026-12-10" & Quick & WinDir & "all.txt")
         Assert.Equal(2, Rows("all.txt").Length)
@@ -80,12 +86,14 @@ Public Class FeedTests
         Assert.Contains("Successful SKU=" & vbTab & "?? Unknown ??", File.ReadAllLines(TransLog))
     End Sub
 
-    ''' <summary>The price feed as updateprice sends it after its message box.</summary>
+    ''' <summary>The price feed as updateprice sends it, and the command itself, which runs unattended.</summary>
     <Fact>
     Public Sub PriceFeed_ChangesPrice()
         Dim update As New Global.ObvaTia.AmazonUpdate()
         Assert.Equal("SKU=?? Unknown ?? Successful", update.GetUpdateCallStatus(update.UpdatePrice("SKU-B", "11.00")))
         Assert.Equal("11.00", Held("Product", "sku", "SKU-B").@price)
+        Run("updateprice sku SKU-B price 13.00 path " & WinDir.TrimEnd("\"c))
+        Assert.Equal("13.00", Held("Product", "sku", "SKU-B").@price)
     End Sub
 
     <Fact>
