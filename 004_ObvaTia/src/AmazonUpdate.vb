@@ -138,6 +138,7 @@ Public Class AmazonUpdate
         CommonSCl.FnDebug("Update Inv sku=" & SKU & ", qty=" & quantity)
         If Not SetAsXML(inventory, SKU, quantity) Then
             MsgBox("Update Inventory Failed")
+            Return ""
         Else
 
         End If
@@ -378,10 +379,10 @@ L0: '#########################################################
                 Exit Function
             End If
             typeNode = typeXML.DocumentElement
-            ' InnerXml parses the value as markup, so an & or < in a SKU or quantity raises and
-            ' lands in the handler.
-            typeNode(inventory)("SKU").InnerXml = SKU
-            typeNode(inventory)("Quantity").InnerXml = value
+            ' InnerText stores the SKU and quantity as plain text, so an & or < is escaped when
+            ' written.
+            typeNode(inventory)("SKU").InnerText = SKU
+            typeNode(inventory)("Quantity").InnerText = value
         ElseIf msgType.ToLower.Equals("price") Then
             finalMessageType = "_POST_PRODUCT_PRICING_DATA_"
             typeXML.Load(System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("ObvaTia.Price.xml"))
@@ -391,8 +392,8 @@ L0: '#########################################################
                 Exit Function
             End If
             typeNode = typeXML.DocumentElement
-            typeNode("Price")("SKU").InnerXml = SKU
-            typeNode("Price")("StandardPrice").InnerXml = value
+            typeNode("Price")("SKU").InnerText = SKU
+            typeNode("Price")("StandardPrice").InnerText = value
         ElseIf msgType.ToLower.Equals("product") Then
             finalMessageType = "_POST_PRODUCT_DATA_"
             ' Stops the loader from fetching external DTDs or entities named in the product file.
@@ -440,6 +441,8 @@ L0:
         If MyTesting Then
             Stop : Resume Next : Resume
         End If
+        getCallStatusMessage = Erd
+        getCallStatus = Status.Failed.ToString
 
         MsgBox(Msg)
         Return SetAsXML
@@ -640,6 +643,8 @@ L1:
         If MyTesting Then
             Stop : Resume
         End If
+        getCallStatusMessage = Erd
+        getCallStatus = Status.Failed.ToString
 
         MsgBox(Msg)
         ' Returns False directly, so the exit log at L0 is skipped on errors.
