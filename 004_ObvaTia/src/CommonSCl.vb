@@ -307,9 +307,9 @@ Function WriteLog(ByVal pMsg As String, Optional ByVal pMode As Microsoft.Visual
 
     If pOpen And Not LogOpened Then
         FileOpen(TransLogFno, ErrLogFFn, pMode)
+        LogOpened = True
         If SI = 0 Then
             PrintLine(TransLogFno, "ObvaTia ver=" & AppVer & " This module Bld 1.0.1.14")
-            LogOpened = True
             SI += 1
         End If
     End If
@@ -418,8 +418,8 @@ Err_Handler:
 End Function
 Function ConsoleWriteLine(ByVal pS As String) As Boolean
     Dim Rtn As Boolean
-    Rtn = ConsoleWrite(pS)
-    Return True
+    Rtn = ConsoleWrite(pS & NL)
+    Return Rtn
 End Function
 Function SignIt(ByVal HTTP_Verb As String, ByRef pEntireRequest As String, ByRef pHeaders As String) As String
 Dim RetStr As String
