@@ -50,7 +50,7 @@ Partial Public Class GetReportListSample
                                                , ByVal pWantReportRequestID As String _
                                                , ByRef pOutReportID As String _
                                                , ByVal pWantReportID As String _
-                                               , ByVal pOutReportRequestID As String _
+                                               , ByRef pOutReportRequestID As String _
                                                , ByRef pOutReason As String) As Boolean
 
         ' create a response object.
