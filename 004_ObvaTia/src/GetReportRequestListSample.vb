@@ -39,7 +39,7 @@ Partial Public Class GetReportRequestListSample
 
 
     ''' <summary>
-    ''' Check the status of a single report - returns the current processing status of the specified report
+    ''' Check the status of a single report - True when its processing status is _DONE_; the status itself comes back in pOutReportStatus
     ''' Possible statuses are: _SUBMITTED_, _IN_PROGRESS_, _CANCELLED_, _DONE_, _DONE_NO_DATA_
     ''' Standard Service Throttling restrictions apply - this method hits the GetReportRequestListMethod
     ''' only once.
@@ -52,7 +52,7 @@ Partial Public Class GetReportRequestListSample
     ''' <param name="pOutReportStatus"></param>
     ''' <param name="pOutReason"></param>
     ''' <returns>
-    ''' postReportProcessingStatus():  The current processing status of the report
+    ''' True when the report's status is _DONE_.
     ''' </returns>
     Public Shared Function CheckReportProcessingStatus(ByVal pService As MarketplaceWebService.MarketplaceWebService, ByVal pRequest As GetReportRequestListRequest _
                                                        , ByVal pReportID As String, ByRef pOutReportStatus As String, ByRef pOutReason As String) As Boolean
@@ -65,8 +65,6 @@ Partial Public Class GetReportRequestListSample
         ' very long, this will happen automatically.
         Dim resp As List(Of ReportRequestInfo)
         CheckReportProcessingStatus = ascrValFalse
-        pService = service
-        pRequest = request
         ' Starts as "Processing", so an empty or absent list reports the request as still
         ' processing.
         pOutReportStatus = "Processing"
@@ -99,7 +97,7 @@ Partial Public Class GetReportRequestListSample
             Next
 
         End If
-        CheckReportProcessingStatus = pOutReportStatus
+        CheckReportProcessingStatus = (pOutReportStatus = ascrRepDone)
     End Function
 
     ''' <summary>
@@ -158,6 +156,8 @@ Partial Public Class GetReportRequestListSample
                     System.Threading.Thread.Sleep(AmazonSupport.AmazonClass.AmazonSleepTimeSecs2 * 1000)
                 End If
 
+                pending.AddRange(resultReportRequestInfoList)
+
                 ' Checks for next token
                 HasNextToken = resultList.IsSetNextToken
 
@@ -171,7 +171,6 @@ Partial Public Class GetReportRequestListSample
                     done = Not HasNextToken
                     Continue While
                 End If
-                pending.AddRange(resultReportRequestInfoList)
             End If
             ' A response without a result ends the loop.
             done = Not HasNextToken

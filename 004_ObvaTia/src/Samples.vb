@@ -41,11 +41,6 @@ Module SampleCommon
     End Function
 End Module
 
-Partial Public Class GetReportRequestListSample
-    Private Shared service As MarketplaceWebService.MarketplaceWebService
-    Private Shared request As GetReportRequestListRequest
-End Class
-
 ''' <summary>
 ''' Request Report Sample: submits one report request. True with the request ID, or False with
 ''' the reason.
