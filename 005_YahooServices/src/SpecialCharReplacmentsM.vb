@@ -9,19 +9,21 @@ Module SpecialCharReplacmentsM
     ''' </summary>
     Public L, L1, L2, L3 As Long
     ''' <summary>
-    ''' Even indexes hold the entity and the next odd index holds its character. Callers step k = 0,
-    ''' 2, 4 up to SpecCharNdx and read k + 1, so SpecCharNdx must be the last index, which is odd.
+    ''' Even indexes hold the entity and the next odd index holds its character. The "X" loops step
+    ''' k = 0, 2, 4 up to SpecCharNdx and the "A" loops step back from SpecCharNdx - 1 to 0, both
+    ''' reading k + 1, so SpecCharNdx must be the last index, which is odd. '&amp;' is first, so it is
+    ''' escaped first and unescaped last.
     ''' </summary>
     Public Sub SpecCharHouseKeeping()
         ReplaceCharsM.LoadReplaceCharsDat()
         ReplaceCharsM.SpecCharNdx = 0
         ReDim ReplaceCharsM.SpecCharRepAR(SpecCharNdx + 100)
         Dim k As Int16 = 0
-        ReplaceCharsM.SpecCharRepAR(k) = "&copy;" : ReplaceCharsM.SpecCharRepAR(k + 1) = "© "
+        ReplaceCharsM.SpecCharRepAR(k) = "&amp;" : ReplaceCharsM.SpecCharRepAR(k + 1) = "&"
+        k += 2
+        ReplaceCharsM.SpecCharRepAR(k) = "&copy;" : ReplaceCharsM.SpecCharRepAR(k + 1) = "©"
         k += 2
         ReplaceCharsM.SpecCharRepAR(k) = "&reg;" : ReplaceCharsM.SpecCharRepAR(k + 1) = "®"
-        k += 2
-        ReplaceCharsM.SpecCharRepAR(k) = "&amp;" : ReplaceCharsM.SpecCharRepAR(k + 1) = "&"
         k += 2
         ReplaceCharsM.SpecCharRepAR(k) = "&acute;" : ReplaceCharsM.SpecCharRepAR(k + 1) = "´"
         k += 2
@@ -67,7 +69,7 @@ Module SpecialCharReplacmentsM
             ' ReplaceSpecChars runs before the pairs, so a literal '®' becomes 'TM ', while an
             ' '&reg;' entity becomes '®' afterwards and keeps that form.
             If pConvertASCIAcc Then S = ReplaceSpecChars(S, , "!")
-            For k = 0 To ReplaceCharsM.SpecCharNdx Step 2
+            For k = ReplaceCharsM.SpecCharNdx - 1 To 0 Step -2
                 S = Replace(S, ReplaceCharsM.SpecCharRepAR(k), ReplaceCharsM.SpecCharRepAR(k + 1))
             Next k
             ' With the default, 'Is it?' comes back as 'Is it™'. An empty pConvertQ2 keeps
@@ -112,7 +114,7 @@ Module SpecialCharReplacmentsM
         End If
         If pConverTo = "A" Then
             If pConvertASCIAcc Then S = ReplaceSpecChars(S, , "!")
-            For k = 0 To ReplaceCharsM.SpecCharNdx Step 2
+            For k = ReplaceCharsM.SpecCharNdx - 1 To 0 Step -2
                 S = Replace(S, ReplaceCharsM.SpecCharRepAR(k), ReplaceCharsM.SpecCharRepAR(k + 1))
             Next k
             If pConvertQ2 <> "" Then S = Replace(S, "?", pConvertQ2)
@@ -140,24 +142,25 @@ ER0:
         Dim Ls As Int16 = Asc("a")
         Dim Us As Int16 = Asc("A")
         Dim Zs As Int16 = Asc("0")
-        Dim xhx, Hx1, hvx, iHxO, k2, k, Ec, Ecx As Int32
+        Dim xhx, Hx1, hvx, iHxO, k2, k, Ec, Ecx, xSt As Int32
         Dim k5, k6, m As Int16, itxt As Boolean, S1, S0, Hx, xHx1 As String, Ect As String
         Dim Stes As String = "123&#39;" : Stes = "123" & "&#x4b;" & "456" & Stes & "9876" 'is OK <b>
         S0 = pS : If pS = "" Then Return S0
 
         S1 = Stes : k5 = Len("&#") : Stes = pS : Hx = Stes
 
-        xhx = 1 : k6 = 4 : itxt = False : m = 0
+        xhx = 1 : k6 = 4 : itxt = False : m = 0 : xSt = 1
         ' At most six passes run, so no more than six references are decoded per call. Each pass
-        ' examines only the first '&#', so a reference left undecoded is found again on every
-        ' remaining pass.
+        ' searches after the previous '&#', so a reference left undecoded is passed over on the
+        ' remaining passes.
         While Not (xhx = 0 Or m > 5)
             m += 1 : hvx = 0
             k5 = Len("&#") : k = 0 : itxt = False
-            xhx = InStr(Hx, "&#")
+            xhx = InStr(xSt, Hx, "&#")
             If xhx > 0 Then ' then look for &#0;
+                xSt = xhx + 1
                 xhx += Len("&#")
-                iHxO = InStr(Hx, ";") ' get first ";"
+                iHxO = InStr(xhx, Hx, ";") ' get first ";" after "&#"
                 If iHxO > 0 Then
                     Hx1 = iHxO - xhx ' get length of String to convert
                     If Mid(Hx, xhx, 1) = "x" Then
@@ -183,9 +186,9 @@ ER0:
                                 xhx = xhx
                                 ' convert to # then to char
                             Next k2
-                            ' A value above 256 ends decoding for the call, keeping only the
+                            ' A value above 255 ends decoding for the call, keeping only the
                             ' earlier replacements.
-                            If hvx > 256 Then Exit While
+                            If hvx > 255 Then Exit While
                             xHx1 = Chr(hvx)
                             xhx = xhx
                         Else
