@@ -59,9 +59,9 @@ Module TestMain
     Dim MaxFldSize As Int16 = 500
     Dim DoRun As Boolean = True, SyncedStr As String = "", TimeToEnd As Int32
     Public StatusBaseFn As String = "ObmeLia"
-    Public StatusFn As String = StatusFn + ".log"
+    Public StatusFn As String = StatusBaseFn + ".log"
     Public StatusFFn As String = ""
-    Public Pth As String = My.Application.Info.DirectoryPath & StatusFn
+    Public Pth As String = SlashAdd(My.Application.Info.DirectoryPath)
     Public SysFileObj As Scripting.FileSystemObject = CreateObject("Scripting.FileSystemObject")
     Dim OutFFn As String = ""
     Dim StoreIx As String = "YOUR_STORE_ID_1", StoreID As String = "YOUR_STORE_ID_2"
@@ -252,7 +252,7 @@ ERror_Renamed:
             ElseIf UCase(sAR(0)) = "TO" Then
                 ToID = sAR(1)
             ElseIf UCase(sAR(0)) = "PTH" Then
-                Pth = sAR(1)
+                Pth = SlashAdd(sAR(1))
             ElseIf UCase(sAR(0)) = UCase("StatusOK") Then
                 StatusIDOKAR = Split(sAR(1), ",")
             ElseIf UCase(sAR(0)) = UCase("StatusNG") Then

@@ -62,6 +62,17 @@ Public Class YahooServicesTests
         Assert.Contains("Status Write - 12,Set Args Load wrong parameter NOSUCHKEY", File.ReadAllText(Directory.GetFiles(Dir, "DebugObmeLia*.log")(0)))
     End Sub
 
+    <Fact>
+    Public Sub WithoutPthTheProgramsFolderIsUsed()
+        Dim standIn As New YahooStoreStandIn.StandIn(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Orders.xml"), 18005)
+        Try
+            Assert.Equal("0,OK, Count=3", Run("/FROM=1001/TO=1009/STOREID=yhst-standin/DATA=standin-token/OUTFFN=" & WinDir & "orders.txt"))
+        Finally
+            standIn.Stop()
+        End Try
+        Assert.Equal(4, File.ReadAllLines(Path.Combine(Dir, "orders.txt")).Length)
+    End Sub
+
     <Theory>
     <InlineData("/FROM=1010/TO=1005", "8, From order > To Order From=1010>1005")>
     <InlineData("/FROM=abc", "8, From / start order is zeror From=abc to=abc")>
