@@ -83,9 +83,9 @@ Module YahooServicesMainM
         If pNL Then
             s1 = RepWNL(s1)
         End If
-        ' Only lowercase "utf-16" is replaced. WriteAllText without an encoding writes UTF-8, so
+        ' "utf-16" is replaced in any letter case. WriteAllText without an encoding writes UTF-8, so
         ' the declaration then matches the bytes.
-        s1 = Replace(s1, "utf-16", "utf-8")
+        s1 = Replace(s1, "utf-16", "utf-8", 1, -1, CompareMethod.Text)
         If Not pUseTextWrite Then
             My.Computer.FileSystem.WriteAllText(Fn, s1, False)
         Else
