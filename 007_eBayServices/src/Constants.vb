@@ -289,13 +289,13 @@ Module Constants
         "<!-- Standard Input Fields -->" & _
         "<DetailLevel>ReturnAll</DetailLevel>" & _
         "<IncludeFinalValueFees>true</IncludeFinalValueFees>" & _
-        "<ItemTransactionIDArray> ItemTransactionIDArrayType " & _
-        "<ItemTransactionID> ItemTransactionIDType " & _
-        "<ItemID> ItemIDType (string) </ItemID>" & _
-        "<SKU> SKUType (string) </SKU>" & _
+        "<ItemTransactionIDArray>" & _
+        "<ItemTransactionID>" & _
+        "<ItemID>%itemid%</ItemID>" & _
         "<TransactionID>%transid%</TransactionID>" & _
         "</ItemTransactionID>" & _
-        "</ItemTransactionIDArray>"
+        "</ItemTransactionIDArray>" & _
+        "</GetOrderTransactionsRequest>"
 
     ''' <summary>
     ''' This is a field list with type names as element bodies. It has no keywords, so replacement
@@ -364,7 +364,7 @@ Module Constants
         "<Pagination><EntriesPerPage>200</EntriesPerPage><PageNumber>1</PageNumber>" & _
         "</Pagination>" & _
         "<Filter>" & FilterKW & "</Filter>" & _
-        "<SaleDateRange><TimeFrom>2010-01-010T00:00:00.000Z</TimeFrom><TimeTo>2011-01-010T00:00:00.000Z</TimeTo></SaleDateRange>" & _
+        "<SaleDateRange><TimeFrom>2010-01-01T00:00:00.000Z</TimeFrom><TimeTo>2011-01-01T00:00:00.000Z</TimeTo></SaleDateRange>" & _
         "</GetSellingManagerSoldListingsRequest>"
 
     ''' <summary>
@@ -378,7 +378,7 @@ Module Constants
     ''' </summary>
     Public Const GetOrdersRequestXMLCon = "<?xml version=""1.0"" encoding=""utf-8""?>" & _
          "<GetOrdersRequest xmlns=""urn:ebay:apis:eBLBaseComponents"">" & _
-         "<RequesterCredentials><eBayAuthToken>ABC...123</eBayAuthToken>/RequesterCredentials>" & _
+         "<RequesterCredentials><eBayAuthToken>ABC...123</eBayAuthToken></RequesterCredentials>" & _
          "<CreateTimeFrom>2005-01-20T20:34:44.000Z</CreateTimeFrom>" & _
         "<CreateTimeTo>2006-02-19T20:34:44.000Z</CreateTimeTo>" & _
         "<OrderRole>Seller</OrderRole>" & _
