@@ -156,7 +156,7 @@ Module eBayServicesMain
         ' skipped, and only the ini file supplies settings.
         GetArgs(ArgsAR, Args, ArgsCnt)
         If ArgsCnt >= 0 Then
-            SetArgs(ArgsAR, ArgsCnt)
+            If Not SetArgs(ArgsAR, ArgsCnt) Then CloseEnd()
         End If
         FnDebug("Args=" & Args)
         ' The ini location comes from PRODPATH or PTH given on the command line. Ini settings are
@@ -173,7 +173,7 @@ Module eBayServicesMain
             iniTemp = iniReader.ReadToEnd
 
             iniReader.Close()
-            FnDebug("ini file found " & iniFFn & NL & iniTemp)
+            FnDebug("ini file found " & iniFFn)
             ' Ini lines are joined with "/", and only CRLF endings act as line breaks; a lone CR
             ' or LF becomes a space. Each line must itself begin with "/" so that the join gives
             ' "//", which becomes the "$$" separator below. Example: lines "/PTH=C:\Z\" and
@@ -187,7 +187,7 @@ Module eBayServicesMain
             If iniArgsCnt > 0 Then
                 SetArgs(iniAR, iniArgsCnt)
                 For i = 0 To iniArgsCnt
-                    FnDebug("Ini " & iniAR(i))
+                    If UCase(Left(iniAR(i), 5)) <> "DATA=" Then FnDebug("Ini " & iniAR(i))
                 Next
             End If
         Else
@@ -217,7 +217,7 @@ Module eBayServicesMain
             TheFFn = DFFn
             My.Computer.FileSystem.DeleteFile(DFFn)
         End If
-        DFFnTemp = ProdPath & "~" & StatusFn
+        DFFnTemp = XMLPath & "~" & StatusFn
         If My.Computer.FileSystem.FileExists(DFFnTemp) Then
             TheFFn = DFFnTemp
             My.Computer.FileSystem.DeleteFile(DFFnTemp)
@@ -572,13 +572,13 @@ L0:
         Dim sMsg As String = pMsg
         On Error GoTo L0
         If pAppend Then Mode = OpenMode.Append
-        ' For CS the status file is a running log and is always appended to. TransID and ItemID
-        ' are added unless the message already names a TransID.
+        ' For CS the status file is a running log and is always appended to. Each line starts with
+        ' the date and time. TransID and ItemID are added unless the message already names a TransID.
         If DoingFunction = DoingFunctCompleteSale Then
             Mode = OpenMode.Append
             sMsg = Now() & SP & pMsg
             If InStr(pMsg, "TransID=") = 0 Then
-                sMsg = pMsg & " TransID=" & TransID & " ItemID=" & ItemID
+                sMsg = sMsg & " TransID=" & TransID & " ItemID=" & ItemID
             End If
         End If
         ' This is logged before opening, so the debug file records the message even when the
@@ -806,9 +806,8 @@ L0: ' Get Args
         Dim O As String = ""
         ArgsTemp = 0
         On Error GoTo L0
-        ' pArgsCnt is the upper bound, so a list with a single entry is also reported as having no
-        ' parameters.
-        If pArgsCnt < 1 Then
+        ' pArgsCnt is the upper bound, so only a negative value means there are no parameters.
+        If pArgsCnt < 0 Then
             StatusWrite("12,No Parameters", OpenMode.Output, True, True, 3)
             Return False
         End If
@@ -838,8 +837,8 @@ L0: ' Get Args
             ElseIf UCase(A) = "MAXFLDSIZE" Then
                 MaxFldSize = Val(ArgsTempAR(1))
             ElseIf UCase(A) = "ZULU" Then
-                ' Val turns the text into a number, so ZULU=Z stores "0".
-                Zulu = Val(ArgsTempAR(1))
+                ' The text is kept as given, so ZULU=Z stores "Z".
+                Zulu = ArgsTempAR(1)
             ElseIf UCase(A) = "STORE" Then
                 TheStore = ArgsTempAR(1)
                 ix = ix
@@ -946,8 +945,8 @@ L0: ' Get Args
                 eBayCarrier = ArgsTempAR(1)
                 ix = ix
             Else
-                ' An unknown key writes a 12 status and skips the rest of the list. Main does not
-                ' check the result.
+                ' An unknown key writes a 12 status and skips the rest of the list. Main ends the
+                ' run on this result for the command line.
                 StatusWrite("12,Set Args Load wrong parameter " & A, OpenMode.Output, True, _
             True, 3)
                 Return False

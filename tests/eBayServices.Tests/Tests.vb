@@ -96,7 +96,11 @@ Public Class eBayServicesJobs
     Public Sub CompleteSale_MarksTheSaleShippedAndAppendsStatus()
         File.WriteAllText(Dir & "status.log", "earlier line" & vbCrLf)
         Dim Status = Run("/FUNCTION=CS" & Common() & "/ITEMID=110000000103/TRANSID=2000000103/TRACKNO=1Z999AA10123456784/CARRIER=UPS/SHIPDATE=2026-12-17T10:00:00Z", "/DATA=" & Token)
-        Assert.Equal({"earlier line", "0,Success 2000000103 110000000103 TransID=2000000103 ItemID=110000000103", " TransID=2000000103 ItemID=110000000103"}, Status)
+        Assert.Equal(3, Status.Length)
+        Assert.Equal("earlier line", Status(0))
+        Assert.EndsWith(" 0,Success 2000000103 110000000103 TransID=2000000103 ItemID=110000000103", Status(1))
+        Assert.True(Date.TryParse(Status(1).Substring(0, Status(1).IndexOf(" 0,Success")), Nothing))
+        Assert.EndsWith("  TransID=2000000103 ItemID=110000000103", Status(2))
         Dim S = Sale("110000000103")
         Assert.Equal("1Z999AA10123456784", S("ShipmentTrackingNumber").InnerText)
         Assert.Equal("UPS", S("ShippingCarrierUsed").InnerText)
@@ -113,12 +117,11 @@ Public Class eBayServicesJobs
     End Sub
 
     <Fact>
-    Public Sub UnknownKey_Status12AndTheRestSkipped()
-        ' CS appends its status lines, so the 12 line stays; keys after the unknown one (TRACKNO) are not read.
+    Public Sub UnknownKey_Status12AndTheRunEnds()
+        ' The run ends at the unknown key; the sale stays unshipped.
         Dim Status = Run("/FUNCTION=CS" & Common() & "/ITEMID=110000000103/TRANSID=2000000103/COLOR=red/TRACKNO=1Z9", "/DATA=" & Token)
-        Assert.Equal("12,Set Args Load wrong parameter COLOR TransID=2000000103 ItemID=110000000103", Status(0))
-        Assert.StartsWith("0,Success 2000000103", Status(1))
-        Assert.Null(Sale("110000000103")("ShipmentTrackingNumber").FirstChild)
+        Assert.EndsWith(" 12,Set Args Load wrong parameter COLOR TransID=2000000103 ItemID=110000000103", Status.Single())
+        Assert.Null(Sale("110000000103")("ShipmentTrackingNumber"))
     End Sub
 
     <Fact>
