@@ -102,8 +102,8 @@ Module Common
                     Exit For
                 End If
             Next
-            If jX > 0 Then
-                ReDim Preserve pArgsAR(UBound(pArgsAR) + 30)
+            If jX > 0 Or jX + sarCntX > UBound(pArgsAR) Then
+                ReDim Preserve pArgsAR(Math.Max(UBound(pArgsAR) + 30, jX + sarCntX))
             End If
         End If
 
