@@ -800,6 +800,8 @@ PrjErr:
                     End If
                 End If
             End If
+            CleanTxt = My.Computer.FileSystem.ReadAllText(TheFFn)
+            WorkCmd = CleanTxt
             k1 = 1
             k1 = InStr(k1, WorkCmd, BinZero)
             If k1 > 0 Then
@@ -818,11 +820,11 @@ PrjErr:
                 sarCnt = UBound(sAR)
                 If sarCnt > -1 Then
                     sAR(sarCnt) = "~" & sAR(sarCnt)
-                    CopyFFn = Join(sAR, ".")
+                    CopyFFn = Join(sAR, BackSlash)
                     FnDebug("Rename changed file " & CopyFFn)
                     SysFileObj.CopyFile(TheFFn, CopyFFn)
                 End If
-                Dim FS As New FileStream(TheFFn, FileMode.Open, FileAccess.Write)
+                Dim FS As New FileStream(TheFFn, FileMode.Create, FileAccess.Write)
                 Dim SW As New StreamWriter(FS)
                 SW.Write(CleanTxt)
                 SW.Close()
@@ -846,10 +848,9 @@ PrjErr:
             k4 = k4 + 1
             If DoTheOrderFile() Then
                 FnDebug("Orders Done OK ")
-                ' In per-file mode the output is closed and renamed only after a file with FileNdx
-                ' above 0. The template pass and the first input therefore land in the same output
-                ' as the second input.
-                If DoEachFileSeparatelyBol And FileNdx > 0 Then
+                ' In per-file mode the output is closed and renamed after each input file. The
+                ' template pass therefore lands in the same output as the first input.
+                If DoEachFileSeparatelyBol And FileNdx >= 0 Then
                     FileClose(2)
                     OutputFileOpened = False
                     On Error Resume Next
@@ -879,10 +880,11 @@ PrjErr:
             End If
 
 NextFile:
+            If XR IsNot Nothing Then XR.Close()
             ' After the template pass, its column names become TagsFnAR, the layout DoTheOrderFile
             ' aligns later orders to. The ReDim at the start of the next DoTheOrderFile gives
             ' TagLastPerFileAR a fresh array, so TagsFnAR keeps the template's names.
-            If FileNdx = -1 Then
+            If FileNdx = -1 And TagLastPerFileAR IsNot Nothing Then
                 k1 = ThePtr
                 TagsFnAR = TagLastPerFileAR
             End If
@@ -1045,14 +1047,14 @@ PrjErr:
                     ET2 = ""
                     AR = Split(Ss, Tab)
                     ETTCnt = UBound(AR)
-                    ' ETFirstCnt is Static, so the header expansion and the search for the item
-                    ' column happen only once per run. Example: header names "A!|B!" with
+                    ' ETFirstCnt is Static, so the search for the item column happens only once
+                    ' per run. Example: header names "A!|B!" with
                     ' ExtraTagSets 2 give "A!|B!\tA!|B!\t", which becomes the cells A!, B!, A!, B!
                     ' once "|" is replaced by tabs.
+                    For k2 = 1 To ExtraTagSets
+                        ET2 = ET2 & ET2First & Tab
+                    Next
                     If ETFirstCnt = 0 Then
-                        For k2 = 1 To ExtraTagSets
-                            ET2 = ET2 & ET2First & Tab
-                        Next
 
                         ' The item column is the first header name ending in "|" followed by
                         ' ItemsTag. The extra cells are inserted in front of it.
@@ -1123,7 +1125,7 @@ PrjErr:
 
             HdrWrittenBol = True
             Ss = Join(RecFldAR, Tab)
-            If Ss <> "" Or Left(Ss, Len(TS10)) <> TS10 Then
+            If Replace(Ss, Tab, "") <> "" Then
                 If 1 = 1 Or Ss <> ET_RecNodeVal Then
                     k0 = InStr(Ss, vbLf)
                     If k0 > 0 Then
@@ -1353,17 +1355,16 @@ PrjErr:
             If XR.Name = "Archived" And OrderCnt = 2 Then
                 k0 = k0
             End If
-            ' Order boundary. The previous order's lines are written, and on success RecAR and
-            ' ItemsRecAR are re-created empty at the same size. In prefix mode SavePrefix must
+            ' Order boundary. The previous order's lines are written, then RecAR and ItemsRecAR
+            ' are re-created empty at the same size. In prefix mode SavePrefix must
             ' also be an order prefix, so moving from a non-order prefix into the first order
             ' flushes nothing. In prefix-free mode, both start and end nodes named OrderNodeName
             ' trigger the flush. ThePtr then goes back to StartPtr once that is known.
             If SavePrefix <> "" Or DontUsePrefixBol Then
                 If Not DontUsePrefixBol And ThisPrefix <> SavePrefix And Not ThisPrefix = "" And Left(SavePrefix, Len(OrderPrefix)) = OrderPrefix Or DontUsePrefixBol And XR.Name = OrderNodeName Then
-                    If WriteRecs() Then 'all fields up to new order
-                        ReDim RecAR(UBound(RecAR))
-                        ReDim ItemsRecAR(UBound(ItemsRecAR, 1), UBound(ItemsRecAR, 2))
-                    End If
+                    WriteRecs() 'all fields up to new order
+                    ReDim RecAR(UBound(RecAR))
+                    ReDim ItemsRecAR(UBound(ItemsRecAR, 1), UBound(ItemsRecAR, 2))
                     ItemsCnt = -1
                     If StartPtr > 0 Then
                         ThePtr = StartPtr

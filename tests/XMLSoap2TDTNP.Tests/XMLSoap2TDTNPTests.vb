@@ -132,6 +132,33 @@ Public Class XMLSoap2TDTNPTests
         Assert.Equal("0,OK", Status())
     End Sub
 
+    ' an order without items writes no row, and its values do not carry into the next order's row
+    <Fact>
+    Public Sub AnOrderWithoutItemsLeavesNothingInTheNext()
+        SetArgs("itemless", nodeName:="Order", template:="t.xml")
+        Write("t.xml", Template.Replace("q0:", "").Replace(" xmlns:q0=""urn:o""", ""))
+        Write("orders.xml", "<GetOrdersResponse><Order><OrderID>1001</OrderID><City>Leeds</City></Order>" &
+            "<Order><OrderID>1002</OrderID><Items><OrderLineItemItem><SKU>C3</SKU><Qty>5</Qty></OrderLineItemItem></Items></Order></GetOrdersResponse>")
+        Dim rows = Run()
+        Assert.Equal(2, rows.Length)
+        Assert.Equal({"1002", "", "C3"}, Cells(rows(1), 2, 3, 6))
+    End Sub
+
+    ' the replacement table cleans the input, which is kept beside it under a ~ name; per-file mode
+    ' closes and renames the output after the one input file
+    <Fact>
+    Public Sub InputIsCleanedAndEachFileGetsItsOutput()
+        SetArgs("clean")
+        M.DoEachFileSeparatelyBol = True
+        IO.File.WriteAllText(Dir & "ChannelAdvisorsTemplate.XML", Template)
+        Write("orders.xml", Orders.Replace("Leeds", "Zürich"))
+        Dim rows = Run()
+        Assert.Equal(4, rows.Length)
+        Assert.Equal("Zurich", rows(1)(3))
+        Assert.True(IO.File.Exists(Dir & "~orders.xml"))
+        Assert.Equal("0,OK", Status())
+    End Sub
+
     <Fact>
     Public Sub MissingInputGivesStatus8()
         SetArgs("missing")
