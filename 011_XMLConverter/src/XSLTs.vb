@@ -218,13 +218,13 @@ Module XSLTs
 
     ''' <summary>
     ''' Address cells use a nested xsl:for-each over OrderDetails/addresses/Address in document
-    ''' order. Each Address adds seven cells to the current row. One address yields seven cells and
-    ''' two yield fourteen, which is the number of address labels in the header. Inside the inner
+    ''' order. Each of the first two Address elements adds seven cells to the current row, and empty
+    ''' cells stand in for a missing one, so there are always fourteen, which is the number of address labels in the header. Inside the inner
     ''' loop the context node becomes the Address, so names such as city are read from it and not
     ''' from the Product.
     ''' </summary>
     Private Const eMonshoXSLTAddrCon As String = _
-    "<xsl:for-each select=""../../addresses/Address"">" & x & _
+    "<xsl:for-each select=""../../addresses/Address[not(position() > 2)]"">" & x & _
     "<xsl:value-of select=""addressTypeID""/><xsl:text>&#x9;</xsl:text>" & x & _
     "<xsl:value-of select=""addressLine1""/><xsl:text>&#x9;</xsl:text>" & x & _
     "<xsl:value-of select=""addressLine2""/><xsl:text>&#x9;</xsl:text>" & x & _
@@ -232,7 +232,9 @@ Module XSLTs
     "<xsl:value-of select=""zipcode""/><xsl:text>&#x9;</xsl:text>" & x & _
     "<xsl:value-of select=""state""/><xsl:text>&#x9;</xsl:text>" & x & _
     "<xsl:value-of select=""countryCode""/><xsl:text>&#x9;</xsl:text>" & x & _
-    "</xsl:for-each>" & x
+    "</xsl:for-each>" & x & _
+    "<xsl:if test=""count(../../addresses/Address) &lt; 2""><xsl:text>&#x9;&#x9;&#x9;&#x9;&#x9;&#x9;&#x9;</xsl:text></xsl:if>" & x & _
+    "<xsl:if test=""count(../../addresses/Address) = 0""><xsl:text>&#x9;&#x9;&#x9;&#x9;&#x9;&#x9;&#x9;</xsl:text></xsl:if>" & x
 
     ''' <summary>
     ''' Phone cells work the same way. Each PhoneNo under the contact's phoneNos adds two cells to
@@ -247,8 +249,8 @@ Module XSLTs
     ''' <summary>
     ''' Ends the current product row with a carriage return and line feed. It then closes the inner
     ''' loop, template and stylesheet that the header piece opened. Every row ends in a tab followed
-    ''' by the line break: the tab comes from the last phone cell, the last address cell, or the
-    ''' product name when neither loop wrote anything.
+    ''' by the line break: the tab comes from the last phone cell, or from the last address cell
+    ''' when no phone cell was written.
     ''' </summary>
     Private Const eMonshoXSLTEndCon As String = _
     "<xsl:text>&#xD;&#xA;</xsl:text>" & x & _
@@ -318,11 +320,11 @@ Module XSLTs
     "<xsl:text>type&#x9;</xsl:text>" & vbCrLf & _
     "<xsl:text>&#xD;&#xA;</xsl:text>" & x & _
     "<xsl:for-each select=""//response/invoice/lines/line"">" & vbCrLf & _
-    "<xsl:value-of select=""line_id""/><xsl:text>&#x9;</xsl:text>" & vbCrLf & _
     "<xsl:value-of select=""../../invoice_id""/><xsl:text>&#x9;</xsl:text>" & vbCrLf & _
     "<xsl:value-of select=""../../number""/><xsl:text>&#x9;</xsl:text>" & vbCrLf & _
     "<xsl:value-of select=""../../client_id""/><xsl:text>&#x9;</xsl:text>" & vbCrLf & _
     "<xsl:value-of select=""../../contacts""/><xsl:text>&#x9;</xsl:text>" & vbCrLf & _
+    "<xsl:value-of select=""../../contacts/contact""/><xsl:text>&#x9;</xsl:text>" & vbCrLf & _
     "<xsl:value-of select=""../../contact_id""/><xsl:text>&#x9;</xsl:text>" & vbCrLf & _
     "<xsl:value-of select=""../../recurring_id""/><xsl:text>&#x9;</xsl:text>" & vbCrLf & _
     "<xsl:value-of select=""../../organization""/><xsl:text>&#x9;</xsl:text>" & vbCrLf & _
@@ -563,6 +565,7 @@ Const ShopifyXSLT8 As String = _
 "<xsl:value-of select=""vendor""/><xsl:text>&#x9;</xsl:text>" & vbCrLf & _
 "<xsl:value-of select=""fulfillment-service""/><xsl:text>&#x9;</xsl:text>" & vbCrLf & _
 "<xsl:value-of select=""variant-id""/><xsl:text>&#x9;</xsl:text>" & vbCrLf & _
+"<xsl:value-of select=""name""/><xsl:text>&#x9;</xsl:text>" & vbCrLf & _
 "<xsl:text>&#xD;&#xA;</xsl:text>" & vbCrLf & _
 "</xsl:for-each>" & _
 "</xsl:template>" & _
