@@ -584,7 +584,8 @@ Module XMLSoap2VALBEVO
         If InFFnCnt = 0 Then
             'Only one input file
             ReDim InFFnAR(0)
-            InFFnAR(0) = InFFNNoExt
+            InFFnAR(0) = InFFNNoExt & ".xml"
+            If InFFNNoExt <> "" And InFFnFFns = "" Then InFFnCnt = 1
         End If
         Static ErrSaveBol As Boolean = False
         ' Must run before the loop, because the file cleaning reads ReplaceCharsAR; it also needs
@@ -689,7 +690,7 @@ Module XMLSoap2VALBEVO
                         End If
                         '   Redo the file without the invalid characters
                         If enc = "8" Then
-                            Dim TextFileWriter As New IO.FileStream(TheFFn, IO.FileMode.Open, IO.FileAccess.Write)
+                            Dim TextFileWriter As New IO.FileStream(TheFFn, IO.FileMode.Create, IO.FileAccess.Write)
                             Dim s2 As New IO.StreamWriter(TextFileWriter)
                             'Now rewrite the original file without the bad characters
                             s2.Write(FixedTxt)
@@ -698,7 +699,7 @@ Module XMLSoap2VALBEVO
                         Else
                             fnum = FreeFile()
                             FileOpen(fnum, TheFFn, OpenMode.Output)
-                            PrintLine(fnum, s)
+                            PrintLine(fnum, FixedTxt)
                             FileClose(fnum)
                         End If
                         s = FixedTxt
@@ -726,8 +727,8 @@ Module XMLSoap2VALBEVO
                     FnDebug("Orders Done OK ")
                     DebugFilesCnt += 1
                     ' In separate mode, the output is closed and renamed after each file whose
-                    ' list index is above 0, and the status line is written for that file.
-                    If DoEachFileSeparatelyBol And k > 0 Then
+                    ' list index is 0 or above, and the status line is written for that file.
+                    If DoEachFileSeparatelyBol And k >= 0 Then
                         FileClose(2)
                         OutputFileOpened = False
                         On Error Resume Next
@@ -762,6 +763,7 @@ Module XMLSoap2VALBEVO
                         If StopOnErr Then Exit Sub   ' Stop on errors
                     End If
                 End If
+                XR.Close()
             End If
 ' Execution lands here after every file, and also straight from a missing template.
 ExSetPath:
@@ -1145,10 +1147,11 @@ ErrX:
                         DoBumpBol = True
                     Else
                         ' Every branch sets DoBumpBol, so each element takes one column in
-                        ' DoStuff; an empty element also marks itself for popping.
+                        ' DoStuff; an empty element outside the soap envelope also marks itself
+                        ' for popping; soap elements are never pushed.
                         If XR.IsEmptyElement Then
                             DoBumpBol = True	'it can be an entire level with an attribute in a pseudo end tag
-                            PseudoEndTagBol = True
+                            PseudoEndTagBol = (XR.Name <> Soap And XR.LocalName <> Soap And XR.Prefix <> Soap)
                         Else
                             DoBumpBol = True
                         End If
@@ -1327,7 +1330,7 @@ ErrX:
             End If
             '   Write the current record to the output file
             S1 = Join(Rec04AR, t)
-            If S1 <> NIL Or Left(S1, Len(TS10)) <> TS10 Then
+            If Replace(S1, t, NIL) <> NIL Then
                 If (1 Or S1 <> LastRecStr) Then
                     iX = InStr(S1, vbLf)
                     If iX > 0 Then iX = iX
@@ -1379,6 +1382,7 @@ ErrX:
         ' Saves the stack depth so the names written below can be cleared afterward.
         iii = iNmLastPerFile
         For i = 0 To TSPtr - 1
+            GrowColumnArrays()
             Rec = XR.Value
             Rec = Replace(Replace(Replace(Rec, vbLf, ""), vbCr, ""), vbTab, "")
 
@@ -1392,7 +1396,7 @@ ErrX:
                 If sAR3(0) = XMLNS And XR.LocalName <> Soap Then
                     'gets the prefix for this attribute
                     MyPref = XR.LocalName
-                    TagLast = sAR(0)
+                    TagLast = sAR3(0)
                 End If
                 If ThisPrefix <> "" And ThisPrefix = MyPref Then
 
@@ -1441,6 +1445,20 @@ ErrX:
         End         '       terminate program
 
     End Function
+    Private Sub GrowColumnArrays()
+        Dim a, b As Integer
+        If ThePtr >= UBound(TagLastPerFileAR) Then
+            ReDim Preserve TagLastPerFileAR(ThePtr + 20)
+            ReDim Preserve RecAR(ThePtr + 20)
+            Dim OldARR(,) As String = ItemsRecAR
+            ReDim ItemsRecAR(UBound(ItemsRecAR, 1) + 20, UBound(ItemsRecAR, 2))
+            For a = 0 To UBound(OldARR, 1)
+                For b = 0 To UBound(OldARR, 2)
+                    ItemsRecAR(a, b) = OldARR(a, b)
+                Next
+            Next
+        End If
+    End Sub
     ''
     Private Function DoStuff() As Boolean
         On Error GoTo ErrX
@@ -1757,8 +1775,8 @@ ErrX:
             If Len(sT) > 1 Then
                 If Left(sT, 1) = "A" Then      'convert the string version of the number to a character
                     sNbr = Mid(sT, 2)
-                    j = Val(sNbr)
-                    sT = Chr(j)
+                    t = Val(sNbr)
+                    sT = Chr(t)
                     ReplaceCharsAR(j) = sT  'Use the Ascii number for the lookup table
                 End If
             End If
