@@ -39,7 +39,7 @@ Partial Public Class frmMain
             pOutReason = "Not On"
             GoTo Leave
         End If
-        RecurringOrderRec = New String(vbTab, UBound(RecurringOrderRetFldsAR))
+        RecurringOrderRec = New String(vbTab, UBound(RecurringOrderRetFldsAR) + 1)
         Dim RecId As String = ""
         ' RecurringOrder query --> step through recurringOrder, to check recurringInstanceId 
         RecurringOrderQuery.Clear()

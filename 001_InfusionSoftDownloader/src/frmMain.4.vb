@@ -164,7 +164,7 @@ Partial Public Class frmMain
         Next
 
         LoadCnt = LoadCnt
-        If DoRecurringOrder Then RecurringOrderRec = New String(CChar(vbTab), UBound(RecurringOrderRetFldsAR)) ': This is to hold the related Recurring Order info.
+        If DoRecurringOrder Then RecurringOrderRec = New String(CChar(vbTab), UBound(RecurringOrderRetFldsAR) + 1) ': This is to hold the related Recurring Order info.
         PaymentRec = New String(CChar(TheDlm), UBound(PaymentRetFldsAR) + UBound(InvoicePaymentRetFldsAR) + 4)
         CreditCardRec = New String(CChar(TheDlm), UBound(CreditCardRetFldsAR) + 1 + LoadCnt + 1)
         CreditCardRec &= CChargeRec

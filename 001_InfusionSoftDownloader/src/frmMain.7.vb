@@ -293,7 +293,7 @@ Partial Public Class frmMain
 
             If DoRecurringOrder AndAlso Not JobStruct Is Nothing Then
                 JobRecurringId = JobStruct("JobRecurringId")
-                RecurringOrderRec = New String(vbTab, UBound(RecurringOrderRetFldsAR))
+                RecurringOrderRec = New String(vbTab, UBound(RecurringOrderRetFldsAR) + 1)
                 If Val(JobRecurringId) > 0 Then
                     If GetSubscriptionRecurringOrder("", "", "", RecurringOrderObj, RecurringOrderStruct, JobRecurringId, "", "") = False Then
                         i = i
@@ -349,7 +349,7 @@ Partial Public Class frmMain
 				TempOrderItemsFnd = Replace(OrderItemRec, vbTab, "").Trim
                 If TempOrderItemsFnd = "" Then
                     If NoDontGetSubscriptions = True Then
-                        OrderItemRec = New String(vbTab, 10)
+                        OrderItemRec = New String(vbTab, UBound(OrderItemRetFldsAR) + 1)
                     Else
                         If GetSubscriptionRecurringOrder(InvoiceItemId, ContactId, ProductID, RecurringOrderObj, RecurringOrderStruct, "", InvoiceInvDate, "") = False Then
                             i = i
@@ -367,7 +367,7 @@ Partial Public Class frmMain
                             OrderItemRec = OrderItemRec & RecurringOrderStruct("BillingAmt").ToString & vbTab
                             OrderItemRec = OrderItemRec & "subcript" & ProductID & vbTab
                             OrderItemRec = OrderItemRec & InvoiceItemId & vbTab
-                            OrderItemRec = OrderItemRec & "S" & vbTab
+                            OrderItemRec = OrderItemRec & "S" & vbTab & vbTab
                         End If
                     End If
                 Else
