@@ -108,7 +108,7 @@ Module TestMain
         StatusIDNGAR = New String(0) {}
         StatusIDOKAR(0) = "0"
         If (ArgsCnt >= 0) Then
-            Call SetArgs(ArgsAR, ArgsCnt)
+            If Not SetArgs(ArgsAR, ArgsCnt) Then CloseEnd()
         End If
         ' Checked after SetArgs, so a PTH argument is what gets tested.
         If Not My.Computer.FileSystem.DirectoryExists(Pth) Then

@@ -35,7 +35,9 @@ Module XMLConverterM
 
         ArgsCnt = -3
         Arg = GetArgs(ArgsAR, Args, ArgsCnt, False, "/") 'arguments are seperated by the "/" Not a space. Just in case some filename has a space in it
-        If ArgsCnt >= 0 Then SetArgs(ArgsAR, ArgsCnt)
+        If ArgsCnt >= 0 Then
+            If Not SetArgs(ArgsAR, ArgsCnt) And ArgsCnt > 0 Then CloseEnd()
+        End If
 
         iniFFn = ProdPath & iniFn
         FnDebug("Main Load check ini " & iniFFn)

@@ -57,8 +57,8 @@ Public Class YahooServicesTests
     End Sub
 
     <Fact>
-    Public Sub UnknownKeyWrites12AndLeavesLaterArgumentsUnapplied()
-        Assert.StartsWith("8, From / start order is zeror From= to=", Run("/PTH=" & WinDir & "/NOSUCHKEY=1/FROM=1001"))
+    Public Sub UnknownKeyWrites12AndEndsTheRun()
+        Assert.Equal("12,Set Args Load wrong parameter NOSUCHKEY", Run("/PTH=" & WinDir & "/NOSUCHKEY=1/FROM=1001"))
         Assert.Contains("Status Write - 12,Set Args Load wrong parameter NOSUCHKEY", File.ReadAllText(Directory.GetFiles(Dir, "DebugObmeLia*.log")(0)))
     End Sub
 
