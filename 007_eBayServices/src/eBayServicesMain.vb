@@ -852,10 +852,10 @@ L0: ' Get Args
                 ToSecsBack = Val(ArgsTempAR(1))
 
             ElseIf UCase(A) = "PTH" Then
-                ' PTH is used with no "\" added, so it needs one. It fills ProdPath only if
+                ' A missing final "\" is added to PTH. It fills ProdPath only if
                 ' ProdPath is still empty, while PRODPATH always overwrites it, so PRODPATH wins
                 ' whatever the order.
-                Pth = ArgsTempAR(1)
+                Pth = SlashAdd(ArgsTempAR(1))
                 If ProdPath = NIL Then
                     ProdPath = Pth
                 End If

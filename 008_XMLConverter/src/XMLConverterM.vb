@@ -1623,7 +1623,7 @@ Err_Renamed:
             If S = "" Then
                 i = i
             ElseIf UCase(S) = "PTH" Then
-                Pth = Replace(i1AR(1), "~", " ")
+                Pth = SlashAdd(Replace(i1AR(1), "~", " "))
                 If ProdPath = "" Then ProdPath = Pth
             ElseIf UCase(S) = "XSLTFILE" Then
                 XSLTFFn = Replace(i1AR(1), "~", " ")
