@@ -638,7 +638,7 @@ Module XMLSoap2VALBEVO
                 DebugFilesCnt = DebugFilesCnt + 1
                 If DoEachFileSeparatelyBol Then
 
-                    If FileNmPtr > 0 Then
+                    If FileNmPtr >= 0 Then
                         FileClose(2)
                         OutputFileOpened = False
                         On Error Resume Next
@@ -677,6 +677,7 @@ Module XMLSoap2VALBEVO
                 End If
             End If
 L4:
+            If XR IsNot Nothing Then XR.Close()
             If FileNmPtr = -1 Then
                 WhereAt = "FileNmPtr "
                 NmsAllAR = NmsAllPerFileAR
@@ -1001,8 +1002,9 @@ L5:
                     If ThisPrefix <> "" And ThisPrefix = MyPref Then
                         TagLast = Mid(TagLast, Len(ThisPrefix) + 2)
                     End If
-                    ' Soap envelope nodes are neither pushed here nor popped at the end tag,
-                    ' because both places use the same test. This keeps iNmLastPerFile balanced.
+                    ' Soap envelope nodes are neither pushed here nor popped at the end tag or as
+                    ' an empty element's pseudo end tag, because all three places use the same
+                    ' test. This keeps iNmLastPerFile balanced.
                     If XR.Name <> Soap And XR.LocalName <> Soap And XR.Prefix <> Soap Then
                         If iNmLastPerFile > UBound(NnmsLastTagPerFileAR) Then
                             ReDim Preserve NnmsLastTagPerFileAR(iNmLastPerFile + 10)
@@ -1156,7 +1158,7 @@ L5:
                         DoBumpBol = True
                     ElseIf XR.IsEmptyElement Then
                         DoBumpBol = True
-                        PseudoEndTagBol = True
+                        PseudoEndTagBol = (XR.Name <> Soap And XR.LocalName <> Soap And XR.Prefix <> Soap)
                     Else
                         DoBumpBol = True
                     End If
@@ -1360,9 +1362,7 @@ L5:
                 HdrWrittenBol = True
             End If
             cs = Join(sar4, vbTab)
-            If cs <> "" _
-                    Or Left(cs, Len(TS10)) <> TS10 _
-                Then
+            If Replace(cs, vbTab, "") <> "" Then
                 If True _
                     Or cs <> xxcs _
                     Then
@@ -1424,6 +1424,7 @@ L0:
         r = XR.AttributeCount
         j = iNmLastPerFile
         For i = 0 To r - 1
+            GrowColumnArrays()
             Rec = XR.Value
             Rec = Replace(Replace(Replace(Rec, vbLf, ""), vbCr, ""), vbTab, "")
             TagLast = XR.Name
@@ -1500,6 +1501,20 @@ L0:
         StatusWrite("16," & Msg)
         End
     End Function
+    Private Sub GrowColumnArrays()
+        Dim a, b As Integer
+        If ThePtr >= UBound(TagLastPerFileAR) Then
+            ReDim Preserve TagLastPerFileAR(ThePtr + 20)
+            ReDim Preserve RecAR(ThePtr + 20)
+            Dim OldARR(,) As String = ItemsRecAR
+            ReDim ItemsRecAR(UBound(ItemsRecAR, 1) + 20, UBound(ItemsRecAR, 2))
+            For a = 0 To UBound(OldARR, 1)
+                For b = 0 To UBound(OldARR, 2)
+                    ItemsRecAR(a, b) = OldARR(a, b)
+                Next
+            Next
+        End If
+    End Sub
 
     ' good working routine, dont screw with it it just works well change warning because it works so well
     Private Function DoStuff() As Boolean

@@ -96,6 +96,17 @@ Public Class ConversionTests
     End Sub
 
     <Fact>
+    Public Sub EmptySoapHeader_LeavesTheOrdersAsTheyAre()
+        File.WriteAllText(App & "Tmpl.XML", Soap(Order("q0", "T", "T", "T:T")))
+        File.WriteAllText(Data & "in.xml", Soap(Order("q0", "1001", "Koln", "A1:2")).Replace("<soap:Body>", "<soap:Header/><soap:Body>"))
+
+        Convert(Args("OrderLineItemItem", "F", ""))
+
+        Assert.Equal({Header, Row("1001", "Koln", "", "A1", "2")}, Rows())
+        Assert.Equal("0,OK", Status())
+    End Sub
+
+    <Fact>
     Public Sub OrdersSplitByOrderNodeName_LaterOrdersKeepTheTemplateColumns()
         Const Tmpl As String = "<?xml version='1.0'?><Orders><Order><OrderID>T</OrderID><City>T</City><Item><SKU>T</SKU><Qty>T</Qty></Item></Order></Orders>"
         File.WriteAllText(App & "Tmpl.XML", Tmpl)
