@@ -418,6 +418,7 @@ L4:
                 fs.Close()
             End If
 
+            NewAA = My.Computer.FileSystem.ReadAllText(TheFFn)
             NewAA = Replace(NewAA, BinZero, "")
             aa = NewAA
             NewAA = ReplaceBadChars(NewAA)
@@ -427,16 +428,13 @@ L4:
                 sarCnt = UBound(sAR)
                 If sarCnt > -1 Then
                     sAR(sarCnt) = "~" & sAR(sarCnt)
-                    Dim BakFFn As String = Join(sAR, ".")
+                    Dim BakFFn As String = Join(sAR, "\")
                     FnDebug("Rename changed file " & BakFFn)
                     If My.Computer.FileSystem.FileExists(BakFFn) Then
                         Kill(BakFFn)
                     End If
                     My.Computer.FileSystem.CopyFile(TheFFn, BakFFn)
-                    FileNo = FreeFile()
-                    FileOpen(FileNo, TheFFn, OpenMode.Output)
-                    Write(FileNo, NewAA)
-                    FileClose(FileNo)
+                    My.Computer.FileSystem.WriteAllText(TheFFn, NewAA, False)
                 End If
                 aa = NewAA
             End If
@@ -460,9 +458,8 @@ L4:
             If (1 = 1) Or (FileNdx > -1) Then
                 If DoTheOrderFile() Then
                     FnDebug("Orders Done OK ")
-                    ' In per-file mode, closing and renaming happen only from the second input
-                    ' file on.
-                    If DoEachFileSeparatelyBol And FileNdx > 0 Then
+                    ' In per-file mode the output is closed and renamed after each input file.
+                    If DoEachFileSeparatelyBol And FileNdx >= 0 Then
                         If OutputFileOpened Then
                             FileClose(2)
                         End If
@@ -489,7 +486,8 @@ L4:
                 End If
             End If
 L3:
-            If FileNdx = -1 Then
+            If XR IsNot Nothing Then XR.Close()
+            If FileNdx = -1 And TagLastPerFileAR IsNot Nothing Then
                 ' the template gives the header tags for the real files
                 TagsFnAR = TagLastPerFileAR
             End If
@@ -898,12 +896,11 @@ L0:
                     myETSar = Split(aa, vbTab)
                     myETSarCnt = UBound(myETSar)
 
+                    ' one set of extra tag headers per extra tag set
+                    For Column = 1 To ExtraTagSets
+                        ExtraTagStr = ExtraTagStr & myETHdrStr & vbTab
+                    Next
                     If iET = 0 Then
-                        ' one set of extra tag headers per extra tag set
-                        For Column = 1 To ExtraTagSets
-                            ExtraTagStr = ExtraTagStr & myETHdrStr & vbTab
-                        Next
-
                         If HaveOrderID < 0 Then
                             For S = 0 To UBound(myETSar)
                                 If myETSar(S) = "" Then Exit For
@@ -1031,7 +1028,7 @@ L0:
 
             HdrWrittenBol = True
             aa = Join(xsar, vbTab)
-            If (aa <> "") Or Left(aa, Len(StrDup(10, vbTab))) <> StrDup(10, vbTab) Then
+            If Replace(aa, vbTab, "") <> "" Then
                 If (1 = 1) Or (aa <> LastRec) Then
                     ' With exactly one order counted, a row is written only in testing, or in
                     ' prefix mode when the current prefix is not q0.
@@ -1240,12 +1237,11 @@ L1:
                 If (Not DontUsePrefixBol And ThisPrefix <> SavePrefix And ThisPrefix <> "" And SavePrefix.StartsWith(OrderPrefix)) Or
                    (DontUsePrefixBol And XR.Name = OrderNodeName) Then
                     ' end of an order, write its rows
-                    If WriteRecs() Then
-                        ' ReDim without Preserve keeps the sizes but empties every value, so
-                        ' the next order starts from a blank record.
-                        ReDim RecAR(UBound(RecAR))
-                        ReDim ItemsRecAR(UBound(ItemsRecAR, 1), UBound(ItemsRecAR, 2))
-                    End If
+                    WriteRecs()
+                    ' ReDim without Preserve keeps the sizes but empties every value, so
+                    ' the next order starts from a blank record.
+                    ReDim RecAR(UBound(RecAR))
+                    ReDim ItemsRecAR(UBound(ItemsRecAR, 1), UBound(ItemsRecAR, 2))
                     ItemsCnt = -1
                     ' StartPtr holds the column of the first order node, so each new order
                     ' starts writing at that column.
