@@ -118,6 +118,16 @@ Public Class XMLConverterTests
         Assert.Equal(itemValue, Cell(rows, 1, itemLabel))
     End Sub
 
+    ' cells after a repeated group stay under their labels: eMonsho with one address, Shopify's line-item name
+    <Fact>
+    Public Sub CellsAfterTheRepeatedGroupsStayUnderTheirLabels()
+        Dim rows = Convert("<OrderDetails><orderId>O8</orderId><products><Product><productCode>P8</productCode></Product></products><addresses><Address><city>Leeds</city></Address></addresses>" &
+            "<Contact_RetrieveByEntityIDResult><phoneNos><PhoneNo><phoneNo>555</phoneNo></PhoneNo></phoneNos></Contact_RetrieveByEntityIDResult></OrderDetails>", "XSLTNAME=eMonsho")
+        Assert.Equal({"Leeds", "", "555"}, {"City", "City_2", "phoneNo_1"}.Select(Function(c) Cell(rows, 1, c)))
+        rows = Convert("<AaaTeXFrame><orders><order><number>1001</number><line-items><line-item><name>Mug - Red</name><sku>M1</sku></line-item></line-items></order></orders></AaaTeXFrame>", "XSLTNAME=Shopify")
+        Assert.Equal("Mug - Red", rows(1)(Array.LastIndexOf(rows(0), "name")))
+    End Sub
+
     <Fact>
     Public Sub XsltFileWithoutExtensionGetsDotXslt()
         Write("mine.XSLT", "<xsl:stylesheet version=""1.0"" xmlns:xsl=""http://www.w3.org/1999/XSL/Transform""><xsl:template match=""/"">" &
