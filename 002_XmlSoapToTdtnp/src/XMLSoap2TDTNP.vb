@@ -415,7 +415,7 @@ Module XMLSoap2TDTNP
                 End
                 Exit Sub
             End If
-            s = NIL
+            s = My.Computer.FileSystem.ReadAllText(TheFFn)
             Dim SSWork As String = ""
             SSWork = s
             i = 1
@@ -437,12 +437,12 @@ Module XMLSoap2TDTNP
                 sarCnt = UBound(sAR)
                 If sarCnt > -1 Then
                     sAR(sarCnt) = "~" & sAR(sarCnt)
-                    Dim TheFFnNew As String = Join(sAR, ".")
+                    Dim TheFFnNew As String = Join(sAR, BackSlash)
 
                     FnDebug("Rename changed file " & TheFFnNew)
                     My.Computer.FileSystem.CopyFile(TheFFn, TheFFnNew)
                 End If
-                f = New FileStream(TheFFn, FileMode.Open, FileAccess.Write)
+                f = New FileStream(TheFFn, FileMode.Create, FileAccess.Write)
 
                 x = New StreamWriter(f)
                 x.Write(SSWork)
@@ -466,9 +466,9 @@ Module XMLSoap2TDTNP
             Dim DebFnBol As Boolean = DoTheOrderFile()
             If DebFnBol = True Then
                 FnDebug("Orders Done OK ")
-                ' Separate mode closes and renames only after files with j > 0. The next file
+                ' Separate mode closes and renames after each input file. The next file
                 ' reopens the ~ name and writes a fresh header.
-                If DoEachFileSeparatelyBol = True And j > 0 Then
+                If DoEachFileSeparatelyBol = True And j >= 0 Then
                     FileClose(2)
                     OutputFileOpened = False
                     'rename the file I put a ~ in front of the OutFnXXX
@@ -492,7 +492,8 @@ Module XMLSoap2TDTNP
                 If StopOnErr Then Exit Sub
             End If
 SkipTemplate:
-            If j = -1 Then    'This was a dummy run thru the CHannnel Adv Template.xmls which started with the first record of the first file 
+            If XR IsNot Nothing Then XR.Close()
+            If j = -1 And TagLastPerFileAR IsNot Nothing Then    'This was a dummy run thru the CHannnel Adv Template.xmls which started with the first record of the first file 
                 i = ThePtr
                 TagsFnAR = TagLastPerFileAR
             End If
@@ -612,7 +613,7 @@ OutFileErr:
             End If
 
             TheRec = Join(RecX, Tab)
-            If TheRec <> NIL Or Left(TheRec, Len(TS10)) <> TS10 Then
+            If Replace(TheRec, Tab, NIL) <> NIL Then
                 If 1 Or TheRec <> LastTheRec Then
                     LfPos = InStr(TheRec, vbLf)
                     If LfPos > 0 Then LfPos = LfPos    '' Being Passed Commas in data
@@ -740,12 +741,11 @@ Err:
                 ' and the end element named OrderNodeName. Because ItemsCnt is reset to -1 below,
                 ' only the first of two back-to-back calls writes rows.
                 If DontUsePrefixBol = False And ThisPrefix <> SavePrefix And ThisPrefix <> NIL And Left(SavePrefix, Len(OrderPrefix)) = OrderPrefix Or DontUsePrefixBol = True And XR.Name = OrderNodeName Then
-                    If WriteRecs() Then
-                        ' ReDim without Preserve empties both arrays, so values from one order
-                        ' never carry into the next. Each written order grows them by one.
-                        ReDim RecAR(UBound(RecAR) + 1)
-                        ReDim ItemsRecAR(UBound(ItemsRecAR, 1) + 1, UBound(ItemsRecAR, 2) + 1)
-                    End If
+                    WriteRecs()
+                    ' ReDim without Preserve empties both arrays, so values from one order
+                    ' never carry into the next. Each boundary grows them by one.
+                    ReDim RecAR(UBound(RecAR) + 1)
+                    ReDim ItemsRecAR(UBound(ItemsRecAR, 1) + 1, UBound(ItemsRecAR, 2) + 1)
                     ItemsCnt = -1
                     If StartPtr > 0 Then ThePtr = StartPtr
 
