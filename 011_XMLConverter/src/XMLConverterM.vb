@@ -84,11 +84,11 @@ Module XMLConverterM
         ArgsCnt = -3
         'embedded the Pth in the args string for backward compatability
         htm = GetArgs(ArgsAR, Args, ArgsCnt, False, "/")
-        ' Only a count of zero or more goes on to SetArgs. The Boolean that SetArgs returns is not
-        ' used here, so a rejected parameter shows only in the status line that SetArgs writes.
+        ' Only a count of zero or more goes on to SetArgs. A rejected parameter on the command line
+        ' ends the run, with the status line that SetArgs writes.
         If ArgsCnt < 0 Then
         Else
-            SetArgs(ArgsAR, ArgsCnt)
+            If Not SetArgs(ArgsAR, ArgsCnt) And ArgsCnt > 0 Then CloseEnd()
         End If
 
         ' XSLTHouseKeeper must succeed before any stylesheet is chosen. If it fails, the reason it
@@ -764,11 +764,11 @@ Module XMLConverterM
                             "<xsl:text>type&#x9;</xsl:text>" & vbNewLine &
                             "<xsl:text>&#xD;&#xA;</xsl:text>" & vbNewLine &
                             "<xsl:for-each select=""//response/invoice/lines/line"">" & vbNewLine &
-                            "<xsl:value-of select=""line_id""/><xsl:text>&#x9;</xsl:text>" & vbNewLine &
                             "<xsl:value-of select=""../../invoice_id""/><xsl:text>&#x9;</xsl:text>" & vbNewLine &
                             "<xsl:value-of select=""../../number""/><xsl:text>&#x9;</xsl:text>" & vbNewLine &
                             "<xsl:value-of select=""../../client_id""/><xsl:text>&#x9;</xsl:text>" & vbNewLine &
                             "<xsl:value-of select=""../../contacts""/><xsl:text>&#x9;</xsl:text>" & vbNewLine &
+                            "<xsl:value-of select=""../../contacts/contact""/><xsl:text>&#x9;</xsl:text>" & vbNewLine &
                             "<xsl:value-of select=""../../contact_id""/><xsl:text>&#x9;</xsl:text>" & vbNewLine &
                             "<xsl:value-of select=""../../recurring_id""/><xsl:text>&#x9;</xsl:text>" & vbNewLine &
                             "<xsl:value-of select=""../../organization""/><xsl:text>&#x9;</xsl:text>" & vbNewLine &
