@@ -1,6 +1,6 @@
 Imports Xunit
 
-' Job 3 of issue 2, begun behind the launch-code check in GetArgs: each test sets the
+' The conversion, begun behind the launch-code check in GetArgs: each test sets the
 ' module state through SetArgs (as Main does after the check) and calls the routines
 ' Main calls: XSLTHouseKeeper, XSLTGetIt, DoXSLT; or, in a child process (Run), the rest of
 ' Main, DoTheConversion, which ends the process.

@@ -1,7 +1,7 @@
 Imports Xunit
 Imports M = XMLSoap2TDTNP.XMLSoap2TDTNP
 
-' Issue 2, job 1, begun behind the key check in Main: each test sets the module state that Main
+' The conversion, begun behind the key check in Main: each test sets the module state that Main
 ' sets from the arguments after the check and calls DoTheFiles, the rest of Main. Each test works
 ' in its own folder <root>\<name>\Data; the program splits paths on \ (MONO_IOMAP=all). Folders
 ' stay until the run ends, as FnDebug keeps the first log path.

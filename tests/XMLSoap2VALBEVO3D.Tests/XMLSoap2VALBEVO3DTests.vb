@@ -2,7 +2,7 @@ Imports Xunit
 Imports N = XMLSoap2TDTNP.XMLSoap2TDTNP
 Imports D3 = XMLSoap2VALBEVO3D.XMLSoap2VALBEVO3D
 
-' Issue 3, begun behind the key check in Main: SetArgs sets the module state that Main sets from
+' The conversion, begun behind the key check in Main: SetArgs sets the module state that Main sets from
 ' the arguments after the check (most of it in 009's module, which 010 shares) and DoTheFiles, the
 ' rest of Main, follows. The program runs once a process (Static locals, End on errors), so each
 ' run is the child process Child, this assembly run by mono. Paths are split on \ (MONO_IOMAP=all).
