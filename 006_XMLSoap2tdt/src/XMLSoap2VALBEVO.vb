@@ -1501,6 +1501,10 @@ L0:
         StatusWrite("16," & Msg)
         End
     End Function
+    ' ReDim Preserve can only resize the last dimension of a two-dimensional array, so
+    ' ItemsRecAR is rebuilt with 20 more columns and the old values are copied in by hand.
+    ' RecAR and TagLastPerFileAR grow by the same 20, which keeps their upper bounds equal to
+    ' ItemsRecAR's first dimension. WriteRecs relies on that.
     Private Sub GrowColumnArrays()
         Dim a, b As Integer
         If ThePtr >= UBound(TagLastPerFileAR) Then
@@ -1529,32 +1533,8 @@ L0:
         Dim sJoin As String
         Dim ibump As Integer
         Dim ip As Short
-        Dim istrib As Integer
 
-        ' ReDim Preserve can only resize the last dimension of a two-dimensional array, so
-        ' ItemsRecAR is rebuilt with 20 more columns and the old values are copied in by hand.
-        ' RecAR and TagLastPerFileAR grow by the same 20, which keeps their upper bounds equal to
-        ' ItemsRecAR's first dimension. WriteRecs relies on that.
-        If ThePtr >= UBound(TagLastPerFileAR) Then
-            ReDim Preserve TagLastPerFileAR(ThePtr + 20)
-            ReDim Preserve RecAR(ThePtr + 20)
-            Dim ItemsRecARdS As String(,)
-            Dim cols As Integer
-            Dim rows As Integer
-
-            cols = UBound(ItemsRecAR, 1)
-            rows = UBound(ItemsRecAR, 2)
-
-            ItemsRecARdS = ItemsRecAR
-            ReDim ItemsRecAR(UBound(ItemsRecAR) + 20, UBound(ItemsRecAR, 2))
-
-            For istrib = 0 To cols
-                For i = 0 To rows
-                    ItemsRecAR(istrib, i) = ItemsRecARdS(istrib, i)
-                Next
-            Next
-
-        End If
+        GrowColumnArrays()
         ' Line breaks and tabs are removed from each value, so one value can never split a row or
         ' shift the columns.
         Rec = Replace(Replace(Replace(Rec, vbLf, ""), vbCr, ""), vbTab, "")

@@ -1468,17 +1468,7 @@ ErrX:
         Dim FullTag As String
 
         '   Grow the arrays when needed
-        If ThePtr >= UBound(TagLastPerFileAR) Then
-            ReDim Preserve TagLastPerFileAR(ThePtr + 20)
-            ReDim Preserve RecAR(ThePtr + 20)
-            Dim OldARR(,) As String = ItemsRecAR
-            ReDim ItemsRecAR(UBound(ItemsRecAR, 1) + 20, UBound(ItemsRecAR, 2))
-            For i = 0 To UBound(OldARR, 1)  'the range of items parsed in the file
-                For i2 = 0 To UBound(OldARR, 2)
-                    ItemsRecAR(i, i2) = OldARR(i, i2)
-                Next
-            Next
-        End If
+        GrowColumnArrays()
         ' Removes LF, CR and tabs so a value cannot break the tab-separated row.
         Rec = Replace(Replace(Replace(Rec, vbLf, ""), vbCr, ""), vbTab, "")
         If ThePtr >= 11 Then k = k
