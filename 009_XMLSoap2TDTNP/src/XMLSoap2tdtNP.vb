@@ -853,6 +853,9 @@ PrjErr:
                 If DoEachFileSeparatelyBol And FileNdx >= 0 Then
                     FileClose(2)
                     OutputFileOpened = False
+                    ' Each input after the first gets its own numbered name, e.g. "out1.valbevo".
+                    If FileNdx > 0 Then OutFnDone = OutFnNoExt & FileNdx & "." & OutFnExt : OutFFnDone = Pth & OutFnDone
+                    If FileNdx > 0 And My.Computer.FileSystem.FileExists(OutFFnDone) Then Kill(OutFFnDone)
                     On Error Resume Next
                     ' Rename errors are caught locally, so a failed rename becomes status 20
                     ' instead of reaching PrjErr.

@@ -96,18 +96,29 @@ Public Class XMLSoap2TDTNPTests
     End Sub
 
     ' names-file mode: every listed file goes into the one output under the template's header,
-    ' so the second file's orders line up with the first's
-    <Fact>
-    Public Sub ListedFilesShareOneOutputAndHeader()
-        SetArgs("names", "names.txt")
+    ' so the second file's orders line up with the first's; in per-file mode each file gets its
+    ' own output, the later ones numbered
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub ListedFilesShareOneOutputOrGetOneEach(eachFile As Boolean)
+        SetArgs("names" & eachFile, "names.txt")
+        M.DoEachFileSeparatelyBol = eachFile
         IO.File.WriteAllText(Dir & "ChannelAdvisorsTemplate.XML", Template)
         Write("a.xml", Orders)
         Write("b.xml", Orders.Replace("1001", "2001").Replace("1002", "2002"))
         IO.File.WriteAllText(Dir & "names.txt", M.Pth & "a.xml" & vbCrLf & vbCrLf & M.Pth & "b.xml" & vbCrLf)
         Dim rows = Run()
-        Assert.Equal(7, rows.Length)
-        Assert.Equal({"1001", "1001", "1002", "2001", "2001", "2002"}, rows.Skip(1).Select(Function(r) r(2)))
-        Assert.Equal({"York", "C3"}, Cells(rows(6), 3, 6))
+        If eachFile Then
+            Assert.Equal({"1001", "1001", "1002"}, rows.Skip(1).Select(Function(r) r(2)))
+            Assert.Equal(4, IO.File.ReadAllLines(Dir & "out1.valbevo").Length)
+            Assert.Equal("2001", IO.File.ReadAllLines(Dir & "out1.valbevo")(1).Split(vbTab)(2))
+            Assert.False(IO.File.Exists(Dir & "~out.valbevo"))
+        Else
+            Assert.Equal(7, rows.Length)
+            Assert.Equal({"1001", "1001", "1002", "2001", "2001", "2002"}, rows.Skip(1).Select(Function(r) r(2)))
+            Assert.Equal({"York", "C3"}, Cells(rows(6), 3, 6))
+        End If
         Assert.Equal("0,OK", Status())
     End Sub
 
