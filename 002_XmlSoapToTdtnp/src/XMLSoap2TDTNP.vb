@@ -471,6 +471,9 @@ Module XMLSoap2TDTNP
                 If DoEachFileSeparatelyBol = True And j >= 0 Then
                     FileClose(2)
                     OutputFileOpened = False
+                    ' Each input after the first gets its own numbered name, e.g. "out1.valbevo".
+                    If j > 0 Then OutFFnDone = Pth & OutFnNoExt & j & "." & OutFnExt
+                    If j > 0 And My.Computer.FileSystem.FileExists(OutFFnDone) Then Kill(OutFFnDone)
                     'rename the file I put a ~ in front of the OutFnXXX
                     On Error Resume Next
                     My.Computer.FileSystem.MoveFile(OutFFn, OutFFnDone)

@@ -641,6 +641,9 @@ Module XMLSoap2VALBEVO
                     If FileNmPtr >= 0 Then
                         FileClose(2)
                         OutputFileOpened = False
+                        ' Each input after the first gets its own numbered name, e.g. "out1.valbevo".
+                        If FileNmPtr > 0 Then OutFFnDone = DataPath & OutFnNoExt & FileNmPtr & "." & OutFnExt
+                        If FileNmPtr > 0 And My.Computer.FileSystem.FileExists(OutFFnDone) Then Kill(OutFFnDone)
                         On Error Resume Next
                         ' Errors are trapped here so a failed rename becomes status 20 instead of
                         ' going to the general handler.

@@ -731,6 +731,9 @@ Module XMLSoap2VALBEVO
                     If DoEachFileSeparatelyBol And k >= 0 Then
                         FileClose(2)
                         OutputFileOpened = False
+                        ' Each input after the first gets its own numbered name, e.g. "out1.valbevo".
+                        If k > 0 Then OutFFnDone = DataPath & OutFnNoExt & k & "." & OutFnExt
+                        If k > 0 And My.Computer.FileSystem.FileExists(OutFFnDone) Then Kill(OutFFnDone)
                         On Error Resume Next
                         SysFileObj.MoveFile(OutFFn, OutFFnDone)
                         Ern = Err.Number : Erd = Err.Description

@@ -169,4 +169,21 @@ Public Class ConversionTests
         Assert.False(File.Exists(Data & "out.valbevo"))
     End Sub
 
+    ' Separate files (arguments 3-4): each input of the names file gets its own output, the later ones numbered.
+    <Fact>
+    Public Sub SeparateFiles_EachListedInputGetsItsOwnOutput()
+        File.WriteAllText(App & "Tmpl.XML", Soap(Order("q0", "T", "T", "T:T")))
+        File.WriteAllText(Data & "in.xml", Soap(Order("q0", "1001", "Paris", "A1:2")))
+        File.WriteAllText(Data & "b.xml", Soap(Order("q0", "2001", "Rome", "B1:5")))
+        File.WriteAllText(Data & "c.xml", Soap(Order("q0", "3001", "Oslo", "C1:1")))
+        File.WriteAllText(Data & "names.txt", String.Join(vbCrLf, Win(Data & "in.xml"), Win(Data & "b.xml"), Win(Data & "c.xml")))
+
+        Convert(Args("OrderLineItemItem", "F", "").Replace(",,F,Order", "," & Win(Data & "names.txt") & ",T,Order"))
+
+        Assert.Equal(Row("1001", "Paris", "", "A1", "2"), Rows()(1))
+        Assert.Equal(Row("2001", "Rome", "", "B1", "5"), File.ReadAllLines(Data & "out1.valbevo")(1).TrimEnd(ChrW(9)))
+        Assert.Equal(Row("3001", "Oslo", "", "C1", "1"), File.ReadAllLines(Data & "out2.valbevo")(1).TrimEnd(ChrW(9)))
+        Assert.Equal("0,OK", Status())
+    End Sub
+
 End Class
