@@ -2683,9 +2683,9 @@ PrjErr:
         TagToGet = HdrTag & Mid(pXML, k + 1, k1 - k - 1) & HistoryNeedsAttrHdr
 
         ' Each chunk runs from StartPtr to the end of the second "</Question>" found after it. The
-        ' loop ends when only the literal text "</CheckoutQuestions>" remains or when no second
+        ' loop ends when only the block's closing tag (spaces aside) remains or when no second
         ' closing tag follows. A remainder with no "</Question>" at all goes to PlhErr. Main has
-        ' already removed line breaks, so that literal comparison is not disturbed by them.
+        ' already removed line breaks, so that comparison is not disturbed by them.
         Do Until StartPtr = 0 Or StartPtr > Len(pXML)
             EndPtr = InStr(StartPtr, pXML, t)
 
@@ -2701,7 +2701,7 @@ PrjErr:
                     k1L = k1L + 1
                 End If
                 StartPtr = k2
-                If Mid(pXML, StartPtr) = "</CheckoutQuestions>" Then
+                If Trim(Mid(pXML, StartPtr)) = TagTo Then
                     Exit Do
                 End If
 

@@ -1937,9 +1937,9 @@ L0:
                         QuestCnt = QuestCnt + 1
                     End If
                     Ptr0 = QEndPtr
-                    ' The loop ends when only the group's closing tag is left, or when no
-                    ' further closing question tag is found (Ptr0 = 0).
-                    If Mid(pXML, Ptr0) = "</CheckoutQuestions>" Then
+                    ' The loop ends when only the group's closing tag (spaces aside) is left, or
+                    ' when no further closing question tag is found (Ptr0 = 0).
+                    If Trim(Mid(pXML, Ptr0)) = pBegEnd & NodeLastDataName & pEnd Then
                         Exit While
                     End If
                 Else

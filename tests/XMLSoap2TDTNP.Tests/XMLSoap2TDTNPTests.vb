@@ -130,7 +130,7 @@ Public Class XMLSoap2TDTNPTests
         Write("t.xml", Template.Replace("q0:", "").Replace(" xmlns:q0=""urn:o""", ""))
         Write("orders.xml", Orders.Replace("q0:", "").Replace("q1:", "").Replace(" xmlns:q0=""urn:o"" xmlns:q1=""urn:o""", "").Replace("<City>Leeds</City>",
             "<City>Leeds</City><CheckoutQuestions><Question><Question>Gift</Question><Answer>Yes</Answer></Question>" &
-            "<Question><Question>Note</Question><Answer>Hi</Answer></Question></CheckoutQuestions>"))
+            "<Question><Question>Note</Question><Answer>Hi</Answer></Question>" & vbCrLf & "  </CheckoutQuestions>"))
         Dim rows = Run()
 
         Assert.Equal(4, rows.Length)

@@ -18,7 +18,7 @@ Public Class XMLSoap2VALBEVO3DTests
         "<Items><OrderLineItemItem><SKU>A1</SKU><Qty>2</Qty></OrderLineItemItem>" & vbCrLf &
         "<OrderLineItemItem><SKU>B2</SKU><Qty>1</Qty></OrderLineItemItem></Items></Order>" & vbCrLf &
         "<Order><OrderID>1002</OrderID><City>York</City>" & vbCrLf &
-        "<CheckoutQuestions><Question><Question>Wrap</Question><Answer>No</Answer></Question></CheckoutQuestions>" & vbCrLf &
+        "<CheckoutQuestions><Question><Question>Wrap</Question><Answer>No</Answer></Question>" & vbCrLf & "  </CheckoutQuestions>" & vbCrLf &
         "<Items><OrderLineItemItem><SKU>C3</SKU><Qty>5</Qty></OrderLineItemItem></Items></Order>"
 
     ' Main after the check, for key,<dir>\Data\orders,<dir>\Data\out,,F,,,,,,,F,,t.xml,,T,<nodeName>,,
