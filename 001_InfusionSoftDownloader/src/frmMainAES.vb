@@ -27,12 +27,12 @@ Partial Public Class frmMain
                 Call ThrottlingB4("SyncI00001_1 ")
                 RetB = TheInterface.SetInvoiceSyncStatus(APIKey, sAR(2), sAR(3))
                 Call ThrottlingAfter()
-                Call StatusWrite(CStr(RetB * 8) & ", " & InpStr)
+                Call StatusWrite(If(RetB, "0", "8") & ", " & InpStr)
             ElseIf sAR(0) = "PaymentSync" Then
                 Call ThrottlingB4("SyncP00001_1 ")
                 RetB = TheInterface.SetPaymentSyncStatus(APIKey, sAR(2), sAR(3))
                 Call ThrottlingAfter()
-                Call StatusWrite(CStr(RetB * 8) & ", " & InpStr)
+                Call StatusWrite(If(RetB, "0", "8") & ", " & InpStr)
 
             ElseIf sAR(0) = "CLOSE" Then
                 Call StatusWrite("0," & InpStr)

@@ -115,7 +115,7 @@ Public Class JobTests
             Threading.Thread.Sleep(300)
             Windows.Forms.Application.DoEvents()
             File.Delete(AidFile)
-            Assert.StartsWith("-8, " & Line.Substring(0, 11), Status())
+            Assert.StartsWith("0, " & Line.Substring(0, 11), Status())
         Next
         CommonStub.WatchFolder.EnableRaisingEvents = False
         Assert.Equal({"Invoice 2 True", "Payment 1 True"}, Server.SyncLog)
