@@ -22,7 +22,7 @@ Partial Public Class frmMain
 
         sAR = Split(InpStr, vbTab)
         sarCnt = UBound(sAR)
-        If (sarCnt >= 2) Then
+        If (sarCnt >= 3) Then
             If sAR(0) = "InvoiceSync" Then
                 Call ThrottlingB4("SyncI00001_1 ")
                 RetB = TheInterface.SetInvoiceSyncStatus(APIKey, sAR(2), sAR(3))

@@ -101,21 +101,24 @@ Public Class JobTests
     Public Sub Monitor_AidFilesSetTheSyncStatus()
         Dim WatchDir As String = Configuration.ConfigurationManager.AppSettings("WatchFolder")
         Directory.CreateDirectory(WatchDir)
-        LoadForm("MONITOR=Y/TIMEOUT=3600/LoadJobs=False/LoadInvoiceItems=False")
+        Dim Form = LoadForm("MONITOR=Y/TIMEOUT=3600/LoadJobs=False/LoadInvoiceItems=False")
 
-        For Each Line In {"InvoiceSync" & vbTab & "x" & vbTab & "2" & vbTab & "True", "PaymentSync" & vbTab & "x" & vbTab & "1" & vbTab & "True"}
+        ' each line and the status it leaves: 0 when the flag is set, nothing new for a line short of its
+        ' status field; after each the idle countdown runs again
+        For Each LineAndStatus In {({"InvoiceSync" & vbTab & "x" & vbTab & "2" & vbTab & "True", "0, InvoiceSync"}),
+                                   ({"PaymentSync" & vbTab & "x" & vbTab & "1" & vbTab & "True", "0, PaymentSync"}),
+                                   ({"InvoiceSync" & vbTab & "x" & vbTab & "3", "0, PaymentSync"})}
             Dim AidFile As String = Path.Combine(WatchDir, Guid.NewGuid().ToString("N") & ".AID")
-            Dim Count As Integer = Server.SyncLog.Count
-            File.WriteAllText(AidFile, Line)
+            BaseMod.TimeToEndRunning = 60
+            File.WriteAllText(AidFile, LineAndStatus(0))
             For Wait = 1 To 100
-                If Server.SyncLog.Count > Count Then Exit For
+                If BaseMod.TimeToEndRunning > 60 Then Exit For
                 Threading.Thread.Sleep(100)
                 Windows.Forms.Application.DoEvents()
             Next
-            Threading.Thread.Sleep(300)
-            Windows.Forms.Application.DoEvents()
             File.Delete(AidFile)
-            Assert.StartsWith("0, " & Line.Substring(0, 11), Status())
+            Assert.True(Form.Timer1.Enabled)
+            Assert.StartsWith(LineAndStatus(1), Status())
         Next
         CommonStub.WatchFolder.EnableRaisingEvents = False
         Assert.Equal({"Invoice 2 True", "Payment 1 True"}, Server.SyncLog)
