@@ -14,6 +14,7 @@ Partial Public Class frmMain
         Dim FileStr As TextReader = New StreamReader(pFFn)
         Dim InpStr As String
         Dim CommandE As String
+        On Error Resume Next    'a sync call that faults leaves RetB False, so its status is written as a failure
 
         Timer1.Enabled = False    'stop the timer so it does not come in while processing
 

@@ -103,11 +103,12 @@ Public Class JobTests
         Directory.CreateDirectory(WatchDir)
         Dim Form = LoadForm("MONITOR=Y/TIMEOUT=3600/LoadJobs=False/LoadInvoiceItems=False")
 
-        ' each line and the status it leaves: 0 when the flag is set, nothing new for a line short of its
-        ' status field; after each the idle countdown runs again
+        ' each line and the status it leaves: 0 when the flag is set, 8 when the call fails (an unknown id),
+        ' nothing new for a line short of its status field; after each the idle countdown runs again
         For Each LineAndStatus In {({"InvoiceSync" & vbTab & "x" & vbTab & "2" & vbTab & "True", "0, InvoiceSync"}),
                                    ({"PaymentSync" & vbTab & "x" & vbTab & "1" & vbTab & "True", "0, PaymentSync"}),
-                                   ({"InvoiceSync" & vbTab & "x" & vbTab & "3", "0, PaymentSync"})}
+                                   ({"InvoiceSync" & vbTab & "x" & vbTab & "3", "0, PaymentSync"}),
+                                   ({"InvoiceSync" & vbTab & "x" & vbTab & "99" & vbTab & "True", "8, InvoiceSync"})}
             Dim AidFile As String = Path.Combine(WatchDir, Guid.NewGuid().ToString("N") & ".AID")
             BaseMod.TimeToEndRunning = 60
             File.WriteAllText(AidFile, LineAndStatus(0))
