@@ -360,6 +360,7 @@ DoPaymentProcess:
                                     Else
 
                                         PayOld = True
+                                        PaymentRetStruct4Credit = PaymentRetStruct6Refund
 
                                         If TempPayAmt = -RefundPayAmt Then
                                             LoadCnt = LoadCnt
@@ -375,6 +376,7 @@ DoPaymentProcess:
                             End If
                             LoadCnt = LoadCnt
                         Next
+                        If PayOld Then PaymentRetStruct6Refund = PaymentRetStruct4Credit 'the credit matched, not the loop's last payment
 
                     End If
 

@@ -28,6 +28,7 @@ Public Class JobTests
         CommonStub.Args = "/pth=" & Pth & "/StayOpenAfterRun/" & args
         CommonStub.ErrsNdx = 0
         CommonStub.StatusFFn = ""
+        InfusionSoftDownloaderM.TheStatusWriteMsg = ""
         InfusionSoftDownloaderM.HouseKeeper()
         BaseMod.APIKey = Server.Key
         Dim Form As frmMain = Global.InfusionSoftDownloader.My.MyProject.Forms.frmMain
@@ -87,6 +88,21 @@ Public Class JobTests
         Dim Header = Lines(0).Split(vbTab)
         Assert.All(Lines, Sub(Line) Assert.Equal(Header.Length, Line.Split(vbTab).Length))
         Assert.Equal("4242", Lines(1).Split(vbTab)(Array.IndexOf(Header, "CreditCardLast4")))
+    End Sub
+
+    <Fact>
+    Public Sub Run_RefundWithoutInvoiceIdTakesItsCreditsInvoice()
+        ' contact 11 on 12/02: a credit of part of a refund, then the refund (no invoice id)
+        Dim Payment = Function(Id As Integer, Amt As Double, Type As String, Note As String, Inv As Integer) New CookComputing.XmlRpc.XmlRpcStruct From {
+            {"Id", Id}, {"PayDate", New Date(2026, 12, 2, 12, 0, 0)}, {"UserId", 1}, {"PayAmt", Amt}, {"PayType", Type}, {"ContactId", 11},
+            {"PayNote", Note}, {"InvoiceId", Inv}, {"RefundId", 0}, {"ChargeId", 0}, {"Commission", 0}, {"Synced", 0}}
+        Server.Tables("Payment").InsertRange(2, {Payment(4, 3.0, "Credit", "Store credit", 2), Payment(5, -5.0, "Refund", "Refund", 0)})
+        LoadForm("Run/OutFFN=" & Pth & "out.txt/FROMDate=2026-12-01/TODATE=2026-12-02")
+
+        Dim Lines = File.ReadAllLines(Dir & "out.txt")
+        Dim Header = Lines(0).Split(vbTab)
+        Dim Refund = Lines.Single(Function(Line) Line.StartsWith("5" & vbTab)).Split(vbTab)
+        Assert.Equal("2", Refund(Array.IndexOf(Header, "InvoiceId")))
     End Sub
 
     <Fact>
