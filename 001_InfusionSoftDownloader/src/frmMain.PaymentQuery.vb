@@ -154,7 +154,7 @@ Partial Public Class frmMain
                     PaymentChargeIdAR(PayCnt1) = PaymentRetStruct("ChargeId")
                     If PaymentChargeIdAR(PayCnt1) = "30134" Then LoadCnt = LoadCnt
                     If PayRefInvoiceIdAR(PayCnt1) = "0" Then
-                        ConInvoiceId = GetInvoiceIdFromPayNote(PaymentID1, , pOutReason)
+                        ConInvoiceId = GetInvoiceIdFromPayNote(CurPaymentId, , pOutReason)
                         TheInvoiceId = ConInvoiceId
                         PayRefInvoiceIdAR(PayCnt1) = ConInvoiceId
                     End If
@@ -428,7 +428,7 @@ CheckPayOtherProcess:
                 TheInvoiceId = ConInvoiceId
                 If CurPaymentId = "30806" Then LoadCnt = LoadCnt
                 If Val(ConInvoiceId) = 0 Then
-                    ConInvoiceId = GetInvoiceIdFromPayNote(PaymentID1, , pOutReason)
+                    ConInvoiceId = GetInvoiceIdFromPayNote(CurPaymentId, , pOutReason)
                     TheInvoiceId = ConInvoiceId
                 End If
                 ContactId = pContactId

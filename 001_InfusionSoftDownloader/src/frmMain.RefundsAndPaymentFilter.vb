@@ -106,7 +106,7 @@ NextRefundPage:
                 Ndx = Ndx
             End If
             If Val(TempID) = 0 Then
-                TempID = GetInvoiceIdFromPayNote("", Nothing, pOutReason)
+                TempID = GetInvoiceIdFromPayNote(tmpPymtId, Nothing, pOutReason)
                 TheInvoiceId = TempID
             End If
             TempContactId = pContactId

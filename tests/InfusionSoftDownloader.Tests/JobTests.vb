@@ -91,18 +91,20 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Run_RefundWithoutInvoiceIdTakesItsCreditsInvoice()
-        ' contact 11 on 12/02: a credit of part of a refund, then the refund (no invoice id)
+    Public Sub Run_RefundAndAutoChargeWithoutInvoiceIdFindTheirOwn()
+        ' contact 11 on 12/02: a credit of part of a refund, the refund (no invoice id), an auto-charge naming two invoices
         Dim Payment = Function(Id As Integer, Amt As Double, Type As String, Note As String, Inv As Integer) New CookComputing.XmlRpc.XmlRpcStruct From {
             {"Id", Id}, {"PayDate", New Date(2026, 12, 2, 12, 0, 0)}, {"UserId", 1}, {"PayAmt", Amt}, {"PayType", Type}, {"ContactId", 11},
             {"PayNote", Note}, {"InvoiceId", Inv}, {"RefundId", 0}, {"ChargeId", 0}, {"Commission", 0}, {"Synced", 0}}
-        Server.Tables("Payment").InsertRange(2, {Payment(4, 3.0, "Credit", "Store credit", 2), Payment(5, -5.0, "Refund", "Refund", 0)})
+        Server.Tables("Payment").InsertRange(2, {Payment(4, 3.0, "Credit", "Store credit", 2), Payment(5, -5.0, "Refund", "Refund", 0),
+                                                 Payment(6, 7.0, "Credit Card", "Auto-charge for Invoice #2, Invoice #3", 0)})
         LoadForm("Run/OutFFN=" & Pth & "out.txt/FROMDate=2026-12-01/TODATE=2026-12-02")
 
         Dim Lines = File.ReadAllLines(Dir & "out.txt")
         Dim Header = Lines(0).Split(vbTab)
         Dim Refund = Lines.Single(Function(Line) Line.StartsWith("5" & vbTab)).Split(vbTab)
         Assert.Equal("2", Refund(Array.IndexOf(Header, "InvoiceId")))
+        Assert.Contains("Auto-charge paymentId=6 using first 2 ", Status())
     End Sub
 
     <Fact>
