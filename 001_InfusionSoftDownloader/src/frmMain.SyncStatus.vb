@@ -110,6 +110,7 @@ Partial Public Class frmMain
         PayId = 0
         For Each PaymentRetStruct In TheObj
             If PaymentRetStruct IsNot Nothing Then
+                If pPayTypesAR IsNot Nothing AndAlso pPayTypesAR.Length > 1 AndAlso Array.IndexOf(pPayTypesAR, PaymentRetStruct("PayType")) < 0 Then Continue For 'several pay types are not in the query
                 PayId = PaymentRetStruct("Id")
                 If PayId = "30134" Then
                     i = i
