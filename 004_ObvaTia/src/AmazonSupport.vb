@@ -193,6 +193,7 @@ Module AmazonSupport
                 DoFBAFromByDate = False
                 DoFBAShipments = False
                 DoOrdAndByDateAndFBAShips = False
+                DoMainFunction = DoDownload(pArgsAR, TheFFn, pOutOnGoingStatus, "_GET_FBA_FULFILLMENT_INVENTORY_SUMMARY_DATA_", False, pOutReason)
             Case "downloadfba_MUID".ToLower()
                 DoOrdAndByDate = False
                 DoFBAFromByDate = False

@@ -34,6 +34,8 @@ Public Class DownloadTests
         Run("downloadAFN_IA" & Quick & WinDir & "x.txt")
         Assert.Equal({"sku" & vbTab & "asin" & vbTab & "price" & vbTab & "quantity", "SKU-A" & vbTab & "B000000001" & vbTab & "9.99" & vbTab & "10",
                       "SKU-B" & vbTab & "B000000002" & vbTab & "12.50" & vbTab & "4"}, Rows("_GET_AFN_INVENTORY_DATA_.valbevo"))
+        Run("downloadfba_FISD" & Quick & WinDir & "x.txt")
+        Assert.Equal(Rows("_GET_AFN_INVENTORY_DATA_.valbevo"), Rows("_GET_FBA_FULFILLMENT_INVENTORY_SUMMARY_DATA_.valbevo"))
     End Sub
 
     <Fact>
