@@ -1359,9 +1359,9 @@ L2:
                         ReportRequest.Merchant = My.MySettings.Default.merchantId
                         ReportRequest.Marketplace = My.MySettings.Default.marketplaceId
                         ReportRequest.ReportId = OrderReportID
-                        ' The orders file is created before the ID check and before the
-                        ' by-date request is polled.
-                        ReportRequest.Report = IO.File.Open(OrdersFFn, IO.FileMode.Create, IO.FileAccess.ReadWrite)
+                        ' The orders file, or pFFn itself without the merge, is created before
+                        ' the ID check and before the by-date request is polled.
+                        ReportRequest.Report = IO.File.Open(If(pDoOrdAndByDate, OrdersFFn, pFFn), IO.FileMode.Create, IO.FileAccess.ReadWrite)
                         If OrderReportID <> "0" Then
                             If GetReportSample.InvokeGetReport(TheService, ReportRequest, "") Then
                                 If ReportRequest.Report.Length <= 0 Then

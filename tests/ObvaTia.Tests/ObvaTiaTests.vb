@@ -38,6 +38,15 @@ Public Class DownloadTests
         Assert.Equal(Rows("_GET_AFN_INVENTORY_DATA_.valbevo"), Rows("_GET_FBA_FULFILLMENT_INVENTORY_SUMMARY_DATA_.valbevo"))
     End Sub
 
+    ''' <summary>GetReport without the merge leaves the report in the file it is given.</summary>
+    <Fact>
+    Public Sub GetReport_WithoutMergeWritesTheFile()
+        Dim service As New Global.ObvaTia.AmazonService With {.StartDate = #12/1/2026#, .EndDate = #12/10/2026#, .SleepTimeSecs1 = 0, .SleepTimeSecs2 = 1}
+        Dim reason As String = ""
+        Assert.True(service.GetReport(WinDir & "single.txt", False, pOutReason:=reason), reason)
+        Assert.Equal({"111-0000001-0000001", "111-0000002-0000002", "111-0000003-0000003"}, Rows("single.txt").Skip(1).Select(Function(r) r.Split(vbTab)(0)))
+    End Sub
+
     <Fact>
     Public Sub GetSettlementReport_WritesEachReportByIdAndDate()
         Run("getsettlementreport startdate 2026-12-01 enddate 2026-12-15 file " & WinDir & "settle.txt")
