@@ -1551,8 +1551,11 @@ L2:
             CommonSCl.WhereAt = "GR exit   "
         End If
 ' As in GetAllTheReports, the intermediate files are deleted unless MyTesting or MyComputer is
-' set.
+' set. A report stream still open is closed first, so the delete can take its file.
 L6:
+        If ReportRequest IsNot Nothing AndAlso ReportRequest.Report IsNot Nothing Then
+            ReportRequest.Report.Close()
+        End If
         If Not CommonSCl.MyTesting And Not CommonSCl.MyComputer Then
             CommonSCl.FnDebug("Get Report Deleting ByDate and Order Files ")
             AmazonSupport.TheFFn = OrdersFFn
