@@ -1419,7 +1419,7 @@ L2:
                                     CommonSCl.WhereAt = "GR invoke   " & OrderStatus
                                     If Not GetReportSample.InvokeGetReport(TheService, ReportRequest, pOutReason) Then
                                         CommonSCl.FnDebug("Get Report failure - By Date " & pOutReason)
-                                        FileClose(ByDateFileNo)
+                                        GoTo L6
                                     ElseIf ReportRequest.Report.Length <= 0 Then
                                         ReportRequest.Report.Close()
                                     Else
