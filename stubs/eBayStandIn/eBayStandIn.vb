@@ -2,7 +2,9 @@
 ' It is not eBay: a small HttpListener server on 127.0.0.1 that reads sales from an XML data file at
 ' start and answers GetSellingManagerSoldListings, GetSellingManagerSaleRecord, GetItemTransactions,
 ' GetOrders and CompleteSale in the urn:ebay:apis:eBLBaseComponents namespace. CompleteSale records
-' the shipment in the sale and writes the data file back.
+' the shipment in the sale and writes the data file back. Sales that share an OrderID are one combined
+' order: one sale record holding a transaction per sale. GetItemTransactions, as eBay does, can no
+' longer read an item sold more than 90 days ago.
 ' Start: mono eBayStandIn.exe <sales.xml> <token> [port, default 18007]
 Imports System.Globalization
 Imports System.Net
@@ -75,12 +77,12 @@ Public Class StandIn
                     If Array.IndexOf({"PaidShipped", "PaidNotShipped", "Shipped", "Unshipped"}, F.InnerText) < 0 Then Return Failure("The filter " & F.InnerText & " is not valid.")
                     Found.RemoveAll(Function(Sale) Not Passes(F.InnerText, Sale))
                 Next
-                For Each Sale In Page(Req, Found, 200, "", Xml)
-                    Xml.Append("<SaleRecord>" & Trans(Sale) & Copy(Sale, "CreationTime", "BuyerID") & "</SaleRecord>")
+                For Each Rec In Page(Req, Found.GroupBy(AddressOf OrderOf).ToList(), 200, "", Xml)
+                    Xml.Append("<SaleRecord>" & String.Concat(Rec.Select(AddressOf Trans)) & Copy(Rec.First, "CreationTime", "BuyerID") & "</SaleRecord>")
                 Next
             Case "GetSellingManagerSaleRecord"
                 If Found.Count = 0 Then Return Failure("Item " & V(Req, "ItemID") & " transaction " & V(Req, "TransactionID") & " was not found.")
-                Xml.Append(SoldOrder(Found(0)))
+                Xml.Append(SoldOrder(Data.DocumentElement.SelectNodes("Sale").Cast(Of XmlElement).Where(Function(Sale) OrderOf(Sale) = OrderOf(Found(0))).ToList()))
             Case "CompleteSale"
                 If Found.Count = 0 Then Return Failure("Item " & V(Req, "ItemID") & " transaction " & V(Req, "TransactionID") & " was not found.")
                 For Each N In {"ShipmentTrackingNumber", "ShippingCarrierUsed", "ShippedTime"}
@@ -91,6 +93,7 @@ Public Class StandIn
                 Console.WriteLine("CompleteSale " & V(Req, "ItemID") & " " & V(Req, "TransactionID") & " shipped " & V(Req, "ShippingCarrierUsed") & " " & V(Req, "ShipmentTrackingNumber"))
             Case "GetItemTransactions"
                 If Found.Count = 0 Then Return Failure("Item " & V(Req, "ItemID") & " was not found.")
+                If UtcDate(V(Found(0), "CreationTime")) < DateTime.UtcNow.AddDays(-90) Then Return Failure("This item cannot be accessed because the listing has been deleted, is a Half.com listing, or you are not the seller.")
                 Xml.Append("<Item>" & Copy(Found(0), "ItemID") & "<SKU>" & V(Found(0), "CustomLabel") & "</SKU><Title>" & Esc(V(Found(0), "ItemTitle")) & "</Title><ShippingDetails>" & Copy(Found(0), "SalesTax") & "</ShippingDetails></Item>")
                 Dim Txs As List(Of XmlElement) = Page(Req, Found, 100, "HasMoreTransactions", Xml)
                 Xml.Append("<TransactionArray>")
@@ -142,8 +145,8 @@ Public Class StandIn
         Return (pFrom = "" OrElse D >= UtcDate(pFrom)) AndAlso (pTo = "" OrElse D <= UtcDate(pTo))
     End Function
 
-    ' Appends PaginationResult (and HasMore... when named) and returns the sales of the page asked for.
-    Private Shared Function Page(ByVal Req As XmlDocument, ByVal Found As List(Of XmlElement), ByVal DefaultPer As Integer, ByVal HasMore As String, ByVal Xml As StringBuilder) As List(Of XmlElement)
+    ' Appends PaginationResult (and HasMore... when named) and returns the entries (sales or sale records) of the page asked for.
+    Private Shared Function Page(Of T)(ByVal Req As XmlDocument, ByVal Found As List(Of T), ByVal DefaultPer As Integer, ByVal HasMore As String, ByVal Xml As StringBuilder) As List(Of T)
         Dim Per As Integer = If(V(Req, "EntriesPerPage") = "", DefaultPer, CInt(V(Req, "EntriesPerPage")))
         Dim No As Integer = If(V(Req, "PageNumber") = "", 1, CInt(V(Req, "PageNumber")))
         Dim Pages As Integer = (Found.Count + Per - 1) \ Per
@@ -161,11 +164,17 @@ Public Class StandIn
             Copy(Sale, "QuantitySold").Replace("QuantitySold>", "QuantityPurchased>") & Copy(Sale, "TransactionID") & Copy(Sale, "ItemPrice").Replace("ItemPrice", "TransactionPrice")
     End Function
 
-    Private Shared Function SoldOrder(ByVal Sale As XmlElement) As String
-        Return "<SellingManagerSoldOrder>" & Trans(Sale) & Copy(Sale, "ShippingAddress") & "<ShippingDetails><ShippingServiceOptions>" & Copy(Sale, "ShippingService", "ShippingServiceCost") & "</ShippingServiceOptions></ShippingDetails>" &
-            Amount("SubtotalAmount", Subtotal(Sale)) & Amount("TotalAmount", Total(Sale)) & Amount("AdjustmentAmount", 0) &
+    ' The order's address, shipping, status and buyer come from its first sale.
+    Private Shared Function SoldOrder(ByVal Sales As List(Of XmlElement)) As String
+        Dim Sale As XmlElement = Sales(0)
+        Return "<SellingManagerSoldOrder>" & String.Concat(Sales.Select(AddressOf Trans)) & Copy(Sale, "ShippingAddress") & "<ShippingDetails><ShippingServiceOptions>" & Copy(Sale, "ShippingService", "ShippingServiceCost") & "</ShippingServiceOptions></ShippingDetails>" &
+            Amount("SubtotalAmount", Sales.Sum(Function(S) Subtotal(S))) & Amount("TotalAmount", Sales.Sum(Function(S) Total(S))) & Amount("AdjustmentAmount", 0) &
             "<OrderStatus><CheckoutStatus>" & If(V(Sale, "PaidTime") = "", "CheckoutIncomplete", "CheckoutComplete") & "</CheckoutStatus>" & Copy(Sale, "PaymentMethodUsed") & "<PaymentHoldStatus>None</PaymentHoldStatus>" & Copy(Sale, "PaidTime", "ShippedTime") & "</OrderStatus>" &
             Copy(Sale, "CreationTime", "EmailsSent", "BuyerID", "BuyerEmail") & "</SellingManagerSoldOrder>"
+    End Function
+
+    Private Shared Function OrderOf(ByVal Sale As XmlElement) As String
+        Return If(V(Sale, "OrderID") = "", V(Sale, "ItemID") & "-" & V(Sale, "TransactionID"), V(Sale, "OrderID"))
     End Function
 
     Private Shared Function Subtotal(ByVal Sale As XmlElement) As Decimal
