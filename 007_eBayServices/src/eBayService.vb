@@ -609,10 +609,10 @@ NextTrans:
                 Next
             Next SaleRecord
 
-            ' TransactionCount is cumulative and not reset in this function, so it must be zeroed
-            ' before a download or paging ends early. When TotalNumberOfEntries is absent the
-            ' total stays -3, and the loop ends after the first page.
-            If TransactionCount >= TotalNumberOfEntriesSht Then
+            ' The loop ends on the last page eBay reports, whatever was counted or left out as a
+            ' bad item. When TotalNumberOfPages is absent the total stays -3, and the loop ends
+            ' after the first page.
+            If itemNo >= TotalNumberOfPagesSht Then
                 FnDebug("Download Sold items looping Count" & TransactionCount & ", total=" & TotalNumberOfEntriesSht & " page=" & itemNo)
                 Exit Do
             End If

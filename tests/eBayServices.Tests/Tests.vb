@@ -10,7 +10,7 @@ Public Class eBayServicesJobs
     Private ReadOnly Bin As String = AppDomain.CurrentDomain.BaseDirectory
     Private ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "eBay007_" & Guid.NewGuid().ToString("N")) & "/"
     Private ReadOnly LastMonth As String = DateTime.Today.AddMonths(-1).ToString("yyyy-MM-")
-    Private ReadOnly Server As Global.eBayStandIn.StandIn
+    Private Server As Global.eBayStandIn.StandIn
 
     Public Sub New()
         Directory.CreateDirectory(Dir)
@@ -23,6 +23,17 @@ Public Class eBayServicesJobs
     Public Sub Dispose() Implements IDisposable.Dispose
         Server.Stop()
         Directory.Delete(Dir, True)
+    End Sub
+
+    ' Restarts the stand-in on the sales as Edit changes them.
+    Private Sub Serve(ByVal Edit As Action(Of XmlDocument))
+        Server.Stop()
+        Dim D As New XmlDocument
+        D.Load(Dir & "sales.xml")
+        Edit(D)
+        D.Save(Dir & "sales.xml")
+        Server = New Global.eBayStandIn.StandIn(Dir & "sales.xml", Token)
+        Server.Start()
     End Sub
 
     Private Function Win(ByVal p As String) As String
@@ -66,6 +77,15 @@ Public Class eBayServicesJobs
         Assert.Equal({"Ann Tiller", "12 Oak St", "Apt 3", "Erie", "PA", "US", "16501", "UPSGround", "8.50", "50.90"}, R(1).Skip(13).Take(10))
         Assert.Equal({"25.00", "Cotton napkins, set of 4", "NAP-04"}, R(2).Skip(10).Take(3))
         Assert.Equal("ann@example.com", R(1)(32))
+    End Sub
+
+    <Fact>
+    Public Sub SoldItems_AnItemThatCannotBeReadIsABadItemAndTheLastPageEndsTheRun()
+        ' Sale 102 is 100 days old: its listing is gone, so GetItemTransactions fails for it.
+        Serve(Sub(D) D.SelectSingleNode("/Sales/Sale[ItemID='110000000102']/CreationTime").InnerText = DateTime.Today.AddDays(-100).ToString("yyyy-MM-dd") & "T09:00:00.000Z")
+        Dim Status = Run(Common() & "/FROMDATE=" & DateTime.Today.AddDays(-110).ToString("yyyy-MM-dd") & "/TODATE=" & DateTime.Today.ToString("yyyy-MM-dd") & "/ENTRIESPERPAGE=2", "/DATA=" & Token)
+        Assert.StartsWith("4,OK,,Tranaction Count=2,Bad Items=1110000000102" & vbTab & "2000000102" & vbTab, Status.Single())
+        Assert.Equal({"2000000101", "2000000104"}, Rows().Skip(1).Select(Function(Row) Row(0)))
     End Sub
 
     <Fact>
