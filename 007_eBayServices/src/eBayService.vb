@@ -587,10 +587,11 @@ E1:     Ern = Err.Number : Erd = Err.Description
                         f = f
                     End If
 
-                    ' The record holds the whole sale record, including any other transactions in
-                    ' it, plus the children of the sale record response. The built-in stylesheet
-                    ' reads only transactions directly under LorveTorRecord.
-                    s = s & "<LorveTorRecord>" & mynode.ParentNode.InnerXml & doc4thisitem.DocumentElement.InnerXml & "</LorveTorRecord>"
+                    ' The record holds this transaction and the sale record's other children (not
+                    ' its other transactions, which get records of their own), plus the children of
+                    ' the sale record response. The built-in stylesheet reads only transactions
+                    ' directly under LorveTorRecord.
+                    s = s & "<LorveTorRecord>" & RecordXml(mynode.ParentNode, mynode) & doc4thisitem.DocumentElement.InnerXml & "</LorveTorRecord>"
 
                     If MyTesting Then
                         XMLDeb("<Top>" & mynode.ParentNode.InnerXml & "</Top>", "ParentNode.XML", "", "Z:\XMLdeb.xml", True)
@@ -643,6 +644,12 @@ E1:     Ern = Err.Number : Erd = Err.Description
 
         MsgBox(Msg)
 
+    End Function
+    ''' <summary>
+    ''' The children of pParent as XML text, leaving out those named as pKeep except pKeep itself.
+    ''' </summary>
+    Function RecordXml(ByVal pParent As XmlNode, ByVal pKeep As XmlNode) As String
+        Return String.Concat(From n As XmlNode In pParent.ChildNodes Where n Is pKeep OrElse n.Name <> pKeep.Name Select n.OuterXml)
     End Function
     ''' <summary>
     ''' Runs GetItemTransactions for one item and transaction and resets retB to 0 first. Returns
@@ -718,7 +725,8 @@ E1:     Ern = Err.Number : Erd = Err.Description
             Dim OneDoc As XmlDocument
 
             OneDoc = seteBaySaleReportRequest(pItemId, mynode("TransactionID").InnerText)
-            s = s & "<LorveTorRecord>" & OneDoc.DocumentElement("SellingManagerSoldOrder").InnerXml & OneDoc.DocumentElement.InnerXml & "</LorveTorRecord>"
+            ' Of the order's transactions, the record holds only this one.
+            s = s & "<LorveTorRecord>" & RecordXml(OneDoc.DocumentElement("SellingManagerSoldOrder"), OneDoc.SelectSingleNode("//SellingManagerSoldTransaction[ItemID='" & pItemId & "' and TransactionID='" & mynode("TransactionID").InnerText & "']")) & OneDoc.DocumentElement.InnerXml & "</LorveTorRecord>"
 
         Next mynode
         retXML.LoadXml("<LorveTorOrderReports>" & s & "</LorveTorOrderReports>")

@@ -89,6 +89,26 @@ Public Class eBayServicesJobs
     End Sub
 
     <Fact>
+    Public Sub CombinedOrder_ARowPerTransaction()
+        ' Ann's order also holds item 105: one sale record with two transactions.
+        Serve(Sub(D)
+                  Dim S As XmlElement = D.SelectSingleNode("/Sales/Sale[ItemID='110000000101']")
+                  S.PrependChild(D.CreateElement("OrderID")).InnerText = "9001"
+                  Dim S2 As XmlElement = S.ParentNode.InsertAfter(S.CloneNode(True), S)
+                  S2("ItemID").InnerText = "110000000105" : S2("TransactionID").InnerText = "2000000105" : S2("SaleRecordID").InnerText = "505" : S2("ItemPrice").InnerText = "9.00"
+              End Sub)
+        Dim Status = Run(Common() & "/FROMDATE=" & LastMonth & "01/TODATE=" & DateTime.Today.ToString("yyyy-MM-dd") & "/ENTRIESPERPAGE=2", "/DATA=" & Token)
+        Assert.Equal("0,OK,Tranaction Count=4", Status.Single())
+        Dim R = Rows()
+        Assert.Equal({"2000000101", "2000000105", "2000000102", "2000000104"}, R.Skip(1).Select(Function(Row) Row(0)))
+        ' For one item, only its own transaction of the order.
+        Run("/FUNCTION=IT" & Common() & "/ITEMID=110000000105/TRANSID=2000000105", "/DATA=" & Token)
+        R = Rows()
+        Assert.Equal(2, R.Length)
+        Assert.Equal("2000000105", R(1)(0))
+    End Sub
+
+    <Fact>
     Public Sub Orders_WritesTheActiveOrdersOfTheLastDays()
         File.Copy(Path.Combine(Bin, "eBayGetSellingManagerSoldListingsRequest.xslt"), Dir & "eBayGetSellingManagerSoldListingsRequest.xslt")
         Dim Status = Run("/FUNCTION=O" & Common(), "/DATA=" & Token)
