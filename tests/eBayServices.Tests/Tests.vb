@@ -89,8 +89,8 @@ Public Class eBayServicesJobs
     End Sub
 
     <Fact>
-    Public Sub CombinedOrder_ARowPerTransaction()
-        ' Ann's order also holds item 105: one sale record with two transactions.
+    Public Sub CombinedOrder_ARowPerTransactionWithItsOwnPrice()
+        ' Ann's order also holds item 105 at 9.00: one sale record with two transactions.
         Serve(Sub(D)
                   Dim S As XmlElement = D.SelectSingleNode("/Sales/Sale[ItemID='110000000101']")
                   S.PrependChild(D.CreateElement("OrderID")).InnerText = "9001"
@@ -101,11 +101,12 @@ Public Class eBayServicesJobs
         Assert.Equal("0,OK,Tranaction Count=4", Status.Single())
         Dim R = Rows()
         Assert.Equal({"2000000101", "2000000105", "2000000102", "2000000104"}, R.Skip(1).Select(Function(Row) Row(0)))
+        Assert.Equal({"40.00", "9.00"}, {R(1)(9), R(2)(9)})
         ' For one item, only its own transaction of the order.
         Run("/FUNCTION=IT" & Common() & "/ITEMID=110000000105/TRANSID=2000000105", "/DATA=" & Token)
         R = Rows()
         Assert.Equal(2, R.Length)
-        Assert.Equal("2000000105", R(1)(0))
+        Assert.Equal({"2000000105", "9.00"}, {R(1)(0), R(1)(9)})
     End Sub
 
     <Fact>
