@@ -200,7 +200,7 @@ E1:     Ern = Err.Number : Erd = Err.Description
         Try
             Do
 
-                tmpDoc = SeteBayOrdersRequest(ordersFrom)
+                tmpDoc = SeteBayOrdersRequest(ordersFrom, itemNo)
                 ' A failed request returns an empty document, whose missing DocumentElement raises
                 ' an error here that the Catch rethrows.
                 ordersDL += tmpDoc.DocumentElement.InnerXml
@@ -1038,10 +1038,10 @@ E1:     Ern = Err.Number : Erd = Err.Description
     End Function
 
     ''' <summary>
-    ''' Sends GetOrders for orders created in the last ordersFrom days with status eBayOrderStatus.
-    ''' The response comes back without the eBay namespace.
+    ''' Sends GetOrders for page pPageNumber of the orders created in the last ordersFrom days with
+    ''' status eBayOrderStatus. The response comes back without the eBay namespace.
     ''' </summary>
-    Function SeteBayOrdersRequest(ByVal ordersFrom As Integer) As XmlDocument
+    Function SeteBayOrdersRequest(ByVal ordersFrom As Integer, Optional ByVal pPageNumber As Integer = 1) As XmlDocument
         ' create a new request xml doc based on the template doc
         ' add some dates and ebay order statuses to get relevant info between the dates specified.
         ' This is for looking at all orders
@@ -1072,6 +1072,11 @@ E1:     Ern = Err.Number : Erd = Err.Description
 
         orderStatus = eBayOrderStatus
         orderRequest("GetOrdersRequest")("OrderStatus").InnerText = orderStatus
+
+        ' The page asked for; a template without Pagination or its PageNumber gets them.
+        If orderRequest("GetOrdersRequest")("Pagination") Is Nothing Then orderRequest("GetOrdersRequest").AppendChild(orderRequest.CreateElement("Pagination", orderRequest.DocumentElement.NamespaceURI))
+        If orderRequest("GetOrdersRequest")("Pagination")("PageNumber") Is Nothing Then orderRequest("GetOrdersRequest")("Pagination").AppendChild(orderRequest.CreateElement("PageNumber", orderRequest.DocumentElement.NamespaceURI))
+        orderRequest("GetOrdersRequest")("Pagination")("PageNumber").InnerText = pPageNumber
 
         ' UTF8 Encode the XML string so that it's ready for the byte stream
         Dim requestString As String = orderRequest.InnerXml

@@ -122,6 +122,15 @@ Public Class eBayServicesJobs
     End Sub
 
     <Fact>
+    Public Sub Orders_ReadsEveryPage()
+        ' A GetOrdersRequest.xml template asks for one order a page.
+        File.Copy(Path.Combine(Bin, "eBayGetSellingManagerSoldListingsRequest.xslt"), Dir & "eBayGetSellingManagerSoldListingsRequest.xslt")
+        File.WriteAllText(Dir & "GetOrdersRequest.xml", "<GetOrdersRequest xmlns=""urn:ebay:apis:eBLBaseComponents""><RequesterCredentials><eBayAuthToken/></RequesterCredentials><CreateTimeFrom/><CreateTimeTo/><OrderRole/><OrderStatus/><Pagination><EntriesPerPage>1</EntriesPerPage></Pagination></GetOrdersRequest>")
+        Run("/FUNCTION=O" & Common() & "/ORDERSTATUS=All", "/DATA=" & Token)
+        Assert.Equal({"110000000101-2000000101", "110000000102-2000000102", "110000000103-2000000103", "110000000104-2000000104"}, Rows().Skip(1).Select(Function(Row) Row(0)))
+    End Sub
+
+    <Fact>
     Public Sub ItemTrans_WritesThatItemsTransaction()
         Dim Status = Run("/FUNCTION=IT" & Common() & "/ITEMID=110000000102/TRANSID=2000000102", "/DATA=" & Token)
         Assert.Equal("", Status.Single())
