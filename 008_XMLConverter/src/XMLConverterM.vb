@@ -968,7 +968,7 @@ Err_Renamed:
                     & "<xsl:value-of select=""../../../../Status""/><xsl:text>&#x9;</xsl:text>" & vbCrLf _
                     & "<xsl:value-of select=""../../../../Code""/><xsl:text>&#x9;</xsl:text>" & vbCrLf _
                     & "<xsl:value-of select=""../../../../Message""/><xsl:text>&#x9;</xsl:text>" & vbCrLf _
-                    & "<xsl:value-of select=""../../../Order/@id""/><xsl:text>&#x9;</xsl:text>" & vbCrLf _
+                    & "<xsl:value-of select=""../../@id""/><xsl:text>&#x9;</xsl:text>" & vbCrLf _
                     & "<xsl:value-of select=""../../Number""/><xsl:text>&#x9;</xsl:text>" & vbCrLf _
                     & "<xsl:value-of select=""../../CustomerId""/><xsl:text>&#x9;</xsl:text>" & vbCrLf _
                     & "<xsl:value-of select=""../../BillingAddress/FirstName""/><xsl:text>&#x9;</xsl:text>" & vbCrLf _

@@ -128,6 +128,22 @@ Public Class XMLConverterTests
         Assert.Equal("Mug - Red", rows(1)(Array.LastIndexOf(rows(0), "name")))
     End Sub
 
+    ' CoreCommerce, from XSLTs or (any other CoreCommerce* name) from Main: two orders; each row has its own order's id
+    <Theory>
+    <InlineData("CoreCommerce")>
+    <InlineData("CoreCommerceAPI")>
+    Public Sub CoreCommerceRowsTakeTheirOwnOrder(name As String)
+        Dim d = Folder("corecommerce")
+        Write("corecommerce/in.xml", "<Response><List>" & String.Concat({"1", "2"}.Select(Function(o) $"<Order id=""{o}""><CustomFields length=""0""/><TrackingElements length=""{o}"">" &
+            String.Concat(Enumerable.Range(1, CInt(o)).Select(Function(t) $"<TrackingElement><Number>T{o}{t}</Number><Service>S{o}{t}</Service></TrackingElement>")) &
+            $"</TrackingElements><Items><Item><Sku>K{o}</Sku><Options length=""0""/><Variants length=""0""/></Item></Items></Order>")) & "</List></Response>")
+        Assert.Equal("0, OK", Run(d, "FILE=" & d & "in.xml", "OUTFFN=" & d & "out.txt", "XSLTNAME=" & name))
+        Dim rows = XMLConverterTests.Rows("corecommerce/out.txt")
+        Dim labels = {"Order id", "Sku"}
+        Assert.Equal({"1", "K1"}, labels.Select(Function(c) Cell(rows, 1, c)))
+        Assert.Equal({"2", "K2"}, labels.Select(Function(c) Cell(rows, 2, c)))
+    End Sub
+
     <Fact>
     Public Sub XsltFileWithoutExtensionGetsDotXslt()
         Write("mine.XSLT", "<xsl:stylesheet version=""1.0"" xmlns:xsl=""http://www.w3.org/1999/XSL/Transform""><xsl:template match=""/"">" &
