@@ -1100,10 +1100,10 @@ Err_Renamed:
                     & "<xsl:value-of select=""../../TrackingElements/@length""/><xsl:text>&#x9;</xsl:text>" & vbCrLf _
                     & "<xsl:for-each select=""../../TrackingElements/TrackingElement"">" & vbCrLf _
                     & "	<xsl:if test=""position() &lt; 6"">" & vbCrLf _
-                    & "		<xsl:value-of select=""../../TrackingElements/TrackingElement/Number""/><xsl:text>&#x9;</xsl:text>" & vbCrLf _
-                    & "		<xsl:value-of select=""../../TrackingElements/TrackingElement/Service""/><xsl:text>&#x9;</xsl:text>" & vbCrLf _
-                    & "		<xsl:value-of select=""../../TrackingElements/TrackingElement/Cost""/><xsl:text>&#x9;</xsl:text>" & vbCrLf _
-                    & "		<xsl:value-of select=""../../TrackingElements/TrackingElement/Method""/><xsl:text>&#x9;</xsl:text>" & vbCrLf _
+                    & "		<xsl:value-of select=""Number""/><xsl:text>&#x9;</xsl:text>" & vbCrLf _
+                    & "		<xsl:value-of select=""Service""/><xsl:text>&#x9;</xsl:text>" & vbCrLf _
+                    & "		<xsl:value-of select=""Cost""/><xsl:text>&#x9;</xsl:text>" & vbCrLf _
+                    & "		<xsl:value-of select=""Method""/><xsl:text>&#x9;</xsl:text>" & vbCrLf _
                     & "	</xsl:if>" & vbCrLf _
                     & "</xsl:for-each>" & vbCrLf _
                     & "<xsl:choose>" & vbCrLf _

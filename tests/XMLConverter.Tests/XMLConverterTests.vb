@@ -128,20 +128,21 @@ Public Class XMLConverterTests
         Assert.Equal("Mug - Red", rows(1)(Array.LastIndexOf(rows(0), "name")))
     End Sub
 
-    ' CoreCommerce, from XSLTs or (any other CoreCommerce* name) from Main: two orders; each row has its own order's id
+    ' CoreCommerce, from XSLTs or (any other CoreCommerce* name) from Main: two orders, the second with two
+    ' tracking elements; each row has its own order's id and each tracking element its own cells
     <Theory>
     <InlineData("CoreCommerce")>
     <InlineData("CoreCommerceAPI")>
-    Public Sub CoreCommerceRowsTakeTheirOwnOrder(name As String)
+    Public Sub CoreCommerceRowsTakeTheirOwnOrderAndTrackingElements(name As String)
         Dim d = Folder("corecommerce")
         Write("corecommerce/in.xml", "<Response><List>" & String.Concat({"1", "2"}.Select(Function(o) $"<Order id=""{o}""><CustomFields length=""0""/><TrackingElements length=""{o}"">" &
             String.Concat(Enumerable.Range(1, CInt(o)).Select(Function(t) $"<TrackingElement><Number>T{o}{t}</Number><Service>S{o}{t}</Service></TrackingElement>")) &
             $"</TrackingElements><Items><Item><Sku>K{o}</Sku><Options length=""0""/><Variants length=""0""/></Item></Items></Order>")) & "</List></Response>")
         Assert.Equal("0, OK", Run(d, "FILE=" & d & "in.xml", "OUTFFN=" & d & "out.txt", "XSLTNAME=" & name))
         Dim rows = XMLConverterTests.Rows("corecommerce/out.txt")
-        Dim labels = {"Order id", "Sku"}
-        Assert.Equal({"1", "K1"}, labels.Select(Function(c) Cell(rows, 1, c)))
-        Assert.Equal({"2", "K2"}, labels.Select(Function(c) Cell(rows, 2, c)))
+        Dim labels = {"Order id", "Sku"}.Concat({"Number1", "Service1", "Number2", "Service2"}.Select(Function(c) "TrackingElements/TrackingElement/" & c))
+        Assert.Equal({"1", "K1", "T11", "S11", "", ""}, labels.Select(Function(c) Cell(rows, 1, c)))
+        Assert.Equal({"2", "K2", "T21", "S21", "T22", "S22"}, labels.Select(Function(c) Cell(rows, 2, c)))
     End Sub
 
     <Fact>
