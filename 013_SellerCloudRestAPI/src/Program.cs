@@ -523,7 +523,7 @@ namespace SellerCloudRestAPI
             {
                 if (this.UserName == "" || this.Password == "" || this.BaseURL == "")
                 {
-                    pOutReason = "Credentials or URL missing";
+                    pOutReason = "Get Login Token Err=Credentials or URL missing";
                     goto EndProc;
                 }
 
@@ -550,7 +550,7 @@ namespace SellerCloudRestAPI
             catch (Exception ex)
             {
                 string sInner = "";
-                pOutReason = "Get Login Toke err=" + ex.Message;
+                pOutReason = "Get Login Token Err=" + ex.Message;
                 if (ex.InnerException != null)
                 {
                     pOutReason += " " + ex.InnerException.Message;

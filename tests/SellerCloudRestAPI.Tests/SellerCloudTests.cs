@@ -94,6 +94,20 @@ namespace SellerCloudRestAPI.Tests
         }
 
         [Fact]
+        public void SCUpdateQty_FailsWhenLoginFails()
+        {
+            string reason;
+            // No password: login is not tried. A base URL without its scheme: login throws.
+            sc.Password = "";
+            Assert.False(sc.SCUpdateQty(out reason, 1m, "SKU-RED-M", "2"));
+            Assert.Contains("Credentials or URL missing", reason);
+            sc.Password = "demo-pass";
+            sc.BaseURL = "127.0.0.1:18013/rest/api/orders";
+            Assert.False(sc.SCUpdateQty(out reason, 1m, "SKU-RED-M", "2"));
+            Assert.Equal(3, (int)server.Data["Inventory"].Single(i => (string)i["ProductID"] == "SKU-RED-M" && (int)i["WarehouseID"] == 2)["PhysicalQty"]);
+        }
+
+        [Fact]
         public void SetQBExportedOnOff_MarksOrdersAndPurchaseOrders()
         {
             string reason, resp;
