@@ -306,8 +306,8 @@ namespace SellerCloudRestAPI
 
             string vCloudURL = (this.BaseURL.TrimEnd('/')) + getWareHouseURLCon;
             // The warehouse list lives at the API root, so an /orders segment in BaseURL is
-            // removed.
-            vCloudURL = vCloudURL.Replace("/orders", "");
+            // removed, in any letter case.
+            vCloudURL = Regex.Replace(vCloudURL, @"/orders", "", RegexOptions.IgnoreCase);
 
             // Only this method reuses a cached token. The other calls always sign in again.
             if (LoginTokenResp == null)
@@ -744,7 +744,7 @@ namespace SellerCloudRestAPI
                     // BaseURL may already end in /orders or /PurchaseOrders, so doubled segments
                     // are collapsed after the path is appended.
                     string URLCon = string.Format("{0}/orders?pageNumber={1}&pageSize={2}", BaseURL, pageNumber, PageSize);
-                    URLCon = URLCon.Replace("/orders/orders", "/orders");
+                    URLCon = Regex.Replace(URLCon, @"/orders/orders", "/orders", RegexOptions.IgnoreCase);
                     if (pType == "PO")
                         URLCon = URLCon.Replace("/orders?", "/PurchaseOrders?");
 

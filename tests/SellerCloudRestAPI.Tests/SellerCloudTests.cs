@@ -169,6 +169,17 @@ namespace SellerCloudRestAPI.Tests
         }
 
         [Fact]
+        public void BaseUrlEndingInCapitalOrders_DownloadsAndListsWarehouses()
+        {
+            sc.BaseURL = "http://127.0.0.1:18013/rest/api/Orders";
+            string reason;
+            Assert.Equal(new[] { "5001", "5002", "5003", "5004" }, Ids(sc.Process(new string[0], out reason)));
+            Dictionary<string, string> warehouses;
+            Assert.True(sc.SCGetWareHouses(out warehouses, out reason));
+            Assert.Equal(new Dictionary<string, string> { { "Main", "1" }, { "Overflow", "2" } }, warehouses);
+        }
+
+        [Fact]
         public void Process_MergesPages()
         {
             sc.PageSize = "3";
