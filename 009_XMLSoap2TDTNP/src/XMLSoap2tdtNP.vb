@@ -623,6 +623,16 @@ PrjErr:
     End Sub
 
     ''' <summary>
+    ''' In per-file mode, each input after the first (pFileNdx above 0) gets its own numbered
+    ''' output name, e.g. "out1.valbevo"; an old file of that name is removed first.
+    ''' </summary>
+    Friend Sub NameEachFileOutput(ByVal pFileNdx As Integer)
+        If pFileNdx = 0 Then Exit Sub
+        OutFnDone = OutFnNoExt & pFileNdx & "." & OutFnExt : OutFFnDone = Pth & OutFnDone
+        If My.Computer.FileSystem.FileExists(OutFFnDone) Then Kill(OutFFnDone)
+    End Sub
+
+    ''' <summary>
     ''' The rest of Main, once the arguments are read: checks the input or reads the names file,
     ''' then runs the template and each input through DoTheOrderFile into the one output and writes
     ''' the status.
@@ -853,9 +863,7 @@ PrjErr:
                 If DoEachFileSeparatelyBol And FileNdx >= 0 Then
                     FileClose(2)
                     OutputFileOpened = False
-                    ' Each input after the first gets its own numbered name, e.g. "out1.valbevo".
-                    If FileNdx > 0 Then OutFnDone = OutFnNoExt & FileNdx & "." & OutFnExt : OutFFnDone = Pth & OutFnDone
-                    If FileNdx > 0 And My.Computer.FileSystem.FileExists(OutFFnDone) Then Kill(OutFFnDone)
+                    NameEachFileOutput(FileNdx)
                     On Error Resume Next
                     ' Rename errors are caught locally, so a failed rename becomes status 20
                     ' instead of reaching PrjErr.

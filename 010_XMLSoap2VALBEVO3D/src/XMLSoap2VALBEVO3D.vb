@@ -464,9 +464,7 @@ L4:
                             FileClose(2)
                         End If
                         OutputFileOpened = False
-                        ' Each input after the first gets its own numbered name, e.g. "out1.valbevo".
-                        If FileNdx > 0 Then OutFnDone = OutFnNoExt & FileNdx & "." & OutFnExt : OutFFnDone = Pth & OutFnDone
-                        If FileNdx > 0 And My.Computer.FileSystem.FileExists(OutFFnDone) Then Kill(OutFFnDone)
+                        NameEachFileOutput(FileNdx)
                         On Error Resume Next
                         My.Computer.FileSystem.RenameFile(OutFFn, OutFnDone)
                         Ern = Err.Number
