@@ -488,9 +488,13 @@ L0:
                 pOutGetReportRequest = New GetReportRequest()
                 pOutGetReportRequest.Merchant = My.MySettings.Default.merchantId
                 pOutGetReportRequest.Marketplace = My.MySettings.Default.marketplaceId
-                ' Repeats the list call until it returns True. pOutReportID then holds the
-                ' report ID found for pRequestID.
+                ' Repeats the list call until it returns True, SleepTime2 seconds apart, and gives
+                ' up once SleepMaxTimeSecs have passed. pOutReportID then holds the report ID found
+                ' for pRequestID.
+                DoStartTime = Now
                 Do While Not GetReportListSample.InvokeGetReportList(TheService, pOutGetReportListRequest, pRequestID, pOutReportID, "", "", pOutReason)
+                    If DateDiff(DateInterval.Second, DoStartTime, Now) > SleepMaxTimeSecs Then GoTo L0
+                    Threading.Thread.Sleep(SleepTime2 * 1000)
                 Loop
                 ' The file is created or truncated before the ID check so the stream can be
                 ' handed to the client. The exit at L0 closes it on every path.
@@ -732,6 +736,8 @@ L1:
         End If
         MergeOrdersWithByDate = True
 L0:
+        ' Every file the merge opened is closed here, also after an error or a three-report run.
+        FileClose(1, 2, 3, 5)
         ' The intermediate OrdersData and ByDate files are removed after success and after an
         ' error, unless MyTesting or MyComputer is set.
         If Not CommonSCl.MyTesting And Not CommonSCl.MyComputer Then
@@ -1761,7 +1767,7 @@ L0:
                             FileCnt = FileCnt + 1
                             If pDatesAR IsNot Nothing Then
                                 DoThisOne = False
-                                For I = 0 To UBound(pDatesAR) - 1
+                                For I = 0 To UBound(pDatesAR)
                                     ' Exact DateTime comparison, so the time of day must match
                                     ' too.
                                     If Info.AvailableDate = pDatesAR(I) Then

@@ -53,6 +53,10 @@ Public Class DownloadTests
         Dim settlement = Rows("settle_5001_20261209.txt")
         Assert.Equal(3, settlement.Length)
         Assert.StartsWith("5001" & vbTab, settlement(1))
+        ' Only the reports that became available on a listed date.
+        Dim service As New Global.ObvaTia.AmazonService With {.StartDate = #12/1/2026#, .EndDate = #12/15/2026#, .Directory = WinDir}
+        Assert.True(service.GetSettementReport(WinDir & "dated.txt", 9999, {#12/9/2026#}))
+        Assert.True(File.Exists(Dir & "dated_5001_20261209.txt"))
     End Sub
 
     ''' <summary>By-date rows that match no order come in as FBA rows; a cancelled order stays out.</summary>
