@@ -1061,8 +1061,8 @@ E1:     Ern = Err.Number : Erd = Err.Description
         orderRequest("GetOrdersRequest")("RequesterCredentials")("eBayAuthToken").InnerText = TokenID
 
         ' insert time range for orders
-        orderRequest("GetOrdersRequest")("CreateTimeFrom").InnerText = DateTime.Today.AddDays(0 - ordersFrom).ToString("u")
-        orderRequest("GetOrdersRequest")("CreateTimeTo").InnerText = DateTime.Today.ToString("u")
+        orderRequest("GetOrdersRequest")("CreateTimeFrom").InnerText = DateTime.Today.AddDays(0 - ordersFrom).ToUniversalTime.ToString("yyyy-MM-ddTHH:mm:ss") & Zulu
+        orderRequest("GetOrdersRequest")("CreateTimeTo").InnerText = DateTime.Today.ToUniversalTime.ToString("yyyy-MM-ddTHH:mm:ss") & Zulu
         orderRequest("GetOrdersRequest")("OrderRole").InnerText = "Seller"
 
         'insert order types we want

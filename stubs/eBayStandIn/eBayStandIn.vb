@@ -208,7 +208,7 @@ Public Class StandIn
     End Function
 
     Private Shared Function UtcDate(ByVal S As String) As DateTime
-        Return DateTime.Parse(S, CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal Or DateTimeStyles.AssumeUniversal)
+        Return XmlConvert.ToDateTime(S, XmlDateTimeSerializationMode.Utc)
     End Function
 
     Private Shared Function Now8601() As String
