@@ -327,9 +327,9 @@ Partial Public Class frmMain
         Cnt = 30
         Cnt = 0
         ProductOptValuesRetFldsAR = Split(ProductOptValCon, ",")
-        ReDim ProductOptionRetAliasFldsAR(UBound(ProductOptValuesRetFldsAR))
+        ReDim ProductOptValuesRetAliasFldsAR(UBound(ProductOptValuesRetFldsAR))
         For Indx = 0 To UBound(ProductOptValuesRetFldsAR) - 1
-            ProductOptionRetAliasFldsAR(Indx) = Ptr & ProductOptValuesRetFldsAR(Indx)
+            ProductOptValuesRetAliasFldsAR(Indx) = Ptr & ProductOptValuesRetFldsAR(Indx)
         Next
 
         Cnt = 10

@@ -162,6 +162,7 @@ Partial Public Class frmMain
     Dim ProgramOPtionsQueryStruct As XmlRpcStruct
     Dim ProductOptValuesQueryStruct As XmlRpcStruct
     Dim ProductOptValuesRetFldsAR As String()
+    Dim ProductOptValuesRetAliasFldsAR As String()
     Private Const ProductOptValCon As String =
   "ProductOptValue Id,ProductOptionId,Label,Sku,IsDefault,Name,OptionIndex,PriceAdjustment"
     Dim OrderItemRetFldsAR As String()

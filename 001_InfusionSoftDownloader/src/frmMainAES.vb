@@ -294,6 +294,7 @@ ErrorHandler:
                 On Error Resume Next
                 PaymentHold = PaymentCollection.Item(InvoicePaymentRetID)
                 Ern = Err.Number() : Erd = Err.Description()
+                On Error GoTo ErrorHandler
                 If (InvoicePaymentRetID = "30806") Then
                     Ndx2 = Ndx2
                 End If
