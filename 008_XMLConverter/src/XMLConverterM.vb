@@ -1451,7 +1451,7 @@ Err_Renamed:
         ErrFFn = pOutFFn
 
         On Error GoTo Err_Renamed
-        Dim outStream As XmlTextWriter = New XmlTextWriter(ErrFFn, Nothing)
+        Dim outStream As XmlTextWriter = New TextOutWriter(ErrFFn)
 
         xsLt = New XslCompiledTransform
         xsltFFN = pXMLFFn
@@ -1501,6 +1501,7 @@ Err_Renamed:
                 NoUtf16 = tmpString
                 tmpString = Replace(tmpString, "&amp;", "!_!\\>>")
                 tmpString = Replace(tmpString, "&", "&amp;")
+                tmpString = Replace(Replace(tmpString, "&amp;lt;", "&lt;"), "&amp;gt;", "&gt;") 'keep &lt; &gt; as they came
                 tmpString = Replace(tmpString, "!_!\\>>", "&amp;")
             End If
             xmlDoc.LoadXml(tmpString)
@@ -1588,6 +1589,17 @@ Err_Renamed:
         pOutReason = Msg
         Resume Err_2
     End Function
+
+    'The output is tab-separated text, not XML: the text is written as it is (& < > not escaped)
+    Private Class TextOutWriter
+        Inherits XmlTextWriter
+        Sub New(pFFn As String)
+            MyBase.New(pFFn, Nothing)
+        End Sub
+        Public Overrides Sub WriteString(text As String)
+            WriteRaw(text)
+        End Sub
+    End Class
 
 
     Private Function SetArgs(pArgsAR() As String, pArgsCnt As Short) As Boolean

@@ -931,7 +931,7 @@ MainErr:
         ' Creating the XmlTextWriter opens the output file at once, replacing any existing file,
         ' before the input is read. A run that fails later can leave an empty or partial output
         ' file. The writer is closed at DoXSLTEnd on every path.
-        Dim oWriter As XmlTextWriter = New XmlTextWriter(oOutFFn, Nothing)
+        Dim oWriter As XmlTextWriter = New TextOutWriter(oOutFFn)
         oXSLTransform = New System.Xml.Xsl.XslCompiledTransform()
 
         oXMLFile = pXMLFFn
@@ -1042,9 +1042,8 @@ MainErr:
             End If
         End If
 
-        ' The transform runs with no parameters and streams into oWriter. Because the output
-        ' passes through an XmlWriter, field values are written as XML text, so characters such as
-        ' & and < appear escaped.
+        ' The transform runs with no parameters and streams into oWriter, which writes the text as
+        ' it is, so characters such as & and < appear unescaped in the tab-separated output.
         oXSLTransform.Transform(oXMLDOMDoc, Nothing, oWriter) 'the xslt should only produce a tsv file that is the out ffn 
 
         ' Outside testing mode, the temporary stylesheet is deleted after a successful transform.
@@ -1096,6 +1095,19 @@ DoXSLTErr:
         theStatus = Msg
         Resume DoXSLTEnd
     End Function
+
+    ''' <summary>
+    ''' The output is tab-separated text, not XML: the text is written as it is (&amp; &lt; &gt; not escaped).
+    ''' </summary>
+    Private Class TextOutWriter
+        Inherits XmlTextWriter
+        Sub New(pFFn As String)
+            MyBase.New(pFFn, Nothing)
+        End Sub
+        Public Overrides Sub WriteString(text As String)
+            WriteRaw(text)
+        End Sub
+    End Class
 
     ''' <summary>
     ''' SetArgs turns name=value entries into module settings. pArgsCnt is the index of the last

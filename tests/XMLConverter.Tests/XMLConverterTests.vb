@@ -102,6 +102,13 @@ Public Class XMLConverterTests
         Assert.Equal("Zoë Brontë", Cell(rows, 1, "Customer_Name"))
     End Sub
 
+    ' the output is tab-separated text, not XML: & < > in a value come out as they are
+    <Fact>
+    Public Sub AmpersandAndAngleBracketsInTextComeOutUnescaped()
+        Dim rows = Convert("<orders><order><Customer_Name>Smith &amp; Sons &lt;UK&gt;</Customer_Name><Product_Details><item><Product_SKU>S1</Product_SKU></item></Product_Details></order></orders>", "XSLTNAME=BigCommerce")
+        Assert.Equal("Smith & Sons <UK>", Cell(rows, 1, "Customer_Name"))
+    End Sub
+
     ' each built-in stylesheet: its row path, one cell from the order and one from the item, under their labels
     <Theory>
     <InlineData("BigCommerce", "<orders><order><Order_ID>7</Order_ID><Product_Details><item><Product_SKU>S9</Product_SKU></item></Product_Details></order></orders>", "Order_ID", "7", "Product_SKU", "S9")>
