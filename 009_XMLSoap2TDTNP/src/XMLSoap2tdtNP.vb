@@ -1179,7 +1179,8 @@ PrjErr:
     ''' column and all later ones right by one, and returns the tab-joined result. pSar receives the
     ''' new array, and the caller's block string is emptied. Example: columns a, b, c, d with
     ''' ETItemPtr 2 and the block "x\ty\t" give a, b, x, y, an empty cell, c, d. The empty cell
-    ''' comes from the block's trailing tab plus the join tab. An empty block returns "".
+    ''' comes from the block's trailing tab plus the join tab. An empty block returns the columns
+    ''' as they are.
     ''' </summary>
     Private Function DoETAdds(ByRef myExtraTagData2Add As String, ByRef myETSar() As String, ByRef myETSarcnt As Int32, ByRef pSar() As String, ByRef ETItemPtr As Int32, Optional ByVal pOutReason As String = "") As String
         Dim k, k0, k1, k2, k3 As Int32
@@ -1220,6 +1221,8 @@ PrjErr:
             Next
             Ss = Join(pSar, Tab)
             k1 = k1
+        Else
+            Ss = Join(myETSar, Tab)
         End If
         DoETAdds = Ss
 Plh:

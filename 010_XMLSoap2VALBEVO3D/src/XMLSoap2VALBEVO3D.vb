@@ -1067,8 +1067,8 @@ L1:
     ''' <summary>
     ''' The extra string is inserted at ETItemPtr, and every column from there on moves one
     ''' place right. Example: a, b, c with ETItemPtr 1 gives a, then the extra string, then b,
-    ''' c. Sar is replaced with the new row, any spare slots join as empty fields, and "" comes
-    ''' back when there is nothing to add.
+    ''' c. Sar is replaced with the new row, any spare slots join as empty fields, and the row
+    ''' comes back as it is when there is nothing to add.
     ''' </summary>
     Private Function DoETAdds(ByRef myExtraTagData2Add As String, ByRef myETSar As String(), ByRef myETSarcnt As Integer,
                               ByRef Sar As String(), ByRef ETItemPtr As Int32, Optional ByRef pOutReason As String = "") As String
@@ -1103,6 +1103,8 @@ L1:
                 Sar(I2) = myETSar(I)
             Next
             ETAdd = Join(Sar, vbTab)
+        Else
+            ETAdd = Join(myETSar, vbTab)
         End If
 
         passString = ETAdd
@@ -1820,7 +1822,7 @@ L0:
                 V = XR.NodeType
 
                 Dim tVal As String = RecAR(Column)
-                tVal = TagsFnAR(Column)
+                If Column <= UBound(TagsFnAR) Then tVal = TagsFnAR(Column)
 
                 RecAR(Column) = RecNodeVal
 

@@ -143,6 +143,21 @@ Public Class XMLSoap2TDTNPTests
         Assert.Equal("0,OK", Status())
     End Sub
 
+    ' with 0 extra sets (the sets argument left blank) the block is empty: header and rows are
+    ' written as they are, without extra cells
+    <Fact>
+    Public Sub NoExtraSetsKeepsEachRow()
+        SetArgs("nosets", nodeName:="Order", extraTag:="CheckoutQuestions", template:="t.xml")
+        M.ExtraTagSets = 0
+        Write("t.xml", Template.Replace("q0:", "").Replace(" xmlns:q0=""urn:o""", ""))
+        Write("orders.xml", Orders.Replace("q0:", "").Replace("q1:", "").Replace(" xmlns:q0=""urn:o"" xmlns:q1=""urn:o""", "").Replace("<City>Leeds</City>",
+            "<City>Leeds</City><CheckoutQuestions><Question><Question>Gift</Question><Answer>Yes</Answer></Question></CheckoutQuestions>"))
+        Dim rows = Run()
+        Assert.Equal(4, rows.Length)
+        Assert.Equal({"GetOrdersResponse|Order|OrderID", "GetOrdersResponse|Order|Items|OrderLineItemItem|SKU"}, Cells(rows(0), 2, 6))
+        Assert.Equal({"1001 A1", "1001 B2", "1002 C3"}, rows.Skip(1).Select(Function(r) r(2) & " " & r(6)))
+    End Sub
+
     ' an order without items writes no row, and its values do not carry into the next order's row
     <Fact>
     Public Sub AnOrderWithoutItemsLeavesNothingInTheNext()

@@ -22,20 +22,22 @@ Public Class XMLSoap2VALBEVO3DTests
         "<Items><OrderLineItemItem><SKU>C3</SKU><Qty>5</Qty></OrderLineItemItem></Items></Order>"
 
     ' Main after the check, for key,<dir>\Data\orders,<dir>\Data\out,,F,,,,,,,F,,t.xml,,T,<nodeName>,,
-    ' CheckoutQuestions,,2,4, on the two Orders repeated copies times, copy i's
-    ' OrderIDs beginning with i. Returns the Data folder.
-    Friend Shared Function SetArgs(dir As String, nodeName As String, copies As Integer) As String
+    ' CheckoutQuestions,,<sets>,4, on the two Orders repeated copies times, copy i's
+    ' OrderIDs beginning with i, each order (and the template) with fields more elements F1..F<fields>
+    ' after City. Returns the Data folder.
+    Friend Shared Function SetArgs(dir As String, nodeName As String, copies As Integer, Optional sets As Short = 2, Optional fields As Integer = 0) As String
         Dim data = IO.Path.Combine(dir, "Data") & "/"
         IO.Directory.CreateDirectory(data)
-        IO.File.WriteAllText(data & "t.xml", Template)
+        Dim more = "</City>" & String.Concat(Enumerable.Range(1, fields).Select(Function(f) $"<F{f}>{f}</F{f}>"))
+        IO.File.WriteAllText(data & "t.xml", Template.Replace("</City>", more))
         IO.File.WriteAllText(data & "orders.xml", "<?xml version=""1.0"" encoding=""utf-8""?>" & vbCrLf & "<GetOrdersResponse>" & vbCrLf &
-                              String.Join(vbCrLf, Enumerable.Range(1, copies).Select(Function(i) Orders.Replace("<OrderID>1", "<OrderID>" & i))) & "</GetOrdersResponse>")
+                              String.Join(vbCrLf, Enumerable.Range(1, copies).Select(Function(i) Orders.Replace("<OrderID>1", "<OrderID>" & i).Replace("</City>", more))) & "</GetOrdersResponse>")
         N.Pth = data.Replace("/", "\") : N.PthNotData = (dir & "/").Replace("/", "\")
         N.InFFNNoExt = N.Pth & "orders" : N.InFnNoExt = "orders" : N.OutFnNoExt = "out" : N.InFFnFFns = ""
         N.ReportErr = False : N.StopOnErr = False : N.DoEachFileSeparatelyBol = False
         N.DontUseTheseTagsForLookupAR = Split(N.DontUseTheseTagsForLookup, ";")
         N.DontUsePrefixBol = True : N.OrderNodeName = nodeName
-        N.ExtraTag = "CheckoutQuestions" : N.ExtraTagSets = 2 : N.ExtraTagTags = 4
+        N.ExtraTag = "CheckoutQuestions" : N.ExtraTagSets = sets : N.ExtraTagTags = 4
         N.TemplateName = "t.xml" : N.TemplateFFn = N.Pth & "t.xml"
         N.StatusFFn = N.PthNotData & "XMLSoap2VALBEVO3D" & N.OutFnNoExt & ".log"
         ReDim N.ErrAR(0)
@@ -48,9 +50,9 @@ Public Class XMLSoap2VALBEVO3DTests
     End Function
 
     ' a run of key,<dir>\Data\orders,... in its own process; gives the status line
-    Private Shared Function Run(dir As String, nodeName As String, Optional copies As Integer = 1) As String
+    Private Shared Function Run(dir As String, nodeName As String, Optional copies As Integer = 1, Optional sets As Short = 2, Optional fields As Integer = 0) As String
         Dim self = New Uri(GetType(Child).Assembly.CodeBase).LocalPath
-        Dim p = Process.Start(New ProcessStartInfo("mono", $"""{self}"" ""{dir}"" {copies} {nodeName}") With {.UseShellExecute = False})
+        Dim p = Process.Start(New ProcessStartInfo("mono", $"""{self}"" ""{dir}"" {copies} {sets} {fields} {nodeName}") With {.UseShellExecute = False})
         Assert.True(p.WaitForExit(60000))
         Return IO.File.ReadAllText(IO.Path.Combine(dir, "XMLSoap2VALBEVO3Dout.log")).TrimEnd()
     End Function
@@ -91,6 +93,32 @@ Public Class XMLSoap2VALBEVO3DTests
         Assert.Equal(1 + 60 * 3, Rows(IO.Path.Combine(dir, "Data")).Length)
     End Sub
 
+    ' With 0 extra sets (the sets argument left blank) the extra string is empty: header and rows
+    ' are written as they are, without extra columns.
+    <Fact>
+    Public Sub NoExtraSetsKeepsEachRow()
+        Dim dir = IO.Path.Combine(Root, "nosets")
+        Assert.Equal("0,OK", Run(dir, "Order", sets:=0))
+        Dim r = Rows(IO.Path.Combine(dir, "Data"))
+        Assert.Equal(4, r.Length)
+        Dim sku = Array.IndexOf(r(0), "GetOrdersResponse|Order|Items|OrderLineItemItem|SKU")
+        Assert.Equal({"GetOrdersResponse|Order|OrderID", "GetOrdersResponse|Order|City"}, r(0).Skip(2).Take(2))
+        Assert.Equal({"1001 Leeds A1", "1001 Leeds B2", "1002 York C3"}, r.Skip(1).Select(Function(x) $"{x(2)} {x(3)} {x(sku)}"))
+    End Sub
+
+    ' A template and orders of over 201 columns, more than the header array TagsFnAR starts with:
+    ' each row is written.
+    <Fact>
+    Public Sub OrdersWiderThanTheTemplate()
+        Dim dir = IO.Path.Combine(Root, "wide")
+        Assert.Equal("0,OK", Run(dir, "Order", fields:=210))
+        Dim r = Rows(IO.Path.Combine(dir, "Data"))
+        Assert.Equal(4, r.Length)
+        Dim f210 = Array.IndexOf(r(0), "GetOrdersResponse|Order|F210")
+        Assert.True(f210 > 201)
+        Assert.Equal({"1001 210", "1001 210", "1002 210"}, r.Skip(1).Select(Function(x) $"{x(2)} {x(f210)}"))
+    End Sub
+
     ' Extra-tag mode cuts the orders at <OrderNodeName>: without one it ends with status 16.
     <Fact>
     Public Sub ExtraTagWithoutOrderNodeNameGivesStatus16()
@@ -98,10 +126,11 @@ Public Class XMLSoap2VALBEVO3DTests
     End Sub
 End Class
 
-' The child process of each test: one run in the folder args(0) on args(1) copies with OrderNodeName args(2).
+' The child process of each test: one run in the folder args(0) on args(1) copies with args(2) extra
+' sets, args(3) more fields and OrderNodeName args(4).
 Module Child
     Sub Main(args() As String)
-        XMLSoap2VALBEVO3DTests.SetArgs(args(0), If(args.Length > 2, args(2), ""), CInt(args(1)))
+        XMLSoap2VALBEVO3DTests.SetArgs(args(0), If(args.Length > 4, args(4), ""), CInt(args(1)), CShort(args(2)), CInt(args(3)))
         D3.DoTheFiles()
     End Sub
 End Module
